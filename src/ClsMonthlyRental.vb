@@ -1054,6 +1054,539 @@ RollbackTransaction:
         Save_Monthly = Loc_RM_AccountReceiptID
     End Function
 
+    ''' <summary>
+    ''' Saves a combined-monthly booking: one CombinedMonthlyRentals row per booth and month holding
+    ''' all the booked market days, charged once a month at the booth type's CombinedMonthlyCharges
+    ''' rate, with its BoothRentalDates, PaymentbyServiceDate, CombinedMonthlyOtherRentals, Payments
+    ''' and AccountReceipts rows. Takes the arguments of Save_Monthly (BookingList entries
+    ''' "booth:day:$charge:start-end") and returns the new AccountReceiptId or the error text.
+    ''' </summary>
+    Public Shared Function Save_CMonthly(ByVal VendorId As String, ByVal VendorName As String, _
+                                  ByVal RentalDate As String, _
+                                    ByVal hidSelectedMarketDays As String, _
+                                   ByVal strSelectedMarketDays As String, _
+                                   ByVal PCName As String, _
+                                   ByVal UserId As String, _
+                                   ByVal BoothNumber As String, _
+                                   ByVal BoothCharge As String, _
+                                   ByVal RentalChargeId As String, _
+                                   ByVal Quantity As String, _
+                                   ByVal ItemCharge As String, _
+                                   ByVal ModeOfPayment As String, _
+                                   ByVal ChequeNumber As String, _
+                                   ByVal Reference As String, _
+                                   ByVal BookingList As String, _
+                                   ByVal StrQORBoothNo As String, _
+                                   ByVal CCTransactionType As String) As String
+
+        Dim DbObj As New clsDBFunctions
+        Dim Cmd As New SqlCommand
+        Dim dsData As New DataSet
+        Dim rows As New List(Of RentalRow)
+        Dim strBoothTypes As String = ""
+        Dim blnCombMonthEndDate As Boolean = False
+
+        Try
+            ' Booth types in the order GetCombinedMonthlyRentalBoothPrice matches its charge rows
+            DbObj.SQLQuery = " SELECT btp_txt_BoothType FROM BoothTypes ORDER BY btp_txt_BoothType "
+            DbObj.GetDataSet(dsData, Cmd)
+            For Each drType As DataRow In dsData.Tables(0).Rows
+                strBoothTypes = strBoothTypes & If(strBoothTypes = "", "", ",") & drType(0).ToString.Replace(",", " ")
+            Next
+            DbObj.SQLQuery = " SELECT spm_bln_CombMonthBookingEndDate FROM SysParms "
+            DbObj.GetDataSet(dsData, Cmd)
+            If dsData.Tables(0).Rows.Count > 0 Then
+                blnCombMonthEndDate = IsFlagSet(dsData.Tables(0).Rows(0)(0))
+            End If
+
+            Dim bookings As List(Of RentalRow) = GetBookings(BookingList, BoothNumber, hidSelectedMarketDays, RentalDate)
+            If bookings Is Nothing Then
+                Return "Transaction Error"
+            End If
+            For Each booking As RentalRow In bookings
+                Dim strRange As String = clsQuickBoothRental.GetDateRangeForMonth(GetDayCodes(booking.MarketDays), blnCombMonthEndDate, _
+                    Format(booking.FromDate, "MM/dd/yyyy"), Format(booking.FromDate, "MM/dd/yyyy"), Format(booking.ToDate, "MM/dd/yyyy"))
+                Dim rowMonth As RentalRow = Nothing
+                ' One row per month of the booked market days
+                For Each dtDate As Date In MarketDates(CDate(strRange.Substring(0, strRange.IndexOf("$"))), CDate(strRange.Substring(strRange.IndexOf("$") + 1)), booking.MarketDays)
+                    If rowMonth Is Nothing OrElse Format(rowMonth.Period, "yyyyMM") <> Format(dtDate, "yyyyMM") Then
+                        rowMonth = booking.ForDates(New List(Of Date))
+                        rowMonth.Period = dtDate
+                        rowMonth.Charge = CDbl(GetCombinedMonthlyRentalBoothPrice(booking.BoothType, dtDate, dtDate, strBoothTypes))
+                        rows.Add(rowMonth)
+                    End If
+                    rowMonth.Dates.Add(dtDate)
+                Next
+            Next
+        Catch ex As Exception
+            Return "Transaction Error"
+        End Try
+
+        Return SaveRentalRows(4, rows, VendorId, VendorName, PCName, UserId, RentalChargeId, Quantity, ItemCharge, ModeOfPayment, ChequeNumber, Reference, StrQORBoothNo, CCTransactionType)
+    End Function
+
+    ''' <summary>
+    ''' A booked booth (from GetBookings: FromDate and ToDate bound the booked period) or one rental
+    ''' row to save (Dates are its market dates, Period its first date, week start or month).
+    ''' </summary>
+    Friend Class RentalRow
+        Public BoothNumber As String
+        Public BoothType As String
+        Public Category As String
+        Public MarketDays As String
+        Public FromDate As Date
+        Public ToDate As Date
+        Public Period As Date
+        Public Dates As New List(Of Date)
+        Public Charge As Double
+        Public SalesTax As Double
+        Public SecLevelTax As Double
+
+        Public Function ForDates(ByVal dtDates As List(Of Date)) As RentalRow
+            Dim row As RentalRow = DirectCast(MemberwiseClone(), RentalRow)
+            row.Dates = dtDates
+            Return row
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Reads the booths of a BookingList ("booth:day:$charge:start-end;...", the entries Save_Monthly
+    ''' takes), merged per booth, with booth type and category. A day field naming no weekday falls
+    ''' back to hidSelectedMarketDays ("SATURDAY|SUNDAY"), a missing dates field to RentalDate, and an
+    ''' empty BookingList to the booths of BoothNumber. Returns Nothing when a booth has no layout.
+    ''' </summary>
+    Friend Shared Function GetBookings(ByVal BookingList As String, ByVal BoothNumber As String, ByVal hidSelectedMarketDays As String, ByVal RentalDate As String) As List(Of RentalRow)
+        Dim bookings As New List(Of RentalRow)
+        Dim strEntries() As String
+
+        If String.IsNullOrEmpty(BookingList) OrElse BookingList.Trim = "" Then
+            strEntries = (BoothNumber & "").Split(",")
+        Else
+            strEntries = BookingList.Split(";")
+        End If
+        For Each strEntry As String In strEntries
+            Dim fields() As String = strEntry.Split(":")
+            Dim strBooth As String = fields(0).Trim
+            Dim strDays As String = GetDayNames(If(fields.Length > 1, fields(1), ""))
+            Dim dates As List(Of Date) = GetDates(If(fields.Length > 3, fields(3), ""))
+
+            If strDays = "" Then strDays = GetDayNames(hidSelectedMarketDays & "")
+            If dates.Count = 0 Then dates = GetDates(RentalDate & "")
+            If strBooth = "" Or strDays = "" Or dates.Count = 0 Then Continue For
+
+            Dim booking As RentalRow = bookings.Find(Function(b) b.BoothNumber = strBooth)
+            If booking Is Nothing Then
+                Dim strTypeCategory As String = ClsTransactions.GetBoothTypeBoothCategory(strBooth)
+                If strTypeCategory = "" Then Return Nothing
+                booking = New RentalRow
+                booking.BoothNumber = strBooth
+                booking.BoothType = strTypeCategory.Substring(0, strTypeCategory.LastIndexOf(": "))
+                booking.Category = strTypeCategory.Substring(strTypeCategory.LastIndexOf(": ") + 2)
+                booking.FromDate = dates.Min
+                booking.ToDate = dates.Max
+                booking.MarketDays = strDays
+                bookings.Add(booking)
+            Else
+                If dates.Min < booking.FromDate Then booking.FromDate = dates.Min
+                If dates.Max > booking.ToDate Then booking.ToDate = dates.Max
+                booking.MarketDays = GetDayNames(booking.MarketDays & "|" & strDays)
+            End If
+        Next
+        Return bookings
+    End Function
+
+    ' Weekday names (SUNDAY..SATURDAY, joined by "|") of the days named in the text by at least
+    ' their first three letters or by their code 1 (Sunday) .. 7, e.g. "Sat", "SATURDAY|SUNDAY", "1,7"
+    Private Shared Function GetDayNames(ByVal strDays As String) As String
+        Dim strNames As String = ""
+        For intDay As Integer = 0 To 6
+            Dim strDay As String = CType(intDay, DayOfWeek).ToString.ToUpper
+            For Each strToken As String In strDays.ToUpper.Split("|"c, ","c, " "c)
+                If (strToken.Trim.Length >= 3 AndAlso strDay.StartsWith(strToken.Trim.Substring(0, 3))) OrElse strToken.Trim = (intDay + 1).ToString Then
+                    strNames = strNames & If(strNames = "", "", "|") & strDay
+                    Exit For
+                End If
+            Next
+        Next
+        Return strNames
+    End Function
+
+    ' Dates in a text such as "06/01/2025-06/30/2025" or "06/01/2025ü06/30/2025"
+    Private Shared Function GetDates(ByVal strDates As String) As List(Of Date)
+        Dim dates As New List(Of Date)
+        For Each strDate As String In strDates.Split("-"c, "ü"c, ","c)
+            If IsDate(strDate.Trim) Then dates.Add(CDate(strDate.Trim).Date)
+        Next
+        Return dates
+    End Function
+
+    ' Day codes 1 (Sunday) .. 7 (Saturday) of "SATURDAY|SUNDAY", as GetDateRangeForMonth takes them
+    Private Shared Function GetDayCodes(ByVal strMarketDays As String) As String
+        Dim strCodes As String = ""
+        For intDay As Integer = 0 To 6
+            If ("|" & strMarketDays & "|").Contains("|" & CType(intDay, DayOfWeek).ToString.ToUpper & "|") Then
+                strCodes = strCodes & (intDay + 1).ToString
+            End If
+        Next
+        Return strCodes
+    End Function
+
+    ''' <summary>
+    ''' Market dates from dtFrom to dtTo that fall on the given days ("SATURDAY|SUNDAY"), are not
+    ''' before today and are not excluded market days.
+    ''' </summary>
+    Friend Shared Function MarketDates(ByVal dtFrom As Date, ByVal dtTo As Date, ByVal strMarketDays As String) As List(Of Date)
+        Dim dates As New List(Of Date)
+        Dim strExcluded As String = "," & GetExcludedMarketDays() & ","
+        Dim dtDate As Date = dtFrom.Date
+
+        If dtDate < Date.Today Then dtDate = Date.Today
+        While dtDate <= dtTo
+            If ("|" & strMarketDays & "|").Contains("|" & dtDate.DayOfWeek.ToString.ToUpper & "|") _
+                AndAlso Not strExcluded.Contains("," & dtDate.ToShortDateString & ",") Then
+                dates.Add(dtDate)
+            End If
+            dtDate = dtDate.AddDays(1)
+        End While
+        Return dates
+    End Function
+
+    ' True for a bit or 0/1 column that is set
+    Friend Shared Function IsFlagSet(ByVal value As Object) As Boolean
+        Return Not IsDBNull(value) AndAlso CBool(value)
+    End Function
+
+    ' Amount of a device text such as "$12.50" or "(3)" (brackets are negative)
+    Private Shared Function GetAmount(ByVal strValue As String) As Double
+        strValue = (strValue & "").Trim.Replace("$", "").Replace(",", "")
+        If strValue.StartsWith("(") Then
+            Return -Val(strValue.Trim("("c, ")"c))
+        End If
+        Return Val(strValue)
+    End Function
+
+    ' Sets the named parameters (name, value, name, value, ...) and runs the statement
+    Private Shared Sub ExecuteStatement(ByVal cmd As SqlCommand, ByVal strSQL As String, ByVal ParamArray nameValues() As Object)
+        cmd.Parameters.Clear()
+        cmd.CommandText = strSQL
+        cmd.CommandType = CommandType.Text
+        For intIndex As Integer = 0 To nameValues.Length - 2 Step 2
+            cmd.Parameters.AddWithValue(nameValues(intIndex), nameValues(intIndex + 1))
+        Next
+        cmd.ExecuteNonQuery()
+        cmd.Parameters.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' Saves weekly (RentalTypeId 3: one WeeklyRentals row per market date), combined-weekly (5: one
+    ''' CombinedWeeklyRentals row per week) or combined-monthly (4: one CombinedMonthlyRentals row per
+    ''' month) rows as Save_Monthly saves monthly ones: the receipt, then in one transaction the
+    ''' rental rows, BoothRentalDates, OnHoldSpaces, PaymentbyServiceDate and same-day VendorCheckIN
+    ''' per market date, the other items, and the payment. Returns the new AccountReceiptId, "Invalid
+    ''' Vendor ID" or "Transaction Error" (the receipt is then removed again).
+    ''' </summary>
+    Friend Shared Function SaveRentalRows(ByVal RentalTypeId As Integer, ByVal rows As List(Of RentalRow), _
+                                   ByVal VendorId As String, ByVal VendorName As String, ByVal PCName As String, ByVal UserId As String, _
+                                   ByVal RentalChargeId As String, ByVal Quantity As String, ByVal ItemCharge As String, _
+                                   ByVal ModeOfPayment As String, ByVal ChequeNumber As String, ByVal Reference As String, _
+                                   ByVal StrQORBoothNo As String, ByVal CCTransactionType As String) As String
+
+        Dim config = System.Configuration.ConfigurationManager.AppSettings
+        Dim DbObj As New clsDBFunctions
+        Dim Cmd As New SqlCommand
+        Dim dsData As New DataSet
+        Dim strRentalType As String = ClsTransactions.GetRentalTypeInitials(RentalTypeId)
+        Dim strLogFile As String
+        Dim Loc_RM_TransDate As Date = Date.Today
+        Dim Loc_RM_TransTime As Date = TimeOfDay
+        Dim Loc_RM_AccountReceiptID As String = "0"
+        Dim blnVerisignTransaction As Boolean = ModeOfPayment.Trim.Equals("3")
+        Dim intVendorId As Integer = CInt(Val(VendorId))
+        Dim intMode As Integer = CInt(Val(ModeOfPayment))
+        Dim onAccount As Double
+        Dim prodid As Integer
+        Dim strBoothTypes As String = ""
+        Dim strBoothTax As String = ""
+        Dim strSecTax As String = ""
+        Dim rentaltax, rentalSecondTax As Double
+        Dim taxapplicable, secondtaxapplicable, applysecondLvlTaxOnSalesTax, blnCheckInVendor As Boolean
+        Dim Payamount As Double = 0
+        Dim Loc_RM_SalesTaxTotal As Double = 0
+        Dim OtherRentalTotal As Double = 0
+        Dim OtherPaidTotal As Double = 0
+        Dim Loc_RM_Category As String = ""
+        Dim tempRentalItem() As String = (RentalChargeId & "").Split(",")
+        Dim strQty() As String = (Quantity & "").Split(",")
+        Dim strItemCharge() As String = (ItemCharge & "").Split(",")
+        Dim strStringReferences() As String = (StrQORBoothNo & "").Split(",")
+        Dim itemQty(tempRentalItem.Length - 1), itemPrice(tempRentalItem.Length - 1), itemTax(tempRentalItem.Length - 1) As Double
+        Dim itemCategory(tempRentalItem.Length - 1), itemDescription(tempRentalItem.Length - 1) As String
+        Dim blnOtherItems As Boolean = Not String.IsNullOrEmpty(RentalChargeId) AndAlso RentalChargeId.Trim <> ""
+
+        If PCName.Length > 25 Then
+            PCName = Right(PCName, 25)
+        End If
+        strLogFile = "MobilRental Log\MRA_" & PCName & "_" & Format(Now(), "MMM").ToUpper
+
+        Cmd.Parameters.AddWithValue("@VendorId", intVendorId)
+        DbObj.SQLQuery = " SELECT ven_cur_OnAccount FROM Vendors WHERE ven_seq_VendorId = @VendorId "
+        DbObj.GetDataSet(dsData, Cmd)
+        Cmd.Parameters.Clear()
+        If dsData.Tables(0).Rows.Count = 0 Then
+            Return "Invalid Vendor ID"
+        End If
+        onAccount = Val(dsData.Tables(0).Rows(0)(0).ToString)
+        If rows.Count = 0 And Not blnOtherItems Then
+            Return "Transaction Error"
+        End If
+
+        Try
+            prodid = ClsTransactions.GetProductIdByVendorId(intVendorId)
+
+            ' Taxes of the rental rows, as Save_Monthly works them out
+            DbObj.SQLQuery = " SELECT btp_txt_BoothType, btp_bln_SalesTaxApplicable, btp_bln_SecondLevelTaxApplicable FROM BoothTypes ORDER BY btp_txt_BoothType "
+            DbObj.GetDataSet(dsData, Cmd)
+            For Each drType As DataRow In dsData.Tables(0).Rows
+                strBoothTypes = strBoothTypes & If(strBoothTypes = "", "", ",") & drType(0).ToString.Replace(",", " ")
+                strBoothTax = strBoothTax & If(strBoothTax = "", "", ",") & drType(1).ToString
+                strSecTax = strSecTax & If(strSecTax = "", "", ",") & drType(2).ToString
+            Next
+            DbObj.SQLQuery = " SELECT spm_num_RentalTaxPercentage, spm_bln_RentalTaxable, spm_num_RentalSecondTaxPercentage, spm_bln_RentalSecondTaxable, spm_bln_ApplyRentalTaxOnSecond, spm_bln_CheckInVendor FROM Sysparms "
+            DbObj.GetDataSet(dsData, Cmd)
+            If dsData.Tables(0).Rows.Count > 0 Then
+                rentaltax = Val(dsData.Tables(0).Rows(0)(0).ToString)
+                taxapplicable = IsFlagSet(dsData.Tables(0).Rows(0)(1))
+                rentalSecondTax = Val(dsData.Tables(0).Rows(0)(2).ToString)
+                secondtaxapplicable = IsFlagSet(dsData.Tables(0).Rows(0)(3))
+                applysecondLvlTaxOnSalesTax = IsFlagSet(dsData.Tables(0).Rows(0)(4))
+                blnCheckInVendor = IsFlagSet(dsData.Tables(0).Rows(0)(5))
+            End If
+            For Each row As RentalRow In rows
+                row.SalesTax = GetSalesTax(row.Charge, row.BoothType, rentaltax, taxapplicable, strBoothTypes, strBoothTax)
+                row.SecLevelTax = GetSecondLevelTax(row.Charge, row.BoothType, rentalSecondTax, secondtaxapplicable, strBoothTypes, strSecTax)
+                row.SalesTax = row.SalesTax + GetSalesTaxOnSecondLevelTax(row.SecLevelTax, rentaltax, applysecondLvlTaxOnSalesTax)
+                Payamount = Payamount + row.Charge
+                Loc_RM_SalesTaxTotal = Loc_RM_SalesTaxTotal + row.SalesTax + row.SecLevelTax
+                If Loc_RM_Category = "" Then Loc_RM_Category = row.Category
+            Next
+
+            ' Other items: amounts, tax and category, as Save_Monthly works them out
+            If blnOtherItems Then
+                Dim strOtherRentalItemsTaxable() As String = clsQuickOtherItem.GetOtherItemTaxes().Split(":")
+                Dim strOtherRentalDefaultPercentage As Double = Val(If(strOtherRentalItemsTaxable.Length > 1, strOtherRentalItemsTaxable(1), "0"))
+                For i As Integer = 0 To tempRentalItem.Length - 1
+                    itemQty(i) = GetAmount(If(i < strQty.Length, strQty(i), "0"))
+                    itemPrice(i) = GetAmount(If(i < strItemCharge.Length, strItemCharge(i), "0"))
+                    If clsQuickBoothRental.GetOtherItemIsTaxable(CLng(Val(tempRentalItem(i)))) Then
+                        itemTax(i) = (strOtherRentalDefaultPercentage / 100) * itemPrice(i) * itemQty(i)
+                    End If
+                    Cmd.Parameters.AddWithValue("@ItemId", CInt(Val(tempRentalItem(i))))
+                    DbObj.SQLQuery = " SELECT orc_num_otheritemcategory, orc_txt_Description FROM OtherRentalCharges WHERE orc_seq_otherRentalChargeId = @ItemId "
+                    DbObj.GetDataSet(dsData, Cmd)
+                    Cmd.Parameters.Clear()
+                    If dsData.Tables(0).Rows.Count = 0 Then
+                        Return "Transaction Error"
+                    End If
+                    itemCategory(i) = dsData.Tables(0).Rows(0)(0).ToString
+                    itemDescription(i) = dsData.Tables(0).Rows(0)(1).ToString
+                    OtherRentalTotal = OtherRentalTotal + itemPrice(i) * itemQty(i)
+                    OtherPaidTotal = OtherPaidTotal + itemTax(i)
+                    If Loc_RM_Category = "" Then Loc_RM_Category = itemCategory(i)
+                Next
+            End If
+        Catch ex As Exception
+            clsGeneral.LogEntry("SAVE_" & strRentalType & ": UserId: " & UserId & ". Preparing the rental unsuccessful. [" & VendorId & "] " & ex.Message, config("LogFile") & strLogFile)
+            Return "Transaction Error"
+        End Try
+
+        Dim dblPaid As Double = Math.Round(Payamount + Loc_RM_SalesTaxTotal + OtherRentalTotal + OtherPaidTotal, 2)
+
+        Using conn As New SqlConnection(_connStr)
+            Dim cmd2 As New SqlCommand
+            Dim sqlTrans As SqlTransaction = Nothing
+
+            Try
+                conn.Open()
+                cmd2.Connection = conn
+                ' The receipt is committed first: GetAccountReceiptIDByPcName and GetBTRewardPointsCost
+                ' read it back on connections of their own
+                ExecuteStatement(cmd2, " INSERT INTO AccountReceipts (arc_num_VendorId, arc_txt_VendorName, arc_num_UserId, arc_cur_PriorBalance, " & _
+                    " arc_num_RentalType, arc_txt_PCName, arc_dtm_BillDate, arc_dtm_SystemDate, arc_dtm_SystemTime, arc_txt_VersignRefNo, " & _
+                    " arc_cur_RentalChg, arc_cur_OtherChg, arc_cur_SalesTaxAmount, arc_cur_Paid, arc_bln_IsOpen, arc_bln_ReservedOnly, arc_mem_Notes) " & _
+                    " VALUES (@VendorId, @VendorName, @UserId, @PriorBalance, @RentalType, @PCName, @BillDate, @SystemDate, @SystemTime, @VersignRefNo, " & _
+                    " @RentalChg, @OtherChg, @SalesTaxAmount, @Paid, 0, 0, @Notes) ", _
+                    "@VendorId", intVendorId, "@VendorName", VendorName & "", "@UserId", CInt(Val(UserId)), "@PriorBalance", onAccount * -1, _
+                    "@RentalType", RentalTypeId, "@PCName", PCName, "@BillDate", Loc_RM_TransDate, _
+                    "@SystemDate", CStr(Loc_RM_TransDate), "@SystemTime", CStr(Loc_RM_TransTime), _
+                    "@VersignRefNo", IIf(blnVerisignTransaction, ChequeNumber & "", DBNull.Value), _
+                    "@RentalChg", Payamount, "@OtherChg", OtherRentalTotal, "@SalesTaxAmount", Math.Round(Loc_RM_SalesTaxTotal + OtherPaidTotal, 2), _
+                    "@Paid", dblPaid, "@Notes", "Payment made from mobile device")
+            Catch ex As Exception
+                clsGeneral.LogEntry("SAVE_" & strRentalType & ": UserId: " & UserId & ". Insertion into AccountReceipts unsuccessful. [" & VendorId & ", " & _
+                    UserId & ", " & PCName & ", " & Loc_RM_TransDate & ", " & Loc_RM_TransTime & "] " & ex.Message, config("LogFile") & strLogFile)
+                Return "Transaction Error"
+            End Try
+
+            Loc_RM_AccountReceiptID = clsGeneral.GetAccountReceiptIDByPcName(Loc_RM_TransDate, Loc_RM_TransTime, UserId, PCName)
+            If String.Equals("0", Loc_RM_AccountReceiptID) Then
+                Return "Transaction Error"
+            End If
+            Dim intReceiptId As Integer = CInt(Loc_RM_AccountReceiptID)
+
+            Try
+                Dim Price As Decimal = clsGeneral.GetBTRewardPointsCost(RentalTypeId, Loc_RM_AccountReceiptID)
+                Dim intBookingLog As Integer = 0
+                Dim strDayColumns As String = ""
+                Dim strDayValues As String = ""
+
+                For intDay As Integer = 0 To 6
+                    strDayColumns = strDayColumns & "#bln_" & CType(intDay, DayOfWeek).ToString & ", "
+                    strDayValues = strDayValues & "@" & CType(intDay, DayOfWeek).ToString & ", "
+                Next
+
+                sqlTrans = conn.BeginTransaction
+                cmd2.Transaction = sqlTrans
+
+                For Each row As RentalRow In rows
+                    intBookingLog = intBookingLog + 1
+                    Dim dtStart As Date = row.Dates(0)
+                    Dim dtEnd As Date = row.Dates(row.Dates.Count - 1)
+
+                    If RentalTypeId = 3 Then
+                        ExecuteStatement(cmd2, " INSERT INTO WeeklyRentals (wrn_txt_BoothType, wrn_txt_BoothNumber, wrn_num_NoOfCardPass, wrn_num_VendorId, " & _
+                            " wrn_dtm_RentalWeekday, wrn_num_ProductId, wrn_bln_BoothReserved, wrn_num_AccountReceiptId, wrn_num_DeletionLog, wrn_num_BookingLog, " & _
+                            " wrn_cur_RentalCharges, wrn_cur_SalesTax, wrn_cur_secLevelTax, wrn_bln_DoNotRenew, wrn_num_Category, wrn_bln_rented, " & _
+                            " wrn_num_OriginalReceiptID, wrn_bln_Absentee, wrn_bln_ReservedOnly) " & _
+                            " VALUES (@BoothType, @BoothNumber, 0, @VendorId, @RentalWeekDay, @ProductId, 1, @AccountReceiptId, 0, @BookingLog, " & _
+                            " @RentalCharges, @SalesTax, @SecLevelTax, 0, @Category, 0, NULL, 0, 0) ", _
+                            "@BoothType", row.BoothType, "@BoothNumber", row.BoothNumber, "@VendorId", intVendorId, "@RentalWeekDay", dtStart, _
+                            "@ProductId", prodid, "@AccountReceiptId", intReceiptId, "@BookingLog", intBookingLog, "@RentalCharges", row.Charge, _
+                            "@SalesTax", row.SalesTax, "@SecLevelTax", row.SecLevelTax, "@Category", CInt(Val(row.Category)))
+                    Else
+                        ' Combined rentals: one row per week (5) or month (4) flagging the booked market days
+                        Dim strPrefix As String = If(RentalTypeId = 4, "cmr_", "cwr_")
+                        Dim dayValues As New List(Of Object)
+                        For intDay As Integer = 0 To 6
+                            dayValues.Add("@" & CType(intDay, DayOfWeek).ToString)
+                            dayValues.Add(("|" & row.MarketDays & "|").Contains("|" & CType(intDay, DayOfWeek).ToString.ToUpper & "|"))
+                        Next
+                        dayValues.AddRange(New Object() {"@BoothNumber", row.BoothNumber, "@BoothType", row.BoothType, "@VendorId", intVendorId, _
+                            "@AccountReceiptId", intReceiptId, "@Period", IIf(RentalTypeId = 4, Format(row.Period, "yyyyMM"), row.Period), _
+                            "@StartDate", dtStart, "@EndDate", dtEnd, "@SalesTax", row.SalesTax})
+                        ExecuteStatement(cmd2, (" INSERT INTO " & If(RentalTypeId = 4, "CombinedMonthlyRentals", "CombinedWeeklyRentals") & _
+                            " (#txt_BoothNumber, #txt_BoothType, #num_VendorId, #num_AccountReceiptId, " & If(RentalTypeId = 4, "#txt_RentalYearMonth", "#dtm_RentalWeekday") & ", " & _
+                            " #dtm_RentalStartDate, #dtm_RentalEndDate, " & strDayColumns & "#bln_BoothReserved, #bln_Deleted, #cur_SalesTax) " & _
+                            " VALUES (@BoothNumber, @BoothType, @VendorId, @AccountReceiptId, @Period, @StartDate, @EndDate, " & strDayValues & "1, 0, @SalesTax) ").Replace("#", strPrefix), _
+                            dayValues.ToArray)
+                    End If
+
+                    For Each dtDate As Date In row.Dates
+                        Dim dblDailyRent As Double = row.Charge / row.Dates.Count
+
+                        ExecuteStatement(cmd2, " INSERT INTO BoothRentalDates (brd_num_AccountReceiptId, brd_num_Category, brd_dtm_RentalDate, brd_txt_BoothNumber, " & _
+                            " brd_num_DeletionLog, brd_num_VendorId, brd_num_ProductId, brd_num_RentalType, brd_txt_BoothType, brd_cur_RentalCharges, " & _
+                            " brd_dtm_RentalStartDate, brd_bln_BoothReserved, brd_bln_Absentee, brd_bln_Vacation) " & _
+                            " VALUES (@AccountReceiptId, @Category, @RentalDate, @BoothNumber, 0, @VendorId, @ProductId, @RentalType, @BoothType, " & _
+                            " @RentalCharges, @RentalStartDate, 1, 0, 0) ", _
+                            "@AccountReceiptId", intReceiptId, "@Category", CInt(Val(row.Category)), "@RentalDate", dtDate, "@BoothNumber", row.BoothNumber, _
+                            "@VendorId", intVendorId, "@ProductId", prodid, "@RentalType", RentalTypeId, "@BoothType", row.BoothType, _
+                            "@RentalCharges", dblDailyRent, "@RentalStartDate", dtStart)
+
+                        ExecuteStatement(cmd2, " UPDATE OnHoldSpaces SET ohs_bln_Rented = 1 WHERE ohs_txt_BoothNumber = @BoothNumber AND ohs_txt_BoothType = @BoothType AND ohs_dtm_OnHoldDay = @OnHoldDay ", _
+                            "@BoothNumber", row.BoothNumber, "@BoothType", row.BoothType, "@OnHoldDay", dtDate)
+
+                        ExecuteStatement(cmd2, " INSERT INTO PaymentbyServiceDate (psd_num_AccountReceiptId, psd_num_VendorID, psd_txt_BoothType, psd_txt_RentalType, " & _
+                            " psd_txt_Type, psd_num_ModeofPayment, psd_cur_AmountPaid, psd_dtm_DatePaid, psd_dtm_SystemDate, psd_dtm_MarketDate, " & _
+                            " psd_num_NoOfSpaces, psd_cur_DailyRent, psd_num_Category, psd_cur_Discount, psd_bln_AdvancePayment) " & _
+                            " VALUES (@AccountReceiptId, @VendorId, @BoothType, @RentalType, 'B', @ModeOfPayment, @AmountPaid, @DatePaid, @SystemDate, " & _
+                            " @MarketDate, 1, @DailyRent, @Category, 0, @AdvancePayFlag) ", _
+                            "@AccountReceiptId", intReceiptId, "@VendorId", intVendorId, "@BoothType", row.BoothType, "@RentalType", strRentalType, _
+                            "@ModeOfPayment", intMode, "@AmountPaid", dblDailyRent, "@DatePaid", Loc_RM_TransDate, "@SystemDate", Loc_RM_TransDate, _
+                            "@MarketDate", dtDate, "@DailyRent", dblDailyRent, "@Category", CInt(Val(row.Category)), "@AdvancePayFlag", False)
+                    Next
+
+                    ' Vendor check in for a booking that holds today
+                    If blnCheckInVendor AndAlso row.Dates.Contains(Date.Today) Then
+                        ExecuteStatement(cmd2, " INSERT INTO VendorCheckIN (vci_num_VendorId, vci_dtm_CheckInDate, vci_txt_BoothNumber, vci_txt_RentalType, " & _
+                            " vci_txt_PCName, vci_bln_RentalRenewal, vci_int_ReceiptID) " & _
+                            " VALUES (@VendorId, @CheckInDate, @BoothNumber, @RentalTypeInitial, @PCName, 1, @ReceiptID) ", _
+                            "@VendorId", intVendorId, "@CheckInDate", Date.Today, "@BoothNumber", row.BoothNumber, "@RentalTypeInitial", strRentalType, _
+                            "@PCName", PCName, "@ReceiptID", intReceiptId)
+                    End If
+                Next
+
+                If blnOtherItems Then
+                    ' Combined-monthly items go to CombinedMonthlyOtherRentals, weekly ones to DailyOtherRentals
+                    Dim strPrefix As String = If(RentalTypeId = 4, "cmo_", "dor_")
+                    For i As Integer = 0 To tempRentalItem.Length - 1
+                        Dim strItemBooth As String = "None"
+                        If i < strStringReferences.Length AndAlso strStringReferences(i).Trim <> "" Then strItemBooth = strStringReferences(i).Trim
+
+                        Dim itemValues As New List(Of Object)(New Object() {"@VendorId", intVendorId, "@ItemId", CInt(Val(tempRentalItem(i))), _
+                            "@RentalDay", Loc_RM_TransDate, "@Quantity", CInt(itemQty(i)), "@AccountReceiptId", intReceiptId, "@UnitPrice", itemPrice(i), _
+                            "@Category", CInt(Val(itemCategory(i))), "@Reference", Reference & "", "@BoothNumber", strItemBooth})
+                        If RentalTypeId <> 4 Then itemValues.AddRange(New Object() {"@SalesTax", itemTax(i)})
+                        ExecuteStatement(cmd2, (" INSERT INTO " & If(RentalTypeId = 4, "CombinedMonthlyOtherRentals", "DailyOtherRentals") & _
+                            " (#num_VendorId, #num_OtherRentalChargeId, #dtm_RentalDay, #num_Quantity, #num_AccountRecieptId, #cur_UnitPrice, " & _
+                            " #cur_UnitRentalPrice, #num_Category, #txt_Reference, #txt_BoothNumber" & If(RentalTypeId = 4, ") ", ", #cur_SalesTax, #cur_SecLevelTax) ") & _
+                            " VALUES (@VendorId, @ItemId, @RentalDay, @Quantity, @AccountReceiptId, @UnitPrice, @UnitPrice, @Category, @Reference, @BoothNumber" & _
+                            If(RentalTypeId = 4, ") ", ", @SalesTax, 0) ")).Replace("#", strPrefix), itemValues.ToArray)
+
+                        ExecuteStatement(cmd2, " INSERT INTO PaymentbyServiceDate (psd_num_AccountReceiptId, psd_num_VendorID, psd_txt_BoothType, psd_txt_RentalType, " & _
+                            " psd_txt_Type, psd_num_ModeofPayment, psd_cur_AmountPaid, psd_dtm_DatePaid, psd_dtm_SystemDate, psd_dtm_MarketDate, " & _
+                            " psd_num_NoOfSpaces, psd_cur_DailyRent, psd_num_Category, psd_cur_Discount, psd_bln_AdvancePayment) " & _
+                            " VALUES (@AccountReceiptId, @VendorId, @BoothType, @RentalType, 'O', @ModeOfPayment, @AmountPaid, @DatePaid, @SystemDate, " & _
+                            " @MarketDate, @NoOfSpaces, @DailyRent, @Category, 0, @AdvancePayFlag) ", _
+                            "@AccountReceiptId", intReceiptId, "@VendorId", intVendorId, "@BoothType", itemDescription(i), "@RentalType", strRentalType, _
+                            "@ModeOfPayment", intMode, "@AmountPaid", itemPrice(i) * itemQty(i), "@DatePaid", Loc_RM_TransDate, "@SystemDate", Loc_RM_TransDate, _
+                            "@MarketDate", Loc_RM_TransDate, "@NoOfSpaces", CInt(itemQty(i)), "@DailyRent", itemPrice(i), "@Category", CInt(Val(itemCategory(i))), _
+                            "@AdvancePayFlag", False)
+                    Next
+                End If
+
+                ' The payment, with the loyalty points it earns
+                ExecuteStatement(cmd2, " INSERT INTO Payments (pay_cur_AmountPaid, pay_dtm_DatePaid, " & _
+                    If(blnVerisignTransaction, "pay_txt_VerisignTransactionId", "pay_txt_InstrumentNo") & ", pay_num_ModeOfPayment, pay_txt_VerisignTransactionType, " & _
+                    " pay_num_AccountReceiptId, pay_dtm_systemdate, pay_num_Category, pay_bln_Balance, Pay_int_EarnedPoints, Pay_int_RewardPointCost) " & _
+                    " VALUES (@AmountPaid, @DatePaid, @InstrumentNo, @ModeOfPayment, @TransactionType, @AccountReceiptId, @SystemDate, @Category, @Balance, @EarnedPoints, @RewardPointCost) ", _
+                    "@AmountPaid", dblPaid, "@DatePaid", Loc_RM_TransDate, "@InstrumentNo", ChequeNumber & "", "@ModeOfPayment", intMode, _
+                    "@TransactionType", CCTransactionType & "", "@AccountReceiptId", intReceiptId, "@SystemDate", Loc_RM_TransDate, _
+                    "@Category", CInt(Val(Loc_RM_Category)), "@Balance", blnVerisignTransaction, _
+                    "@EarnedPoints", IIf(Price > 0, CInt(Math.Round(dblPaid * Convert.ToDouble(Price))), DBNull.Value), _
+                    "@RewardPointCost", IIf(Price > 0, Convert.ToInt32(Math.Round(Price)), DBNull.Value))
+
+                sqlTrans.Commit()
+            Catch ex As Exception
+                clsGeneral.LogEntry("SAVE_" & strRentalType & ": UserId: " & UserId & ". Saving receipt " & Loc_RM_AccountReceiptID & " unsuccessful. [" & VendorId & ", " & _
+                    Payamount & ", " & Loc_RM_SalesTaxTotal & ", " & OtherRentalTotal & "] " & ex.Message, config("LogFile") & strLogFile)
+                Try
+                    If sqlTrans IsNot Nothing Then sqlTrans.Rollback()
+                Catch exUndo As Exception
+                End Try
+                Try
+                    ExecuteStatement(New SqlCommand("", conn), " DELETE FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @AccountReceiptId ", "@AccountReceiptId", intReceiptId)
+                Catch exUndo As Exception
+                End Try
+                Return "Transaction Error"
+            End Try
+        End Using
+
+        ' Card payments taken outside the device's own online card processing
+        If blnVerisignTransaction Then
+            Try
+                DbObj.SQLQuery = "SELECT adr_bln_OnlineCC FROM AndroidLicenseSettings"
+                DbObj.GetDataSet(dsData, Cmd)
+                If dsData.Tables(0).Rows.Count > 0 AndAlso Not IsFlagSet(dsData.Tables(0).Rows(0)(0)) Then
+                    clsPayments.UpdateVerifoneUnsavedTable(Loc_RM_AccountReceiptID, VendorId, ChequeNumber)
+                End If
+            Catch ex As Exception
+                clsGeneral.LogEntry("SAVE_" & strRentalType & ": UserId: " & UserId & ". Updating VerifoneUnsaved for receipt " & Loc_RM_AccountReceiptID & " unsuccessful. " & ex.Message, config("LogFile") & strLogFile)
+            End Try
+        End If
+
+        Return Loc_RM_AccountReceiptID
+    End Function
+
     ' Doubles single quotes so the value can stand inside a SQL string literal
     Private Shared Function SqlString(ByVal value As String) As String
         Return Replace(value, "'", "''")

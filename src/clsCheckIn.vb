@@ -136,9 +136,7 @@ Partial Public Class clsCheckIn
 
             'Check weather id entered by vendor exist or not.
             ValidateVendorId = clsGeneral.ValidateVendorID(VendorID)
-            ' CBool throws on any text that is not a Boolean, and the Catch then returns the error
-            ' message.
-            If Not CBool(ValidateVendorId) Then
+            If ValidateVendorId = "False" Or ValidateVendorId = String.Empty Then
                 ConfirmationMessage = "Invalid Vendor ID"
                 Return ConfirmationMessage
             End If

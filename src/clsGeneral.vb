@@ -40,18 +40,18 @@ Public Class clsGeneral
             encDateStr = adoFunctions.Decrypt(CStr(ds.Tables(0).Rows(s).Item(1)), Len(ds.Tables(0).Rows(s).Item(1)))
             encDateStr = encDateStr.Trim
             If dtCurrentSysDate >= CDate(encDateStr) Then
-              Return (Trial = 1)
+              Return 1
             Else
-              Return (Trial = 0)
+              Return 0
             End If
           End If
         Next
-        Return (Trial = 1)
+        Return 1
       Else
-        Return (Trial = 1)
+        Return 1
       End If
     Catch ex As Exception
-      Return (Trial = 1)
+      Return 1
     End Try
   End Function
   Public Shared Function GetDeviceNames() As String
@@ -158,7 +158,7 @@ Public Class clsGeneral
           VendorNotes = dstData.Tables(0).Rows(key).Item(12).ToString
           AvailableBooths = dstData.Tables(0).Rows(key).Item(13).ToString
           BoothStatus = dstData.Tables(0).Rows(key).Item(14).ToString
-          CombinedMonthlyRentals = dstData.Tables(0).Rows(key).Item(15).ToString
+          CombinedMonthlyRentals = dstData.Tables(0).Rows(key).Item(14).ToString
 
 
           str = str & " Daily Rentals: " & DailyRentals & "/œ" & "" & _

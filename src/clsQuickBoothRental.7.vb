@@ -115,7 +115,7 @@ Partial Public Class clsQuickBoothRental
                         ' Weekday with Sunday first gives Sunday=1 through Saturday=7, so Mktday
                         ' values outside 1–7 never match. Added dates are only checked inside this
                         ' branch, so they appear only if at least one Mktday row exists.
-                        If Weekday(CDate(dtMrks(i)), FirstDayOfWeek.Sunday) = CDbl(dsMarketDays.Tables(0).Rows(Flag1)(0).ToString) Or (CheckAdditionalMarketDay(dtMrks(i).ToString)) Then
+                        If Weekday(CDate(dtMrks(i)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday) = CDbl(dsMarketDays.Tables(0).Rows(Flag1)(0).ToString) Or (CheckAdditionalMarketDay(dtMrks(i).ToString)) Then
                             Dim indexCheck As Integer
                             ' The list holds only 10-character MM/dd/yyyy dates, so a substring
                             ' test works as a membership test. It stops a date being added again
@@ -289,7 +289,7 @@ Partial Public Class clsQuickBoothRental
                 ' so dates come out grouped by weekday row rather than in calendar order.
                 For Flag1 = 0 To dsMarketDays.Tables(0).Rows.Count - 1
                     For i = 1 To NoofDays1
-                        If Weekday(CDate(dtMrks(i)), FirstDayOfWeek.Sunday) = CDbl(dsMarketDays.Tables(0).Rows(Flag1)(0).ToString) Or (CheckAdditionalMarketDay(dtMrks(i).ToString)) Then
+                        If Weekday(CDate(dtMrks(i)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday) = CDbl(dsMarketDays.Tables(0).Rows(Flag1)(0).ToString) Or (CheckAdditionalMarketDay(dtMrks(i).ToString)) Then
                             Dim indexCheck As Integer
                             indexCheck = MarketDays.IndexOf(dtMrks(i).ToString)
                             m_IsExcluded = False
@@ -409,7 +409,7 @@ Partial Public Class clsQuickBoothRental
             If dsMarketDays.Tables(0).Rows.Count > 0 Then
                 For Flag1 = 0 To dsMarketDays.Tables(0).Rows.Count - 1
                     For i As Integer = 1 To 7
-                        If Weekday(CDate(dtMrks(i)), FirstDayOfWeek.Sunday) = CDbl(dsMarketDays.Tables(0).Rows(Flag1)(0).ToString) Then
+                        If Weekday(CDate(dtMrks(i)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday) = CDbl(dsMarketDays.Tables(0).Rows(Flag1)(0).ToString) Then
                             MarketDays = MarketDays & dtMrks(i) & ","
                         End If
                     Next

@@ -88,6 +88,7 @@ Public Class clsShoperAdmission
 
             Else
                 sSQL = "False"
+                Return sSQL
             End If
         Catch ex As Exception
             Throw New Exception(ex.Message)

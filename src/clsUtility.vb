@@ -292,7 +292,7 @@ err:
                     'Add a blank item
                     cboCombo.Items.Insert(0, New ListItem("", ""))
                 End If
-                .Close()
+                .CloseDBConnection()
                 FillCombo = True
             End If
         End With
@@ -405,7 +405,7 @@ err:
                         Next
                     End If
                 End With
-                .Close()
+                .CloseDBConnection()
                 FillHTMLCombo = True
             End If
         End With
@@ -508,7 +508,7 @@ err:
         Dim sChar As String
         For iCount = 1 To Len(strPassword)
             sChar = Mid$(strPassword, iCount, 1)
-            Mid$(strPassword, iCount, 1) = Chr$(Asc(sChar) + 4 * iCount)
+            Mid$(strPassword, iCount, 1) = Chr(Asc(sChar) + 4 * iCount)
         Next
         ' fill the byte array
         For iCount = 1 To Len(strPassword)
@@ -582,7 +582,7 @@ err:
                         Next intIndex
                     End If
                 End With
-                .Close()
+                .CloseDBConnection()
 
             End If
         End With

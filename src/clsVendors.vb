@@ -17,6 +17,16 @@ Public Class ClsVendors
         SearchByProduct = 3
     End Enum
 
+    Enum SearchType
+        Vendor = 1
+        Booth = 2
+        PaysThrough = 3
+    End Enum
+
+    Enum CheckWeekDay
+        Monday = 1
+    End Enum
+
     Public Shared Function FetchVendorInfo(ByVal Vendor_ID As Integer, ByVal Vendor_Name As String) As String
 
         Dim objDBO As clsDBFunctions
