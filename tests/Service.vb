@@ -1,3 +1,6 @@
+' The tests share one database: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' Calls the running web service as the app does: a form POST to BTCheckIn.asmx/<Method>.
 Public Module Service
     Public ReadOnly Url As String = If(Environment.GetEnvironmentVariable("SERVICE_URL"), "http://127.0.0.1:8080/BTCheckIn.asmx")
