@@ -52,7 +52,7 @@ Public Class ClsMonthlyRental
             Else
                 intWeekEnd = CType(ds.Tables(0).Rows(0)("spm_num_WeekEndDay"), Integer)
             End If
-            If String.IsNullOrEmpty(ds.Tables(0).Rows(0).Item(0).ToString) Then
+            If String.IsNullOrEmpty(ds.Tables(0).Rows(0).Item("spm_num_MaxBookingMonths").ToString) Then
                 MaxBookingMonths = 0
             Else
                 MaxBookingMonths = CType(ds.Tables(0).Rows(0)("spm_num_MaxBookingMonths"), Integer)
@@ -99,9 +99,9 @@ Public Class ClsMonthlyRental
 
                 Do While currentWeekEndDate <= LastWeekEndDate
                     If Exclude Then
-                        Dim foundRow As DataRow
-                        foundRow = ds.Tables(0).Rows.Find(currentWeekEndDate)
-                        If ds.Tables(0).Rows.Count = 0 Then
+                        Dim foundRow() As DataRow
+                        foundRow = ds.Tables(0).Select("exd_dtm_ExclusiveDate = #" & Format(currentWeekEndDate, "MM/dd/yyyy") & "#")
+                        If foundRow.Length = 0 Then
                             For I = 0 To UBound(WeekArray) - 1
                                 If Weekday(currentWeekEndDate) = CInt(WeekArray(I)) Then
                                     Endmonth = False

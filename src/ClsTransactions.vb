@@ -135,7 +135,8 @@ Public Class ClsTransactions
                 " AND brd_bln_Absentee = 0 " & _
                 " AND brd_bln_Vacation = 0 " & _
                 " AND CONVERT(VarChar(12), brd_dtm_RentalDate, 101) " & _
-                " = '" & Format(Now(), "MM/dd/yyyy") & "'"
+                " = '" & Format(Now(), "MM/dd/yyyy") & "'" & _
+                " ORDER BY brd_txt_BoothNumber "
 
             DBFunctions.SQLQuery = strSql
             oCommand.CommandText = strSql
@@ -449,8 +450,7 @@ Public Class ClsTransactions
 
         Try
             ' DISTINCT is over rental type and booth, so a rental type repeats once per booth.
-            ' There is no ORDER BY, so positions are not guaranteed to line up with the list from
-            ' GetBookedBooths.
+            ' Ordered by booth, as GetBookedBooths is, so that positions line up with its list.
             strSql = " SELECT DISTINCT brd_num_Rentaltype, brd_txt_BoothNumber " & _
                 " FROM BoothRentalDates  " & _
                 " WHERE brd_num_VendorId = " & CStr(VendorID) & _
@@ -458,7 +458,8 @@ Public Class ClsTransactions
                 " AND brd_bln_Absentee = 0 " & _
                 " AND brd_bln_Vacation = 0 " & _
                 " AND CONVERT(VarChar(12), brd_dtm_RentalDate, 101) " & _
-                " = '" & Format(Now(), "MM/dd/yyyy") & "'"
+                " = '" & Format(Now(), "MM/dd/yyyy") & "'" & _
+                " ORDER BY brd_txt_BoothNumber "
 
             DBFunctions.SQLQuery = strSql
             oCommand.CommandText = strSql

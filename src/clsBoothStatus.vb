@@ -254,7 +254,7 @@ Public Class clsBoothStatus
             Try
                 stbQuery.Clear()
                 stbQuery.Append(" UPDATE Vendors ")
-                stbQuery.Append(" SET ven_cur_OnAccount = '" & CurrentVendorBal + itxt + CurChg & "'")
+                stbQuery.Append(" SET ven_cur_OnAccount = '" & CurrentVendorBal + itxt - CurChg & "'")
                 stbQuery.Append(" WHERE ven_seq_VendorId = '" & VendorId & "'")
                 DBFunctions.SQLQuery = stbQuery.ToString()
                 cmd.CommandText = stbQuery.ToString()

@@ -106,6 +106,8 @@ Partial Public Class clsCheckIn
             sqlDa.SelectCommand = sqlCmd
             sqlDa.Fill(dsVendor)
             sqlCmd.Parameters.Clear()
+            ' The steps below open the shared connection themselves.
+            connection.Close()
 
 
             ' Store the rental types returned from the query

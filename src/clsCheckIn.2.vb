@@ -155,6 +155,8 @@ Partial Public Class clsCheckIn
                 ' In English that gives, for example, awrc_cur_JanMonCharge.
                 oSB.Append(" , ISNULL(WeeklyRentalCharges.awrc_cur_" & strMonth & strWeekDays & "Charge, '0.00') as charge1 ")
                 oSB.Append(" , ISNULL(WeeklyRentalCharges.wrc_cur_" & strMonth & strWeekDays & "Charge, '0.00') charge2 ")
+            Else
+                oSB.Append(" , 0.00, 0.00 ")
             End If
             oSB.Append(" , RentalType.ren_txt_Description ")
             oSB.Append(" FROM Vendors ")
@@ -313,11 +315,11 @@ Partial Public Class clsCheckIn
                     ' returned text.
                     strVendorName = Replace(ds.Tables(0).Rows(intCount).Item(2).ToString(), ";", "")
                     If strMarketID.Equals("2") Or strMarketID.Equals("7") Or strMarketID.Equals("12") Then
-                        If ds.Tables(0).Rows(intCount).Item(4).ToString.Equals("Monthly") Then
+                        If ds.Tables(0).Rows(intCount).Item(5).ToString.Equals("Monthly") Then
                             ' Two decimals in the current culture's currency format. Negative
                             ' amounts appear in parentheses.
                             strCharge = FormatCurrency(ds.Tables(0).Rows(intCount).Item(3).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
-                        ElseIf ds.Tables(0).Rows(intCount).Item(4).ToString.Equals("Weekly") Then
+                        ElseIf ds.Tables(0).Rows(intCount).Item(5).ToString.Equals("Weekly") Then
                             strCharge = FormatCurrency(ds.Tables(0).Rows(intCount).Item(4).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
                         Else
                             strCharge = FormatCurrency("0.00", 2, TriState.UseDefault, TriState.True, TriState.True)

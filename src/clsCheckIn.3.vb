@@ -379,10 +379,10 @@ Partial Public Class clsCheckIn
 
                     Try
 
-                        ' A booth counts as already checked in when its text occurs anywhere in
-                        ' the value from CheckIfAlreadyCheckedIN. Such booths are skipped instead
+                        ' A booth counts as already checked in when it is one of the booths in
+                        ' the list from CheckIfAlreadyCheckedIN. Such booths are skipped instead
                         ' of being inserted again.
-                        If Val(InStr(p_ReceiptNumber, reservedBooths(p_Index))) = 0 Then
+                        If Array.IndexOf(p_ReceiptNumber.Split(","c), reservedBooths(p_Index)) < 0 Then
 
                             ' rentalType is read by the same position as reservedBooths, so both
                             ' lists must come in the same order. If the type list is shorter, the

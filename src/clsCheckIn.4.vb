@@ -175,7 +175,7 @@ Partial Public Class clsCheckIn
             'Check if already Checked In 
             RLContent = CheckIfAlreadyCheckedIN(VenID)
 
-            If Val(InStr(RLContent, BoothNumber)) = 0 Then
+            If Array.IndexOf(RLContent.Split(","c), BoothNumber) < 0 Then
                 'Perform Vendor Check In
                 RentalType = ClsTransactions.GetRentalTypeInitials(RentType)
                 Try

@@ -733,6 +733,8 @@ Partial Public Class clsCheckIn
         End If
 
         ' Reached only when every booth was already found in VendorInfo, so it returns False.
+        ' Closing the shared connection drops the unused transaction begun above.
+        connection.Close()
         Return InsertSucceed
 
     End Function

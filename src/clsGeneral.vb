@@ -866,7 +866,7 @@ Public Class clsGeneral
     Dim blnDataEntryAdd As Boolean = False          '0 = Edit Data Entry // 1 = Add Data Entry
     Dim blnSuccess As Boolean                       'Return value
     '-Set web.config path
-    Dim strWebConfigPath As String = HttpContext.Current.Server.MapPath("~/Web.Config")
+    Dim strWebConfigPath As String = HttpContext.Current.Server.MapPath("~/Web.config")
     Dim strName As String
     '-Load configuration file as 'XmlDocument'
     Dim objXmlConfigFile As New XmlDocument()
@@ -1184,7 +1184,7 @@ SkipRegister:
       CouponString = " "
     End If
 
-    If CheckVendorName = "" Then
+    If CheckVendorName = "False" Or CheckVendorName = "" Then
       KioskData = ""
     Else
       KioskData = CheckVendorName & ";" & AllBookedBoothSring & ";" & VendorProduct & ";" & CompanyName & ";" & CouponString & ";" 'Compiles the String Array to be passed to the Kiosk
@@ -1390,6 +1390,18 @@ SkipRegister:
     End Try
     Return strMarketID
   End Function
+  '*******Finds a market's time zone by its Windows name, or by the IANA name where zones are named so (Mono on Linux)*********'
+  Public Shared Function FindTimeZone(ByVal WindowsId As String) As TimeZoneInfo
+    Try
+      Return TimeZoneInfo.FindSystemTimeZoneById(WindowsId)
+    Catch ex As TimeZoneNotFoundException
+      Select Case WindowsId
+        Case "Pacific Standard Time" : Return TimeZoneInfo.FindSystemTimeZoneById("America/Los_Angeles")
+        Case "Eastern Standard Time" : Return TimeZoneInfo.FindSystemTimeZoneById("America/New_York")
+        Case Else : Return TimeZoneInfo.FindSystemTimeZoneById("America/Chicago")
+      End Select
+    End Try
+  End Function
 
   Public Shared Function GetMarketInfo(ByVal UserId As String) As String
     ''Returns Market info & market days
@@ -1498,7 +1510,7 @@ SkipRegister:
             End If
           Next
         Next
-        MarketDays = Left(MarketDays, Len(MarketDays) - 1)
+        If Len(MarketDays) > 0 Then MarketDays = Left(MarketDays, Len(MarketDays) - 1)
       Else
         MarketDays = "There are no Market Days Set for the Flea Market"
       End If

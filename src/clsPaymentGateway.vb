@@ -101,8 +101,9 @@ Public Class clsPaymentGateway
                 objDB.ExecuteQuery(Nothing)
                 _Result = "1"
             Catch ex As Exception
-                ErrorMsg = ex.Message & "MobilRental Log\MRA_" & Format(Now, "MMM").ToUpper
-                clsGeneral.LogEntry("EDGEEXPRESS:Insertion into VerifoneUnsaved failed. [" & OrderID & ", " & CurrentDate & ", " & ResponseMessage & "]", AppSettings("LogFile") & ErrorMsg)
+                _Result = "0"
+                ErrorMsg = "MobilRental Log\MRA_" & Format(Now, "MMM").ToUpper
+                clsGeneral.LogEntry("EDGEEXPRESS:Insertion into VerifoneUnsaved failed. [" & OrderID & ", " & CurrentDate & ", " & ResponseMessage & "] " & ex.Message, AppSettings("LogFile") & ErrorMsg)
             End Try
 
         Catch ex As Exception

@@ -101,11 +101,11 @@ Partial Public Class clsQuickBoothRental
         Dim datToday As Date = DateTime.Today
         Dim datTime As Date = TimeOfDay
         If strLocationId.Equals("90") Then
-            datTime = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Pacific Standard Time"))
+            datTime = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Pacific Standard Time"))
         ElseIf strLocationId.Equals("5") Or strLocationId.Equals("6") Or strLocationId.Equals("16") Or strLocationId.Equals("18") Then
-            datTime = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Eastern Standard Time"))
+            datTime = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Eastern Standard Time"))
         ElseIf strLocationId.Equals("10") Or strLocationId.Equals("17") Then
-            datTime = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Central Standard Time"))
+            datTime = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Central Standard Time"))
         End If
         Dim QueryString As String = RentalChargeId
         Dim GrandTotalBoothRentalCharge As Double

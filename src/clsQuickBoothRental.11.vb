@@ -58,11 +58,11 @@ Partial Public Class clsQuickBoothRental
         Dim conversiontime As DateTime = TimeOfDay
 
         If strMarketId.Equals("90") Then
-            conversiontime = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Pacific Standard Time"))
+            conversiontime = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Pacific Standard Time"))
         ElseIf strMarketId.Equals("5") Or strMarketId.Equals("6") Or strMarketId.Equals("16") Or strMarketId.Equals("18") Then
-            conversiontime = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Eastern Standard Time"))
+            conversiontime = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Eastern Standard Time"))
         ElseIf strMarketId.Equals("10") Or strMarketId.Equals("17") Then
-            conversiontime = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Central Standard Time"))
+            conversiontime = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Central Standard Time"))
         End If
 
         'Parse CSV into Array

@@ -52,11 +52,11 @@ Partial Public Class clsQuickBoothRental
         strSql = String.Empty
         dtsResults = New DataSet
         If strMarketID.Equals("90") Then
-            timeNow = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Pacific Standard Time"))
+            timeNow = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Pacific Standard Time"))
         ElseIf strMarketID.Equals("5") Or strMarketID.Equals("6") Or strMarketID.Equals("16") Or strMarketID.Equals("18") Then
-            timeNow = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Eastern Standard Time"))
+            timeNow = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Eastern Standard Time"))
         ElseIf strMarketID.Equals("10") Or strMarketID.Equals("17") Then
-            timeNow = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Central Standard Time"))
+            timeNow = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Central Standard Time"))
         End If
 
         Dim strRentalChargeId As String = RentalChargeId
@@ -264,9 +264,10 @@ Partial Public Class clsQuickBoothRental
                     Try
 
                         sbData.Clear()
-                        sbData.Append("update OnHoldSpaces set  ohs_bln_Rented='True' where  ohs_dtm_OnHoldDay='" & Format(Now(), "MM/dd/yyyy") & "'")
+                        sbData.Append("update OnHoldSpaces set  ohs_bln_Rented='True' where  ohs_dtm_OnHoldDay=@RentalDate")
                         sbData.Append(" AND ohs_bln_rented='False' AND ohs_bln_Deleted='False' AND ohs_txt_BoothNumber=@BoothNumber")
                         cmd1.Parameters.Clear()
+                        AddTextParameter(cmd1, "@RentalDate", rentdates)
                         AddTextParameter(cmd1, "@BoothNumber", strBooth)
                         clsDBFunctions.SQLQuery = sbData.ToString
                         cmd1.CommandText = sbData.ToString()

@@ -63,13 +63,13 @@ Partial Public Class clsQuickBoothRental
 
         If strMarket.Equals("90") Then
             'Ca
-            CurrentTime = System.TimeZoneInfo.ConvertTime(Now(), System.TimeZoneInfo.FindSystemTimeZoneById("Pacific Standard Time"))
+            CurrentTime = System.TimeZoneInfo.ConvertTime(Now(), clsGeneral.FindTimeZone("Pacific Standard Time"))
         ElseIf strMarket.Equals("5") Or strMarket.Equals("6") Or strMarket.Equals("16") Or strMarket.Equals("18") Then
             'NY, NJ,ohio,flordia
-            CurrentTime = System.TimeZoneInfo.ConvertTime(Now(), System.TimeZoneInfo.FindSystemTimeZoneById("Eastern Standard Time"))
+            CurrentTime = System.TimeZoneInfo.ConvertTime(Now(), clsGeneral.FindTimeZone("Eastern Standard Time"))
         ElseIf strMarket.Equals("10") Or strMarket.Equals("17") Then
             'dal,hou
-            CurrentTime = System.TimeZoneInfo.ConvertTime(Now(), System.TimeZoneInfo.FindSystemTimeZoneById("Central Standard Time"))
+            CurrentTime = System.TimeZoneInfo.ConvertTime(Now(), clsGeneral.FindTimeZone("Central Standard Time"))
         End If
 
         Dim gstrRentalChargeId = RentalChargeId

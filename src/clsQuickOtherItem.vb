@@ -265,11 +265,11 @@ Public Class clsQuickOtherItem
         End If
 
         If (strBusinessId.Equals("90")) Then
-            dtTime = TimeZoneInfo.ConvertTime(Now(), TimeZoneInfo.FindSystemTimeZoneById("Pacific Standard Time"))
+            dtTime = TimeZoneInfo.ConvertTime(Now(), clsGeneral.FindTimeZone("Pacific Standard Time"))
         ElseIf (strBusinessId.Equals("5") Or strBusinessId.Equals("6") Or strBusinessId.Equals("16") Or strBusinessId.Equals("18")) Then
-            dtTime = TimeZoneInfo.ConvertTime(Now(), TimeZoneInfo.FindSystemTimeZoneById("Eastern Standard Time"))
+            dtTime = TimeZoneInfo.ConvertTime(Now(), clsGeneral.FindTimeZone("Eastern Standard Time"))
         ElseIf (strBusinessId.Equals("10") Or strBusinessId.Equals("17")) Then
-            dtTime = TimeZoneInfo.ConvertTime(Now(), TimeZoneInfo.FindSystemTimeZoneById("Central Standard Time"))
+            dtTime = TimeZoneInfo.ConvertTime(Now(), clsGeneral.FindTimeZone("Central Standard Time"))
         End If
 
         bln_Vouchered = False

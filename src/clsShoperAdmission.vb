@@ -158,11 +158,11 @@ Public Class clsShoperAdmission
         Dim dtToday As Date = DateAndTime.Today
 
         If Marketid.Equals("90") Then
-            dtmTodayDate = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Pacific Standard Time"))
+            dtmTodayDate = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Pacific Standard Time"))
         ElseIf Marketid.Equals("5") Or Marketid.Equals("18") Then
-            dtmTodayDate = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Eastern Standard Time"))
+            dtmTodayDate = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Eastern Standard Time"))
         ElseIf Marketid.Equals("10") Then
-            dtmTodayDate = TimeZoneInfo.ConvertTime(Now, TimeZoneInfo.FindSystemTimeZoneById("Central Standard Time"))
+            dtmTodayDate = TimeZoneInfo.ConvertTime(Now, clsGeneral.FindTimeZone("Central Standard Time"))
         End If
 
         lngMaxTicketNo = GetShopperTicketNoUserWise(Long.Parse(UserId))
@@ -382,11 +382,6 @@ MsgExit:
                     Array.Sort(strDateSplitArray, Function(a As String, b As String) CDate(a).CompareTo(CDate(b)))
 
                     strNextMarketDate = strDateSplitArray(0).ToString
-                    If Weekday(CDate(strNextMarketDate), FirstDayOfWeek.Sunday) = Weekday(strDates(1), FirstDayOfWeek.Sunday) Then
-                        strNextMarketDate = strNextMarketDate
-                    Else
-                        strNextMarketDate = strDateSplitArray(1).ToString
-                    End If
                 End If
 
 

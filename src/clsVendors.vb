@@ -734,7 +734,7 @@ Public Class ClsVendors
                                 FormatedCharge = FormatCurrency(objDS.Tables(0).Rows(iRowCounter).Item(4).ToString, 2, , vbTrue, vbTrue)
                                 If MarketName.Contains("Coliseum") Then
                                     If BoothRentalType.Equals("Monthly") Then
-                                        Charge = FormatCurrency(objDS.Tables(0).Rows(iRowCounter).Item(3).ToString, 2, , vbTrue, vbTrue)
+                                        Charge = FormatCurrency(objDS.Tables(0).Rows(iRowCounter).Item(4).ToString, 2, , vbTrue, vbTrue)
                                     ElseIf BoothRentalType.Equals("Weekly") Then
                                         Charge = FormatCurrency(objDS.Tables(0).Rows(iRowCounter).Item(4).ToString, 2, , vbTrue, vbTrue)
                                     Else
@@ -1074,10 +1074,12 @@ Public Class ClsVendors
                         sbWeek.Append(sbReserved)
                         sb.Clear()
                         sb.Append(" SELECT BoothRentalDates.brd_txt_BoothNumber, BoothRentalDates.brd_txt_BoothType, RentalType.ren_txt_Description,'B' as BoothStatus ")
+                        ' The reads below take the weekly charge from item 4 (as in the reserved-only branch) and the monthly one from item 5.
                         If MarketName.Equals("2") Or MarketName.Equals("7") Or MarketName.Equals("12") Then
-                            sb.Append(" , ISNULL(WeeklyRentalCharges.awrc_cur_" & CeckIn_BoothBookedDay & checkin & "Charge, '0.00') ")
                             sb.Append(" , ISNULL(WeeklyRentalCharges.wrc_cur_" & CeckIn_BoothBookedDay & checkin & "Charge, '0.00') ")
-
+                            sb.Append(" , ISNULL(WeeklyRentalCharges.awrc_cur_" & CeckIn_BoothBookedDay & checkin & "Charge, '0.00') ")
+                        Else
+                            sb.Append(" , 0.00, 0.00 ")
                         End If
                         sb.Append(" FROM BoothRentalDates ")
                         sb.Append(" INNER JOIN RentalType ON ren_num_RentalTypeId = brd_num_RentalType ")

@@ -15,7 +15,7 @@ Partial Public Class Engine
     Private anyColumn As Dictionary(Of String, String)
     Private identities As Dictionary(Of String, String)
     Friend Names As Dictionary(Of String, String)
-    Private ReadOnly procs As New Dictionary(Of String, CreateProcedureStatement)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly procs As New Dictionary(Of String, ProcedureStatementBody)(StringComparer.OrdinalIgnoreCase)
 
     Public Sub New(postgresConnectionString As String)
         Dim b As New NpgsqlConnectionStringBuilder(postgresConnectionString) With {.IncludeErrorDetail = True}
@@ -165,9 +165,9 @@ Partial Public Class Engine
     End Sub
 
     ' The stored CREATE PROCEDURE of a procedure, parsed once.
-    Friend Function FindProcedure(name As String, conn As NpgsqlConnection) As CreateProcedureStatement
+    Friend Function FindProcedure(name As String, conn As NpgsqlConnection) As ProcedureStatementBody
         SyncLock gate
-            Dim p As CreateProcedureStatement = Nothing
+            Dim p As ProcedureStatementBody = Nothing
             If procs.TryGetValue(name, p) Then Return p
         End SyncLock
         Dim body As String = Nothing
@@ -177,7 +177,7 @@ Partial Public Class Engine
         End Using
         If body Is Nothing Then Throw New EngineException("Could not find stored procedure '" & name & "'.", 2812)
         Dim script = Session.Parse(body)
-        Dim proc = TryCast(script.Batches(0).Statements(0), CreateProcedureStatement)
+        Dim proc = TryCast(script.Batches(0).Statements(0), ProcedureStatementBody)
         SyncLock gate
             procs(name) = proc
         End SyncLock
@@ -509,11 +509,6 @@ Public Class Session
                         If TypeOf v Is DateOnly Then v = DirectCast(v, DateOnly).ToDateTime(TimeOnly.MinValue)
                     Case ColumnKind.NVarChar
                         If Not TypeOf v Is String Then v = System.Convert.ToString(v, Invariant)
-                    Case ColumnKind.Decimal
-                        If r.Columns(i).Scale < 0 Then
-                            Dim d = DirectCast(v, Decimal)
-                            row(i) = d
-                        End If
                 End Select
                 row(i) = v
             Next
@@ -633,7 +628,7 @@ Public Class Session
             Case TypeOf s Is PredicateSetStatement, TypeOf s Is SetCommandStatement, TypeOf s Is PrintStatement,
                  TypeOf s Is SetIdentityInsertStatement, TypeOf s Is SetRowCountStatement
                 ' Session options: the stand-in keeps its fixed settings.
-            Case TypeOf s Is CreateProcedureStatement : StoreProcedure(DirectCast(s, CreateProcedureStatement))
+            Case TypeOf s Is ProcedureStatementBody : StoreProcedure(DirectCast(s, ProcedureStatementBody))
             Case Else
                 Dim t = NewTranslator(f)
                 Dim sql = t.DdlSql(s)
@@ -765,7 +760,7 @@ Public Class Session
 
     ' ---------- procedures and EXEC ----------
 
-    Private Sub StoreProcedure(p As CreateProcedureStatement)
+    Private Sub StoreProcedure(p As ProcedureStatementBody)
         Dim name = p.ProcedureReference.Name.BaseIdentifier.Value
         Dim body = p.ScriptTokenStream.Skip(p.FirstTokenIndex).Take(p.LastTokenIndex - p.FirstTokenIndex + 1).Aggregate(New Text.StringBuilder, Function(sb, tk) sb.Append(tk.Text)).ToString()
         Exec("INSERT INTO tsql.procs (name, body) VALUES ($1, $2) ON CONFLICT (name) DO UPDATE SET body = EXCLUDED.body",

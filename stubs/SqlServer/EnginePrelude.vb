@@ -156,32 +156,35 @@ CREATE OR REPLACE FUNCTION tsql.intnetext(a integer, b text) RETURNS boolean LAN
 CREATE OR REPLACE FUNCTION tsql.textneint(a text, b integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS $$ SELECT btrim(a)::integer <> b $$;
 
 DO $do$
-DECLARE op text; fn text;
+DECLARE op text; fn text; r text[];
 BEGIN
-  PERFORM 1 FROM pg_operator o JOIN pg_namespace n ON n.oid = o.oprnamespace WHERE n.nspname = 'tsql';
-  IF FOUND THEN RETURN; END IF;
-  CREATE OPERATOR tsql.+ (LEFTARG = text, RIGHTARG = text, FUNCTION = tsql.concat);
-  CREATE OPERATOR tsql.+ (LEFTARG = timestamp, RIGHTARG = integer, FUNCTION = tsql.adddays);
-  CREATE OPERATOR tsql.- (LEFTARG = timestamp, RIGHTARG = integer, FUNCTION = tsql.subdays);
-  CREATE OPERATOR tsql.= (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = tsql.booleq);
-  CREATE OPERATOR tsql.<> (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = tsql.boolne);
-  CREATE OPERATOR tsql.= (LEFTARG = integer, RIGHTARG = boolean, FUNCTION = tsql.inteqbool);
-  CREATE OPERATOR tsql.<> (LEFTARG = integer, RIGHTARG = boolean, FUNCTION = tsql.intnebool);
-  CREATE OPERATOR tsql.= (LEFTARG = integer, RIGHTARG = text, FUNCTION = tsql.inteqtext);
-  CREATE OPERATOR tsql.= (LEFTARG = text, RIGHTARG = integer, FUNCTION = tsql.texteqint);
-  CREATE OPERATOR tsql.<> (LEFTARG = integer, RIGHTARG = text, FUNCTION = tsql.intnetext);
-  CREATE OPERATOR tsql.<> (LEFTARG = text, RIGHTARG = integer, FUNCTION = tsql.textneint);
+  -- Each operator and cast is made when missing, so that a database made by an older stand-in gets the new ones.
   FOREACH op IN ARRAY ARRAY['=', '<>', '<', '>', '<=', '>='] LOOP
     fn := 'tsql.tscmp' || md5(op);
-    EXECUTE format('CREATE FUNCTION %s(a timestamp, b text) RETURNS boolean LANGUAGE sql STABLE AS $f$ SELECT a %s tsql.dt(b) $f$', fn, op);
-    EXECUTE format('CREATE OPERATOR tsql.%s (LEFTARG = timestamp, RIGHTARG = text, FUNCTION = %s)', op, fn);
-    fn := 'tsql.txcmp' || md5(op);
-    EXECUTE format('CREATE FUNCTION %s(a text, b timestamp) RETURNS boolean LANGUAGE sql STABLE AS $f$ SELECT tsql.dt(a) %s b $f$', fn, op);
-    EXECUTE format('CREATE OPERATOR tsql.%s (LEFTARG = text, RIGHTARG = timestamp, FUNCTION = %s)', op, fn);
+    EXECUTE format('CREATE OR REPLACE FUNCTION %s(a timestamp, b text) RETURNS boolean LANGUAGE sql STABLE AS $f$ SELECT a %s tsql.dt(b) $f$', fn, op);
+    EXECUTE format('CREATE OR REPLACE FUNCTION %s(a text, b timestamp) RETURNS boolean LANGUAGE sql STABLE AS $f$ SELECT tsql.dt(a) %s b $f$', replace(fn, 'tscmp', 'txcmp'), op);
   END LOOP;
-  CREATE CAST (text AS timestamp) WITH FUNCTION tsql.dt(text) AS ASSIGNMENT;
-  UPDATE pg_cast SET castcontext = 'a' WHERE castsource = 'integer'::regtype AND casttarget = 'boolean'::regtype;
-  UPDATE pg_cast SET castcontext = 'a' WHERE castsource = 'boolean'::regtype AND casttarget = 'integer'::regtype;
+  FOREACH r SLICE 1 IN ARRAY ARRAY[
+    ['+', 'text', 'text', 'tsql.concat'], ['+', 'timestamp', 'integer', 'tsql.adddays'], ['-', 'timestamp', 'integer', 'tsql.subdays'],
+    ['=', 'boolean', 'integer', 'tsql.booleq'], ['<>', 'boolean', 'integer', 'tsql.boolne'],
+    ['=', 'integer', 'boolean', 'tsql.inteqbool'], ['<>', 'integer', 'boolean', 'tsql.intnebool'],
+    ['=', 'integer', 'text', 'tsql.inteqtext'], ['=', 'text', 'integer', 'tsql.texteqint'],
+    ['<>', 'integer', 'text', 'tsql.intnetext'], ['<>', 'text', 'integer', 'tsql.textneint'],
+    ['=', 'timestamp', 'text', 'tsql.tscmp' || md5('=')], ['<>', 'timestamp', 'text', 'tsql.tscmp' || md5('<>')],
+    ['<', 'timestamp', 'text', 'tsql.tscmp' || md5('<')], ['>', 'timestamp', 'text', 'tsql.tscmp' || md5('>')],
+    ['<=', 'timestamp', 'text', 'tsql.tscmp' || md5('<=')], ['>=', 'timestamp', 'text', 'tsql.tscmp' || md5('>=')],
+    ['=', 'text', 'timestamp', 'tsql.txcmp' || md5('=')], ['<>', 'text', 'timestamp', 'tsql.txcmp' || md5('<>')],
+    ['<', 'text', 'timestamp', 'tsql.txcmp' || md5('<')], ['>', 'text', 'timestamp', 'tsql.txcmp' || md5('>')],
+    ['<=', 'text', 'timestamp', 'tsql.txcmp' || md5('<=')], ['>=', 'text', 'timestamp', 'tsql.txcmp' || md5('>=')]] LOOP
+    IF to_regoperator(format('tsql.%s(%s,%s)', r[1], r[2], r[3])) IS NULL THEN
+      EXECUTE format('CREATE OPERATOR tsql.%s (LEFTARG = %s, RIGHTARG = %s, FUNCTION = %s)', r[1], r[2], r[3], r[4]);
+    END IF;
+  END LOOP;
+  IF NOT EXISTS (SELECT 1 FROM pg_cast WHERE castsource = 'text'::regtype AND casttarget = 'timestamp'::regtype) THEN
+    CREATE CAST (text AS timestamp) WITH FUNCTION tsql.dt(text) AS ASSIGNMENT;
+  END IF;
+  UPDATE pg_cast SET castcontext = 'a' WHERE castsource = 'integer'::regtype AND casttarget = 'boolean'::regtype AND castcontext <> 'a';
+  UPDATE pg_cast SET castcontext = 'a' WHERE castsource = 'boolean'::regtype AND casttarget = 'integer'::regtype AND castcontext <> 'a';
 END $do$;
 "
 End Class

@@ -34,8 +34,10 @@ Partial Friend Class Translator
                 cols.Add(ids(ids.Count - 1).Value)
             Next
         Else
+            ' Without a column list T-SQL fills every column but the IDENTITY one.
             Dim known = TableColumns(tbl)
-            If known IsNot Nothing Then cols.AddRange(known)
+            Dim identity = If(tbl.StartsWith("#"), Nothing, eng.IdentityOf(tbl))
+            If known IsNot Nothing Then cols.AddRange(known.Where(Function(c) c <> identity))
         End If
         ' An explicit value for an IDENTITY column moves its sequence on, as SQL Server does.
         Dim ident = If(tbl.StartsWith("#"), Nothing, eng.IdentityOf(tbl))
@@ -235,17 +237,17 @@ Partial Friend Class Translator
                     names.Append(NameRow(cd.ColumnIdentifier.Value, "C"))
                 Next
                 Return "ALTER TABLE " & TableName(a.SchemaObjectName) & " " & String.Join(", ", parts) & ";" & names.ToString()
-            Case TypeOf s Is CreateViewStatement
-                Dim v = DirectCast(s, CreateViewStatement)
+            Case TypeOf s Is ViewStatementBody
+                Dim v = DirectCast(s, ViewStatementBody)
                 Dim name = BaseName(v.SchemaObjectName)
                 Dim cols = ""
                 If v.Columns IsNot Nothing AndAlso v.Columns.Count > 0 Then cols = " (" & String.Join(", ", v.Columns.Select(Function(c) Q(c.Value))) & ")"
                 Dim body = Query(v.SelectStatement.QueryExpression)
                 ' The view's column names keep their written case.
                 Dim colNames = String.Concat(NameMap.Values.Select(Function(n) NameRow(n, "C")))
-                Return "CREATE VIEW " & Q(name) & cols & " AS " & body & ";" & NameRow(name, "T") & colNames
-            Case TypeOf s Is CreateFunctionStatement
-                Return FunctionDdl(DirectCast(s, CreateFunctionStatement))
+                Return "CREATE OR REPLACE VIEW " & Q(name) & cols & " AS " & body & ";" & NameRow(name, "T") & colNames
+            Case TypeOf s Is FunctionStatementBody
+                Return FunctionDdl(DirectCast(s, FunctionStatementBody))
             Case TypeOf s Is CreateIndexStatement
                 Dim ci = DirectCast(s, CreateIndexStatement)
                 Return "CREATE " & If(ci.Unique, "UNIQUE ", "") & "INDEX " & Q(ci.Name.Value) & " ON " & TableName(ci.OnName) & " (" &
@@ -260,7 +262,7 @@ Partial Friend Class Translator
                 Return String.Join(";", DirectCast(s, DropProcedureStatement).Objects.Select(Function(o) "DELETE FROM tsql.procs WHERE name = " & Lit(BaseName(o))))
             Case TypeOf s Is TruncateTableStatement
                 Return "TRUNCATE TABLE " & TableName(DirectCast(s, TruncateTableStatement).TableName)
-            Case TypeOf s Is AlterTableConstraintModificationStatement, TypeOf s Is AlterTableSetStatement
+            Case TypeOf s Is AlterTableConstraintModificationStatement, TypeOf s Is AlterTableSetStatement, TypeOf s Is UseStatement
                 Return Nothing
             Case Else
                 Throw Fail("the statement " & s.GetType().Name)
@@ -292,7 +294,7 @@ Partial Friend Class Translator
     End Function
 
     ' A scalar function: a SQL function when its body is one RETURN, PL/pgSQL otherwise.
-    Private Function FunctionDdl(cf As CreateFunctionStatement) As String
+    Private Function FunctionDdl(cf As FunctionStatementBody) As String
         Dim name = cf.Name.BaseIdentifier.Value
         Dim rt = TryCast(cf.ReturnType, ScalarFunctionReturnType)
         If rt Is Nothing Then Throw Fail("table-valued functions")

@@ -15,7 +15,6 @@ Partial Friend Class Translator
     Private ReadOnly vars As Dictionary(Of String, Variable)
     ' Positional parameters ($1, $2, ...) in the order of first use.
     Public ReadOnly Binds As New List(Of Variable)
-    Private ReadOnly bindIndex As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
     ' Lower-case name -> name as written, to give result columns their written case back.
     Public ReadOnly NameMap As New Dictionary(Of String, String)(StringComparer.Ordinal)
     ' Names of the top-level select list ("" for an unnamed expression); Nothing when not known.
@@ -443,6 +442,15 @@ Partial Friend Class Translator
                     Case Else : op = " <> "
                 End Select
                 Dim l = ClassOf(c.FirstExpression), r = ClassOf(c.SecondExpression)
+                If IsStringClass(l) AndAlso IsStringClass(r) AndAlso (l = "text" OrElse r = "text") Then
+                    ' Text against text: case-insensitive, and = / <> ignore trailing spaces, as SQL Server's default collation does.
+                    Dim x = Expr(c.FirstExpression), y = Expr(c.SecondExpression)
+                    If op = " = " OrElse op = " <> " Then
+                        x = "rtrim(" & x & ")"
+                        y = "rtrim(" & y & ")"
+                    End If
+                    Return "((" & x & ")::citext" & op & "(" & y & ")::citext)"
+                End If
                 Return "(" & Coerce(r, c.FirstExpression) & op & Coerce(l, c.SecondExpression) & ")"
             Case TypeOf b Is BooleanBinaryExpression
                 Dim bb = DirectCast(b, BooleanBinaryExpression)
@@ -470,7 +478,13 @@ Partial Friend Class Translator
                     s &= Query(ip.Subquery.QueryExpression)
                 Else
                     Dim l = ClassOf(ip.Expression)
-                    s &= String.Join(", ", ip.Values.Select(Function(v) Coerce(l, v)))
+                    If IsStringClass(l) AndAlso ip.Values.All(Function(v) IsStringClass(ClassOf(v))) Then
+                        ' Text in a list of text: case-insensitive and blind to trailing spaces, as with =.
+                        s = "rtrim(" & Expr(ip.Expression) & ")::citext" & If(ip.NotDefined, " NOT IN (", " IN (")
+                        s &= String.Join(", ", ip.Values.Select(Function(v) "rtrim(" & Expr(v) & ")::citext"))
+                    Else
+                        s &= String.Join(", ", ip.Values.Select(Function(v) Coerce(l, v)))
+                    End If
                 End If
                 Return "(" & s & "))"
             Case TypeOf b Is ExistsPredicate
@@ -508,14 +522,12 @@ Partial Friend Class Translator
             If FunctionVars.TryGetValue(key, fv) Then Return fv
             Throw New EngineException("Must declare the scalar variable ""@" & key & """.", 137)
         End If
-        Dim idx As Integer
-        If bindIndex.TryGetValue(key, idx) Then Return "$" & idx
+        ' Each use is a parameter of its own: PostgreSQL deduces the type of an untyped parameter from
+        ' where it stands, and two uses (e.g. a citext column and rtrim()) would disagree.
         Dim v As Variable = Nothing
         If vars Is Nothing OrElse Not vars.TryGetValue(key, v) Then Throw New EngineException("Must declare the scalar variable ""@" & key & """.", 137)
         Binds.Add(v)
-        idx = Binds.Count
-        bindIndex(key) = idx
-        Return "$" & idx
+        Return "$" & Binds.Count
     End Function
 
     Public Shared Function Lit(s As String) As String
@@ -703,7 +715,10 @@ Partial Friend Class Translator
             Case "getdate", "sysdatetime" : Return "tsql.getdate()"
             Case "getutcdate" : Return "(now() AT TIME ZONE 'UTC')"
             Case "isnull" : Return Coalesce(ps)
-            Case "dateadd" : Return "tsql.dateadd(" & DatePartName(ps(0)) & ", " & Expr(ps(1)) & ", " & Expr(ps(2)) & ")"
+            Case "dateadd"
+                Dim n = Expr(ps(1))
+                If {"numeric", "money", "float"}.Contains(ClassOf(ps(1))) Then n = "trunc(" & n & ")::integer"
+                Return "tsql.dateadd(" & DatePartName(ps(0)) & ", " & n & ", " & Expr(ps(2)) & ")"
             Case "datepart" : Return "tsql.datepart(" & DatePartName(ps(0)) & ", " & Expr(ps(1)) & ")"
             Case "datediff" : Return "tsql.datediff(" & DatePartName(ps(0)) & ", " & Expr(ps(1)) & ", " & Expr(ps(2)) & ")"
             Case "year", "month", "day" : Return "tsql.datepart('" & name & "', " & Expr(ps(0)) & ")"
