@@ -1326,7 +1326,7 @@ RollbackTransaction:
         If PCName.Length > 25 Then
             PCName = Right(PCName, 25)
         End If
-        strLogFile = "MobilRental Log\MRA_" & PCName & "_" & Format(Now(), "MMM").ToUpper
+        strLogFile = "MRA_" & PCName & "_" & Format(Now(), "MMM").ToUpper
 
         Cmd.Parameters.AddWithValue("@VendorId", intVendorId)
         DbObj.SQLQuery = " SELECT ven_cur_OnAccount FROM Vendors WHERE ven_seq_VendorId = @VendorId "

@@ -33,9 +33,7 @@ Public Class ClsVendorNotes
         Dim StrValueStatus As String = String.Empty
         Dim intMarketId As Integer = 0
         Try
-            ' MarketId is a string, so this comparison converts it to a number, and non-numeric
-            ' text throws into the outer catch.
-            If MarketId = 7 Then
+            If MarketId = "7" Then
                 If Trim(StrImage) <> "" Then
                     ' Invalid base64 throws here, before any validation, and the method returns
                     ' "0".
@@ -74,7 +72,7 @@ Public Class ClsVendorNotes
                 pObjclsAL.ExecuteQuery()
                 ' The photo update is a separate call after the note insert. If it fails, the note
                 ' stays saved and "0" is still returned.
-                If MarketId = 7 Then
+                If MarketId = "7" Then
                     If Trim(StrImage) <> "" Then
                         Image_SQl = "Update Vendors set ven_txt_LicensePhotoFile=@pic where ven_seq_VendorId=" & CLng(VendorID) & ""
                         pObjSQLCmd = New SqlCommand(Image_SQl.ToString())

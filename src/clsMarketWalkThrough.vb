@@ -83,6 +83,8 @@ Public Class clsMarketWalkThrough
 
             strRenBooths = getReservedBooths()
             SqlCommand = "select boothnumber as BoothNum,vendorID as VenID,ven_txt_VendorName as VenName,(0) as mwo_txt_CounterfitWarning,('') as mwo_txt_VerificationID,(0) as  WalkThroughId ,('') as PendingObservation ,('') as  ImgMw ,0 as Modified from(select boothnumber,vendorID from(" & strRenBooths & ")  as x  )as y inner join Vendors on y.vendorid=ven_seq_VendorId where boothnumber not in  (select BoothNum from (" & Str & ") as z) union all " & Str & "  order by BoothNum"
+            ' With no reserved booths there is no reserved query to join: today's rented booths alone.
+            If strRenBooths = "" Then SqlCommand = Str & "  order by BoothNum"
 
             Mdm.SQLQuery = SqlCommand
             SMCmd.CommandText = SqlCommand
@@ -531,9 +533,9 @@ Public Class clsMarketWalkThrough
 
                         StrQuery = StrQuery & " VALUES (" & NumWalkthroughID & ", '" & Replace(StrBooth.Trim, "'", "''") & "', " & Convert.ToInt64(StrVendorNo) & ", "
 
-                        StrQuery = StrQuery & "'" & Replace(StrVendorName, "'", "''") & "'," & i & ",'" & Replace(longSingleItem, "'", "''") & "','" & Replace(StrObservtn, "'", "''") & "','" & Replace(StrVerId, "'", "''") & "', "
+                        StrQuery = StrQuery & "'" & Replace(StrVendorName, "'", "''") & "'," & i & ",'" & Replace(longSingleItem, "'", "''") & "','" & Replace(StrObservtn, "'", "''") & "','" & Replace(StrVenId, "'", "''") & "', "
 
-                        StrQuery = StrQuery & "'" & Replace(StrVenId, "'", "''") & "',@pic,'" & True & "',"
+                        StrQuery = StrQuery & "'" & Replace(StrVerId, "'", "''") & "',@pic,'" & True & "',"
                         StrQuery = StrQuery & "'" & CurrDate & "'," & Convert.ToInt64(Str_MW_UserID) & ")"
 
                         SMCmd = New SqlClient.SqlCommand(StrQuery)

@@ -2011,7 +2011,7 @@ Public Class ClsVendors
                 objDBO.SQLQuery = sbSQL.ToString
                 objDBO.GetDataSet(objDS, objSQLCmd)
                 If objDS.Tables(0).Rows.Count > 0 Then
-                    strVendorID = CLng(objDS.Tables(0).Rows(0).Item("MaxID")) + 1
+                    strVendorID = Val(objDS.Tables(0).Rows(0).Item("MaxID").ToString) + 1
                 Else
                     strVendorID = 1
                 End If
@@ -2142,7 +2142,7 @@ Public Class ClsVendors
                 objDBO.ExecuteQuery(objSQLCmd)
             Next
 
-            If strMktId = 18 Then
+            If strMktId = "18" Then
                 sbSQL.Clear()
                 sbSQL.Append(" Delete from VendorDiscountPlans ")
                 sbSQL.Append(" WHERE vpl_num_VendorId = " & CLng(strVendorID) & "  ")

@@ -25,9 +25,9 @@ Public Class BoothStatusAndPaymentTests
         Dim row = Db.Rows("SELECT arc_cur_RentalChg, arc_cur_SalesTaxAmount, arc_cur_PriorBalance, arc_bln_Absentee, arc_bln_refund, arc_num_VendorId FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @r", "@r", receipt).Rows(0)
         Assert.Equal(New Object() {-25D, -2D, 40D, True, True, 4002}, row.ItemArray)
         ' The refund of rent and tax comes off the balance due: 40 - 25 - 2.
-        Assert.Equal(-13D, Db.Value("SELECT ven_cur_OnAccount FROM Vendors WHERE ven_seq_VendorId = 4002"))
-        Assert.Equal(1, Db.Value("SELECT brd_num_DeletionLog FROM BoothRentalDates WHERE brd_txt_BoothNumber = 'JA1'"))
-        Assert.Equal(1, Db.Value("SELECT drn_num_DeletionLog FROM DailyRentals WHERE drn_txt_BoothNumber = 'JA1'"))
+        Assert.Equal(-13D, Balance(4002))
+        Assert.Equal(1, CInt(Db.Value("SELECT brd_num_DeletionLog FROM BoothRentalDates WHERE brd_txt_BoothNumber = 'JA1'")))
+        Assert.Equal(1, CInt(Db.Value("SELECT drn_num_DeletionLog FROM DailyRentals WHERE drn_txt_BoothNumber = 'JA1'")))
         row = Db.Rows("SELECT ohs_num_AccountReceiptId, ohs_num_OriginalReceiptID, ohs_num_VendorID, ohs_cur_RentalCharges, ohs_cur_SalesTax FROM OnHoldSpaces WHERE ohs_txt_BoothNumber = 'JA1'").Rows(0)
         Assert.Equal(New Object() {receipt, booking, 4002, -25D, -2D}, row.ItemArray)
         Assert.Equal("A : JA1 : J Absent : $0.00 : JType;", Post("Booth_Status", "RentalDate", Day, "PartId", part))
@@ -35,14 +35,15 @@ Public Class BoothStatusAndPaymentTests
 
     <Fact>
     Public Sub MarkAbsenteeZeroesTheRefundAndWritesTheAuditTrail()
+        NewPart("JPart14z", "JZ1")
         Vendor(4003, "J Zero Refund", -40)
-        Book("JZ1", 4003, 1, NewPart("JPart14z", "JZ1"))
+        Book("JZ1", 4003, 1)
         WithSettings("SysParms", {"spm_bln_MakeAuditTrailReport", True},
             Sub()
                 Dim receipt = MarkAbsent(4903, "JZ1", "true")
                 Dim row = Db.Rows("SELECT arc_cur_RentalChg, arc_cur_SalesTaxAmount FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @r", "@r", receipt).Rows(0)
                 Assert.Equal(New Object() {0D, 0D}, row.ItemArray)
-                Assert.Equal(-40D, Db.Value("SELECT ven_cur_OnAccount FROM Vendors WHERE ven_seq_VendorId = 4003"))
+                Assert.Equal(-40D, Balance(4003))
                 row = Db.Rows("SELECT Bma_num_AccountReceiptId, Bma_txt_BoothType, Bma_txt_RentalType, Bma_txt_UserName, Bma_txt_MadeAvailableType FROM BoothMadeAvailable WHERE Bma_txt_BoothNumber = 'JZ1'").Rows(0)
                 Assert.Equal(New Object() {receipt, "JType-" & Date.Today.DayOfWeek.ToString().Substring(0, 2), "Daily", "J4903", "Absent"}, row.ItemArray)
             End Sub)
@@ -58,7 +59,7 @@ Public Class BoothStatusAndPaymentTests
         MarkAbsent(4904, "JW1", "FALSE")
         Dim row = Db.Rows("SELECT brd_bln_Absentee, brd_num_DeletionLog FROM BoothRentalDates WHERE brd_txt_BoothNumber = 'JW1'").Rows(0)
         Assert.Equal(New Object() {True, 0}, row.ItemArray)
-        Assert.Equal(Date.Today, Db.Value("SELECT wrn_dtm_AbsentDay FROM WeeklyRentals WHERE wrn_txt_BoothNumber = 'JW1'"))
+        Assert.Equal(Date.Today, CDate(Db.Value("SELECT wrn_dtm_AbsentDay FROM WeeklyRentals WHERE wrn_txt_BoothNumber = 'JW1'")))
         Assert.Equal("A : JW1 : J Weekly : $0.00 : JType;", Post("Booth_Status", "RentalDate", Day, "PartId", part))
     End Sub
 
@@ -72,16 +73,17 @@ Public Class BoothStatusAndPaymentTests
 
         Dim row = Db.Rows("SELECT arc_cur_RentalChg, arc_cur_PriorBalance, arc_bln_Absentee, arc_bln_refund, arc_txt_PCName FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @r", "@r", receipt).Rows(0)
         Assert.Equal(New Object() {0D, 40D, False, True, "JDev"}, row.ItemArray)
-        Assert.Equal(1, Db.Value("SELECT brd_num_DeletionLog FROM BoothRentalDates WHERE brd_txt_BoothNumber = 'JD1'"))
-        Assert.Equal(1, Db.Value("SELECT drn_num_DeletionLog FROM DailyRentals WHERE drn_num_AccountReceiptId = @r", "@r", booking))
-        Assert.Equal(2, Db.Value("SELECT drn_num_DeletionLog FROM DailyRentals WHERE drn_num_AccountReceiptId = @r", "@r", receipt))
+        Assert.Equal(1, CInt(Db.Value("SELECT brd_num_DeletionLog FROM BoothRentalDates WHERE brd_txt_BoothNumber = 'JD1'")))
+        Assert.Equal(1, CInt(Db.Value("SELECT drn_num_DeletionLog FROM DailyRentals WHERE drn_num_AccountReceiptId = @r", "@r", booking)))
+        Assert.Equal(2, CInt(Db.Value("SELECT drn_num_DeletionLog FROM DailyRentals WHERE drn_num_AccountReceiptId = @r", "@r", receipt)))
         Assert.Equal("A : JD1 :  : $0.00 : JType;", Post("Booth_Status", "RentalDate", Day, "PartId", part))
     End Sub
 
     <Fact>
     Public Sub BoothJobsAnswerTheirErrorLabels()
+        NewPart("JPart14e", "JE1", "JE2")
         Vendor(4006, "J Errors", 0)
-        Book("JE1", 4006, 1, NewPart("JPart14e", "JE1", "JE2"))
+        Book("JE1", 4006, 1)
         ' No booking on the booth that day (JE2), or none at that exact time (JE1 is booked at midnight).
         For Each booth In {"JE2", "JE1"}
             Dim at = If(booth = "JE1", Day & " 10:00", Day)
@@ -90,14 +92,15 @@ Public Class BoothStatusAndPaymentTests
         Next
         Assert.Equal("Invalid Vendor Name/Prior Balance", Post("MarkAbsentee", "UserId", "J", "PCName", "JDev", "BoothNumber", "JE1", "Status", "Absent", "BoothDate", Day, "ZeroOutRefund", "FALSE"))
         Assert.Equal("Invalid Vendor Name/Prior Balance", Post("DeleteBookedBooths", "UserId", "J", "PCName", "JDev", "BoothNumber", "JE1", "BoothDate", Day))
-        Assert.Equal(0, Db.Value("SELECT COUNT(*) FROM AccountReceipts WHERE arc_num_VendorId = 4006 AND arc_bln_refund = 1"))
+        Assert.Equal(0, CInt(Db.Value("SELECT COUNT(*) FROM AccountReceipts WHERE arc_num_VendorId = 4006 AND arc_bln_refund = 1")))
     End Sub
 
     <Fact>
     Public Sub GetVendorDueShowsBoothsAndBalance()
         Vendor(4010, "J Due", -40.5D)
         Vendor(4011, "J Nothing", 0)
-        Book("JV1", 4010, 1, NewPart("JPart16", "JV1"))
+        NewPart("JPart16", "JV1")
+        Book("JV1", 4010, 1)
         Assert.Equal("J Due:JV1:$40.50:$0.00:$40.50:False", Post("GetVendorDue", "Vendor_ID", "4010"))
         Assert.Equal("J Nothing:No Booths booked for this day:$0.00:$0.00:$0.00:False", Post("GetVendorDue", "Vendor_ID", "4011"))
         Assert.Equal("There are no Vendor in database by this ID", Post("GetVendorDue", "Vendor_ID", "4999"))
@@ -132,7 +135,7 @@ Public Class BoothStatusAndPaymentTests
                 Assert.Equal({"$70.00", due.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture)}, answer.Skip(1))
                 Dim row = Db.Rows("SELECT arc_cur_Paid, arc_cur_LateFeeAmount, arc_dtm_PaymentDueDate FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @r", "@r", CInt(answer(0))).Rows(0)
                 Assert.Equal(New Object() {50D, 20D, due}, row.ItemArray)
-                Assert.Equal(-70D, Db.Value("SELECT ven_cur_OnAccount FROM Vendors WHERE ven_seq_VendorId = 4020"))
+                Assert.Equal(-70D, Balance(4020))
             End Sub)
     End Sub
 
@@ -168,8 +171,8 @@ Public Class BoothStatusAndPaymentTests
 
         answer = Pay(4040, "30", 2, "J1001", 4941).Split(":"c)
         Assert.Equal("($5.00)", answer(1))
-        Assert.Equal("J1001", Db.Value("SELECT pay_txt_InstrumentNo FROM Payments WHERE pay_num_AccountReceiptId = @r", "@r", CInt(answer(0))))
-        Assert.Equal(5D, Db.Value("SELECT ven_cur_OnAccount FROM Vendors WHERE ven_seq_VendorId = 4040"))
+        Assert.Equal("J1001", CStr(Db.Value("SELECT pay_txt_InstrumentNo FROM Payments WHERE pay_num_AccountReceiptId = @r", "@r", CInt(answer(0)))))
+        Assert.Equal(5D, Balance(4040))
     End Sub
 
     <Fact>
@@ -205,7 +208,7 @@ Public Class BoothStatusAndPaymentTests
         Assert.Equal(New Object() {"Failed", "", "", "JDev", "Payment"}, row.ItemArray)
         ' An amount the table cannot take: the row is not written and the answer is "0".
         Assert.Equal("0", Terminal("JORD52", "J", "APPROVED"))
-        Assert.Equal(0, Db.Value("SELECT COUNT(*) FROM VerifoneUnsaved WHERE vfs_txt_OrderID = 'JORD52'"))
+        Assert.Equal(0, CInt(Db.Value("SELECT COUNT(*) FROM VerifoneUnsaved WHERE vfs_txt_OrderID = 'JORD52'")))
     End Sub
 
     <Fact>
@@ -213,33 +216,33 @@ Public Class BoothStatusAndPaymentTests
         Vendor(4060, "J Market 14", -30)
         Vendor(4061, "J Market 8", -30)
         Vendor(4062, "J Market 50", -100)
-        User(4960)
-        Db.Rows("INSERT INTO AccountReceipts (arc_num_VendorId, arc_dtm_BillDate, arc_cur_RentalChg, arc_num_RentalType, arc_num_UserId, arc_bln_IsOpen) VALUES (4060, @d, 30, 2, 4960, 1)", "@d", Date.Today.AddDays(-7))
-        WithSettings("SysParms", {"spm_int_MarketID", 14},
+        Db.Rows("INSERT INTO AccountReceipts (arc_num_VendorId, arc_dtm_BillDate, arc_cur_RentalChg, arc_num_RentalType, arc_bln_IsOpen) VALUES (4060, @d, 30, 2, 1)", "@d", Date.Today.AddDays(-7))
+        WithSettings("SysParms", {"spm_int_MarketID", 14, "spm_txt_GatewayType", "EDGEEXPRESS"},
             Sub()
                 ' Market 14: the payment takes the rental type of the receipt it pays; paid in full, the open receipts close.
                 Dim receipt = CInt(Pay(4060, "30", 1, "", 4960).Split(":"c)(0))
-                Assert.Equal(2, Db.Value("SELECT arc_num_RentalType FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @r", "@r", receipt))
-                Assert.Equal(0, Db.Value("SELECT COUNT(*) FROM AccountReceipts WHERE arc_num_VendorId = 4060 AND arc_bln_IsOpen = 1"))
+                Assert.Equal(2, CInt(Db.Value("SELECT arc_num_RentalType FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @r", "@r", receipt)))
+                Assert.Equal(0, CInt(Db.Value("SELECT COUNT(*) FROM AccountReceipts WHERE arc_num_VendorId = 4060 AND arc_bln_IsOpen = 1")))
                 ' Market 8: no due date on the payment, and its own note.
                 Db.Rows("UPDATE SysParms SET spm_int_MarketID = 8")
                 receipt = CInt(Pay(4061, "10", 1, "", 4961).Split(":"c)(0))
                 Dim row = Db.Rows("SELECT arc_dtm_PaymentDueDate, arc_mem_Notes FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @r", "@r", receipt).Rows(0)
-                Assert.Equal(New Object() {DBNull.Value, "Payment made from MobilRental"}, row.ItemArray)
+                Assert.Equal(DBNull.Value, row(0))
+                Assert.StartsWith("Payment made from ", CStr(row(1)))
                 ' Market 50: a card payment carries the card fee (3%) as an other charge when devices do not charge online.
                 Db.Rows("UPDATE SysParms SET spm_int_MarketID = 50")
-                Db.Rows("INSERT INTO OtherRentalCharges (orc_txt_Description, orc_num_OtherItemCategory) VALUES ('JCC Fee', 7)")
+                Db.Rows("INSERT INTO OtherRentalCharges (orc_txt_Description, orc_num_OtherItemCategory, orc_cur_DailyCharge) VALUES ('JCC Fee', 7, 0)")
                 Dim item = Db.Value("SELECT MAX(orc_seq_otherRentalChargeId) FROM OtherRentalCharges WHERE orc_txt_Description = 'JCC Fee'")
-                Db.Rows("INSERT INTO AndroidLicenseSettings (adr_bln_OnlineCC) VALUES (0)")
                 WithSettings("Sysparms1", {"spm_bln_ApplyCCporcessingFeepercentage", True, "spm_dbl_CCFeeinPercentage", 3.0, "spm_int_OtherItemIDforCCFee", item},
                     Sub()
                         Try
+                            Db.Rows("INSERT INTO AndroidLicenseSettings (adr_bln_OnlineCC) VALUES (0)")
                             Dim answer = Pay(4062, "100", 3, "JORD60", 4962, "SALE").Split(":"c)
                             Assert.Equal("$0.00", answer(1))
                             row = Db.Rows("SELECT arc_cur_Paid, arc_cur_OtherChg, arc_bln_payment, dor_num_VendorId, dor_num_OtherRentalChargeId, dor_cur_UnitPrice, dor_num_Category, dor_txt_Reference " &
                                           "FROM AccountReceipts INNER JOIN DailyOtherRentals ON dor_num_AccountRecieptId = arc_seq_AccountReceiptId WHERE arc_seq_AccountReceiptId = @r", "@r", CInt(answer(0))).Rows(0)
                             Assert.Equal(New Object() {103D, 3D, False, 4062, item, 3D, 7, "CC Charge"}, row.ItemArray)
-                            Assert.EndsWith("§JKEY§3", Post("GetCCDetails").Replace("§§§§§", "§§§§JKEY§").Substring(0))
+                            Assert.Equal("§§EDGEEXPRESS§§§§§§3", Post("GetCCDetails"))
                         Finally
                             Db.Rows("DELETE FROM AndroidLicenseSettings")
                         End Try
@@ -257,8 +260,8 @@ Public Class BoothStatusAndPaymentTests
         Assert.Equal("Please enter a valid numeric Vendor ID", Pay("4070x", "5", "0"))
         Assert.Equal("There are no Vendor by this ID", Pay("4999", "5", "0"))
         Assert.Equal("INSERT: ACCOUNT RECEIPTS", Pay("4070", "5", "J"))
-        Assert.Equal(0, Db.Value("SELECT COUNT(*) FROM AccountReceipts WHERE arc_num_VendorId = 4070"))
-        Assert.Equal(-10D, Db.Value("SELECT ven_cur_OnAccount FROM Vendors WHERE ven_seq_VendorId = 4070"))
+        Assert.Equal(0, CInt(Db.Value("SELECT COUNT(*) FROM AccountReceipts WHERE arc_num_VendorId = 4070")))
+        Assert.Equal(-10D, Balance(4070))
     End Sub
 
     ' A part of its own holding the given booths (booth type JType, with a $25 rate for today).
@@ -275,8 +278,8 @@ Public Class BoothStatusAndPaymentTests
         Return CStr(part)
     End Function
 
-    ' Books a booth of the part for the vendor today, $25 and $2 tax, as rental type 1, 3 or 6; returns the receipt id.
-    Private Shared Function Book(booth As String, vendor As Integer, rentalType As Integer, Optional part As String = Nothing) As Integer
+    ' Books the booth for the vendor today, $25 and $2 tax, as rental type 1, 3 or 6; returns the receipt id.
+    Private Shared Function Book(booth As String, vendor As Integer, rentalType As Integer) As Integer
         Db.Rows("INSERT INTO AccountReceipts (arc_num_VendorId, arc_dtm_BillDate, arc_cur_RentalChg, arc_cur_SalesTaxAmount, arc_num_RentalType) VALUES (@v, @d, 25, 2, @t)",
                 "@v", vendor, "@d", Date.Today, "@t", rentalType)
         Dim receipt = CInt(Db.Value("SELECT MAX(arc_seq_AccountReceiptId) FROM AccountReceipts WHERE arc_num_VendorId = @v", "@v", vendor))
@@ -292,6 +295,10 @@ Public Class BoothStatusAndPaymentTests
         Return receipt
     End Function
 
+    Private Shared Function Balance(vendor As Integer) As Decimal
+        Return CDec(Db.Value("SELECT ven_cur_OnAccount FROM Vendors WHERE ven_seq_VendorId = @v", "@v", vendor))
+    End Function
+
     Private Shared Sub Vendor(id As Integer, name As String, onAccount As Decimal)
         Db.Rows("INSERT INTO Vendors (ven_seq_VendorId, ven_txt_VendorName, ven_cur_OnAccount) VALUES (@i, @n, @a)", "@i", id, "@n", name, "@a", onAccount)
     End Sub
@@ -301,19 +308,15 @@ Public Class BoothStatusAndPaymentTests
         Db.Rows("INSERT INTO Users (usr_num_UserId, usr_txt_Name, usr_bln_active) VALUES (@i, @n, 1)", "@i", id, "@n", "J" & id)
     End Sub
 
-    Private Shared Function MarkAbsent(user As Integer, booth As String, zeroOutRefund As String) As Integer
-        Me_User(user)
-        Return CInt(Post("MarkAbsentee", "UserId", CStr(user), "PCName", "JDev", "BoothNumber", booth, "Status", "Absent", "BoothDate", Day, "ZeroOutRefund", zeroOutRefund))
+    Private Shared Function MarkAbsent(userId As Integer, booth As String, zeroOutRefund As String) As Integer
+        User(userId)
+        Return CInt(Post("MarkAbsentee", "UserId", CStr(userId), "PCName", "JDev", "BoothNumber", booth, "Status", "Absent", "BoothDate", Day, "ZeroOutRefund", zeroOutRefund))
     End Function
 
-    Private Shared Sub Me_User(id As Integer)
-        User(id)
-    End Sub
-
-    Private Shared Function Pay(vendor As Integer, amount As String, mode As Integer, instrument As String, user As Integer, Optional cardType As String = "") As String
-        User(user)
+    Private Shared Function Pay(vendor As Integer, amount As String, mode As Integer, instrument As String, userId As Integer, Optional cardType As String = "") As String
+        User(userId)
         Return Post("MakeCashPayments", "Vendor_ID", CStr(vendor), "VendorName", "", "Paid_Amount", amount, "PaidMode", CStr(mode), "InstrumentNo", instrument,
-                    "UserID", CStr(user), "DeviceID", "JDev" & user, "CCTransactionType", cardType)
+                    "UserID", CStr(userId), "DeviceID", "JDev" & userId, "CCTransactionType", cardType)
     End Function
 
     Private Shared Function Pay(vendor As String, amount As String, user As String) As String

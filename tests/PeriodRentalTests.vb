@@ -45,7 +45,7 @@ Public Class PeriodRentalTests
         Try
             Db.Rows("UPDATE SysParms SET spm_num_MaxBookingWeeks = 1, spm_num_MaxBookingMonths = 2")
             Assert.Equal(Week(0) & "à" & Week(1), Periods("CWeekly", Date.Today))
-            Dim first = Date.ParseExact(month, "MMMM yyyy", En)
+            Dim first = FirstDay(month)
             Assert.Equal(String.Join("à", {0, 1, 2}.Select(Function(n) first.AddMonths(n).ToString("MMMM yyyy", En))), Periods("Monthly", Date.Today))
             ' A limit never set is no limit beyond the first month
             Db.Rows("UPDATE SysParms SET spm_num_MaxBookingMonths = NULL")
@@ -94,6 +94,7 @@ Public Class PeriodRentalTests
 
         Assert.Equal({"W12 $5.00"}, List("ListAvailabelBoothsWeekly", Week(0), Week(0), day, "W1"))
         Assert.Equal("No Spaces Available", ListText("ListAvailabelBoothsWeekly", Week(0), Week(0), day, "W11"))
+        Assert.Equal("No Spaces Available", ListText("ListAvailabelBoothsWeekly", Week(0), Week(0), day, "W1", "'W12'"))
         Assert.Equal("W Vendor 6011;W11;3;", Post("GetVendorForCheckIn", "Vendor_ID", "6011"))
         Assert.Contains("3 : W11 : W Vendor 6011 : $5.00 : WType;", BoothStatus(Date.Today))
         Assert.StartsWith("W Vendor 6011:W11:", Post("GetVendorDue", "Vendor_ID", "6011"))
@@ -219,10 +220,10 @@ Public Class PeriodRentalTests
         Return Post("LoadEndPeroid", "strRentaltype", rentalType, "Loc_TransDate", day.ToString("MM/dd/yyyy", En))
     End Function
 
-    Private Shared Function ListText(method As String, start As String, last As String, days As String, booth As String) As String
+    Private Shared Function ListText(method As String, start As String, last As String, days As String, booth As String, Optional notIn As String = "") As String
         Dim codes = String.Join(",", days.Split("|"c).Select(Function(d) CInt([Enum].Parse(GetType(DayOfWeek), d, True)) + 1))
         Return Post(method, "cboRentalStartPeriod", start, "cboRentalEndPeriod", last, "strSelectedMarketDayCodes", codes,
-                    "strSelectedMarketDays", days, "BoothNumber", booth, "PartName", "WPart", "BoothNotIn", "")
+                    "strSelectedMarketDays", days, "BoothNumber", booth, "PartName", "WPart", "BoothNotIn", notIn)
     End Function
 
     ' "booth price" of each booth listed.
@@ -233,6 +234,10 @@ Public Class PeriodRentalTests
 
     ' Books through the web method as the app does and returns the receipt id it answers.
     Private Shared Function Save(method As String, vendorId As Integer, bookingList As String, days As String, device As String) As Integer
+        ' As the market's setup does, every booth type (other tests add theirs) has its monthly charge rows:
+        ' the monthly prices are matched to the booth types by position.
+        Db.Rows("INSERT INTO MonthlyRentalCharges (mrc_txt_BoothType) SELECT btp_txt_BoothType FROM BoothTypes WHERE btp_txt_BoothType NOT IN (SELECT mrc_txt_BoothType FROM MonthlyRentalCharges)")
+        Db.Rows("INSERT INTO CombinedMonthlyCharges (cmc_txt_BoothType) SELECT btp_txt_BoothType FROM BoothTypes WHERE btp_txt_BoothType NOT IN (SELECT cmc_txt_BoothType FROM CombinedMonthlyCharges)")
         Db.Rows("INSERT INTO Vendors (ven_seq_VendorId, ven_txt_VendorName) VALUES (@v, @n)", "@v", vendorId, "@n", "W Vendor " & vendorId)
         Dim answer = Post(method, SaveFields(vendorId, bookingList, days, device))
         Assert.Matches("^[0-9]+$", answer)
