@@ -21,7 +21,8 @@
 --   combined weekly, monthly or combined monthly rental covering that weekday, or a
 --   reservation: a reserved weekly booking of the same weekday within spm_num_MaxReservedWeeks
 --   weeks before, or a reserved (combined) monthly booking of that weekday within
---   spm_num_MaxReservedMonths months before. This is the rule of 11-procedures-periods.sql.
+--   spm_num_MaxReservedMonths months before (the period lists of 11-procedures-periods.sql take
+--   both limits as arguments). MRA_FillBookedBooths applies this rule for every booth list.
 --
 -- Daily, weekly and monthly rates come from DailyRentalCharges, WeeklyRentalCharges and
 -- MonthlyRentalCharges, column <Mon><Ddd> of the market day (e.g. drc_cur_DecSatCharge).
@@ -29,15 +30,18 @@
 -- Fills #Booked (MarketDate, BoothNumber, RentalType, VendorId, Charge) with the bookings of
 -- every day in #Days (MarketDate, NextDate); the caller creates both tables. RentalType is the
 -- RentalType id (1 daily, 2 monthly, 3 weekly, 4 combined monthly, 5 combined weekly, 6 quick
--- daily); a booth may appear more than once for a day.
+-- daily); a booth may appear more than once for a day. @Weeks and @Months are the reservation
+-- limits (NULL: spm_num_MaxReservedWeeks and spm_num_MaxReservedMonths of Sysparms).
+-- Used by the booth lists below and by the period procedures (11-procedures-periods.sql).
 CREATE PROCEDURE MRA_FillBookedBooths
+    @Weeks int = NULL,
+    @Months int = NULL
 AS
 BEGIN
-    DECLARE @Weeks int
-    DECLARE @Months int
-
-    SET @Weeks = ISNULL((SELECT MAX(spm_num_MaxReservedWeeks) FROM Sysparms), 0)
-    SET @Months = ISNULL((SELECT MAX(spm_num_MaxReservedMonths) FROM Sysparms), 0)
+    IF @Weeks IS NULL
+        SET @Weeks = ISNULL((SELECT MAX(spm_num_MaxReservedWeeks) FROM Sysparms), 0)
+    IF @Months IS NULL
+        SET @Months = ISNULL((SELECT MAX(spm_num_MaxReservedMonths) FROM Sysparms), 0)
 
     INSERT INTO #Booked (MarketDate, BoothNumber, RentalType, VendorId, Charge)
     SELECT D.MarketDate, R.brd_txt_BoothNumber, ISNULL(R.brd_num_RentalType, 1), ISNULL(R.brd_num_VendorId, 0),
@@ -180,6 +184,107 @@ BEGIN
 END
 GO
 
+-- The booth lists below in one: the booths free on the market day (and the second day), by
+-- booth number, in the layout of @List:
+--   1 MRA_GetAllAvailableBooths: booth numbers matched exactly, BoothNumber, BoothType, Price
+--   2 MRA_GetAllAvailableBoothsMulti and the lists like it: BoothNumber, BoothType (at most 10
+--     characters), Price, Price1 (daily rates of the two days), First6, Nsf, AppFee (0)
+--   3 MRA_ShowAvailableBooths: BoothNumber, Description
+--   4 MRA_GetAllAvailableBoothsOutSideBooths: '' = parts 8 and 9 (not 'All Parts'); BoothNumber,
+--     Description (booth type, at most 10 characters), WeeklyRate, DailyRate, Amount (0),
+--     MonthlyRate, Amount1 (0), the rates of the first day
+CREATE PROCEDURE MRA_ListAvailableBooths
+    @List int,
+    @MarketDay nvarchar(100),
+    @BoothNumber nvarchar(4000),
+    @LayoutPart nvarchar(100),
+    @BoothNotIn nvarchar(4000),
+    @MarketDay1 nvarchar(100)
+AS
+BEGIN
+    DECLARE @Day datetime
+    DECLARE @Day1 datetime
+    DECLARE @Booths nvarchar(4000)
+    DECLARE @NotIn nvarchar(4000)
+    DECLARE @Column varchar(10)
+    DECLARE @Column1 varchar(10)
+    DECLARE @sql nvarchar(1000)
+
+    SET @Day = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, ISNULL(@MarketDay, '')), 101))
+    SET @Day1 = @Day
+    IF ISNULL(@MarketDay1, '') <> ''
+        SET @Day1 = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, @MarketDay1), 101))
+    SET @BoothNumber = ISNULL(@BoothNumber, '')
+    SET @Booths = ',' + REPLACE(REPLACE(@BoothNumber, '''', ''), ' ', '') + ','
+    SET @NotIn = ',' + REPLACE(REPLACE(ISNULL(@BoothNotIn, ''), '''', ''), ' ', '') + ','
+    SET @LayoutPart = ISNULL(@LayoutPart, '')
+    SET @Column = SUBSTRING('JanFebMarAprMayJunJulAugSepOctNovDec', DATEPART(m, @Day) * 3 - 2, 3)
+        + SUBSTRING('SunMonTueWedThuFriSat', DATEPART(dw, @Day) * 3 - 2, 3)
+    SET @Column1 = SUBSTRING('JanFebMarAprMayJunJulAugSepOctNovDec', DATEPART(m, @Day1) * 3 - 2, 3)
+        + SUBSTRING('SunMonTueWedThuFriSat', DATEPART(dw, @Day1) * 3 - 2, 3)
+
+    SELECT brd_dtm_RentalDate AS MarketDate, brd_dtm_RentalDate AS NextDate INTO #Days FROM BoothRentalDates WHERE 1 = 0
+    INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day, DATEADD(d, 1, @Day))
+    IF @Day1 <> @Day
+        INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day1, DATEADD(d, 1, @Day1))
+    SELECT brd_dtm_RentalDate AS MarketDate, brd_txt_BoothNumber AS BoothNumber, brd_num_RentalType AS RentalType,
+           brd_num_VendorId AS VendorId, brd_cur_RentalCharges AS Charge
+    INTO #Booked FROM BoothRentalDates WHERE 1 = 0
+    EXEC MRA_FillBookedBooths
+
+    -- Rates: 1 daily of the day, 2 daily of the second day, 3 weekly, 4 monthly.
+    SELECT 0 AS Kind, drc_txt_BoothType AS BoothType, drc_cur_JanSunCharge AS Rate INTO #Rates FROM DailyRentalCharges WHERE 1 = 0
+    SET @sql = 'INSERT INTO #Rates (Kind, BoothType, Rate)'
+        + ' SELECT 1, drc_txt_BoothType, drc_cur_' + @Column + 'Charge FROM DailyRentalCharges'
+        + ' UNION ALL SELECT 2, drc_txt_BoothType, drc_cur_' + @Column1 + 'Charge FROM DailyRentalCharges'
+        + ' UNION ALL SELECT 3, wrc_txt_BoothType, wrc_cur_' + @Column + 'Charge FROM WeeklyRentalCharges'
+        + ' UNION ALL SELECT 4, mrc_txt_BoothType, mrc_cur_' + @Column + 'Charge FROM MonthlyRentalCharges'
+    EXEC (@sql)
+
+    SELECT L.lay_txt_BoothNumber AS BoothNumber,
+           L.lay_txt_BoothType AS BoothType,
+           ISNULL(B.btp_txt_BoothDescription, L.lay_txt_BoothType) AS Description,
+           CONVERT(money, ISNULL(R.Rate, 0)) AS Price,
+           CONVERT(money, ISNULL(R1.Rate, 0)) AS Price1,
+           CONVERT(money, ISNULL(W.Rate, 0)) AS WeeklyRate,
+           CONVERT(money, ISNULL(M.Rate, 0)) AS MonthlyRate
+    INTO #Free
+    FROM Layouts L
+    LEFT JOIN BoothTypes B ON B.btp_txt_BoothType = L.lay_txt_BoothType
+    LEFT JOIN #Rates R ON R.Kind = 1 AND R.BoothType = L.lay_txt_BoothType
+    LEFT JOIN #Rates R1 ON R1.Kind = 2 AND R1.BoothType = L.lay_txt_BoothType
+    LEFT JOIN #Rates W ON W.Kind = 3 AND W.BoothType = L.lay_txt_BoothType
+    LEFT JOIN #Rates M ON M.Kind = 4 AND M.BoothType = L.lay_txt_BoothType
+    WHERE ((@LayoutPart = '' AND (@List <> 4 OR L.lay_num_PartId IN (8, 9)))
+           OR (@LayoutPart = 'All Parts' AND @List <> 4)
+           OR CONVERT(varchar(20), L.lay_num_PartId) = @LayoutPart
+           OR L.lay_num_PartId IN (SELECT prt_seq_PartId FROM PARTS WHERE prt_txt_PartDescription = @LayoutPart))
+      AND ((@List = 1 AND @Booths = ',,')
+           OR (@List <> 1 AND (@BoothNumber = '' OR L.lay_txt_BoothNumber LIKE @BoothNumber + '%'))
+           OR @Booths LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%')
+      AND @NotIn NOT LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%'
+      AND NOT EXISTS (SELECT 1 FROM #Booked K WHERE K.BoothNumber = L.lay_txt_BoothNumber)
+
+    IF @List = 1
+        SELECT BoothNumber, BoothType, Price FROM #Free ORDER BY BoothNumber
+    IF @List = 2
+        SELECT BoothNumber, LEFT(BoothType, 10) AS BoothType, Price, Price1,
+               CONVERT(money, 0) AS First6, CONVERT(money, 0) AS Nsf, CONVERT(money, 0) AS AppFee
+        FROM #Free ORDER BY BoothNumber
+    IF @List = 3
+        SELECT BoothNumber, Description FROM #Free ORDER BY BoothNumber
+    IF @List = 4
+        SELECT BoothNumber, LEFT(BoothType, 10) AS Description, WeeklyRate, Price AS DailyRate, CONVERT(money, 0) AS Amount,
+               MonthlyRate, CONVERT(money, 0) AS Amount1
+        FROM #Free ORDER BY BoothNumber
+
+    DROP TABLE #Free
+    DROP TABLE #Rates
+    DROP TABLE #Booked
+    DROP TABLE #Days
+END
+GO
+
 -- Booths free on a market day with their daily rate (ListAvailableBooths, and the re-check
 -- before every quick booth rental: RecheckBoothAvailablity asks for a comma list of booths and
 -- needs exactly one row per booth of the list that is still free).
@@ -192,45 +297,7 @@ CREATE PROCEDURE MRA_GetAllAvailableBooths
     @BoothNotIn nvarchar(4000) = ''
 AS
 BEGIN
-    DECLARE @Day datetime
-    DECLARE @Booths nvarchar(4000)
-    DECLARE @NotIn nvarchar(4000)
-    DECLARE @sql nvarchar(1000)
-
-    SET @Day = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, ISNULL(@MarketDay, '')), 101))
-    SET @Booths = ',' + REPLACE(REPLACE(ISNULL(@BoothNumber, ''), '''', ''), ' ', '') + ','
-    SET @NotIn = ',' + REPLACE(REPLACE(ISNULL(@BoothNotIn, ''), '''', ''), ' ', '') + ','
-    SET @LayoutPart = ISNULL(@LayoutPart, '')
-
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_dtm_RentalDate AS NextDate INTO #Days FROM BoothRentalDates WHERE 1 = 0
-    INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day, DATEADD(d, 1, @Day))
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_txt_BoothNumber AS BoothNumber, brd_num_RentalType AS RentalType,
-           brd_num_VendorId AS VendorId, brd_cur_RentalCharges AS Charge
-    INTO #Booked FROM BoothRentalDates WHERE 1 = 0
-    EXEC MRA_FillBookedBooths
-
-    SELECT drc_txt_BoothType AS BoothType, drc_cur_JanSunCharge AS Rate INTO #DailyRate FROM DailyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #DailyRate (BoothType, Rate) SELECT drc_txt_BoothType, drc_cur_'
-        + SUBSTRING('JanFebMarAprMayJunJulAugSepOctNovDec', DATEPART(m, @Day) * 3 - 2, 3)
-        + SUBSTRING('SunMonTueWedThuFriSat', DATEPART(dw, @Day) * 3 - 2, 3) + 'Charge FROM DailyRentalCharges'
-    EXEC (@sql)
-
-    SELECT L.lay_txt_BoothNumber AS BoothNumber,
-           L.lay_txt_BoothType AS BoothType,
-           CONVERT(money, ISNULL(R.Rate, 0)) AS Price
-    FROM Layouts L
-    LEFT JOIN #DailyRate R ON R.BoothType = L.lay_txt_BoothType
-    WHERE (@LayoutPart = '' OR @LayoutPart = 'All Parts'
-           OR CONVERT(varchar(20), L.lay_num_PartId) = @LayoutPart
-           OR L.lay_num_PartId IN (SELECT prt_seq_PartId FROM PARTS WHERE prt_txt_PartDescription = @LayoutPart))
-      AND (@Booths = ',,' OR @Booths LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%')
-      AND @NotIn NOT LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%'
-      AND NOT EXISTS (SELECT 1 FROM #Booked K WHERE K.BoothNumber = L.lay_txt_BoothNumber)
-    ORDER BY L.lay_txt_BoothNumber
-
-    DROP TABLE #DailyRate
-    DROP TABLE #Booked
-    DROP TABLE #Days
+    EXEC MRA_ListAvailableBooths 1, @MarketDay, @BoothNumber, @LayoutPart, @BoothNotIn, ''
 END
 GO
 
@@ -247,64 +314,7 @@ CREATE PROCEDURE MRA_GetAllAvailableBoothsMulti
     @MarketDay1 nvarchar(100) = ''
 AS
 BEGIN
-    DECLARE @Day datetime
-    DECLARE @Day1 datetime
-    DECLARE @Booths nvarchar(4000)
-    DECLARE @NotIn nvarchar(4000)
-    DECLARE @sql nvarchar(1000)
-
-    SET @Day = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, ISNULL(@MarketDay, '')), 101))
-    SET @Day1 = @Day
-    IF ISNULL(@MarketDay1, '') <> ''
-        SET @Day1 = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, @MarketDay1), 101))
-    SET @BoothNumber = ISNULL(@BoothNumber, '')
-    SET @Booths = ',' + REPLACE(REPLACE(@BoothNumber, '''', ''), ' ', '') + ','
-    SET @NotIn = ',' + REPLACE(REPLACE(ISNULL(@BoothNotIn, ''), '''', ''), ' ', '') + ','
-    SET @LayoutPart = ISNULL(@LayoutPart, '')
-
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_dtm_RentalDate AS NextDate INTO #Days FROM BoothRentalDates WHERE 1 = 0
-    INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day, DATEADD(d, 1, @Day))
-    IF @Day1 <> @Day
-        INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day1, DATEADD(d, 1, @Day1))
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_txt_BoothNumber AS BoothNumber, brd_num_RentalType AS RentalType,
-           brd_num_VendorId AS VendorId, brd_cur_RentalCharges AS Charge
-    INTO #Booked FROM BoothRentalDates WHERE 1 = 0
-    EXEC MRA_FillBookedBooths
-
-    SELECT drc_txt_BoothType AS BoothType, drc_cur_JanSunCharge AS Rate INTO #DailyRate FROM DailyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #DailyRate (BoothType, Rate) SELECT drc_txt_BoothType, drc_cur_'
-        + SUBSTRING('JanFebMarAprMayJunJulAugSepOctNovDec', DATEPART(m, @Day) * 3 - 2, 3)
-        + SUBSTRING('SunMonTueWedThuFriSat', DATEPART(dw, @Day) * 3 - 2, 3) + 'Charge FROM DailyRentalCharges'
-    EXEC (@sql)
-    SELECT drc_txt_BoothType AS BoothType, drc_cur_JanSunCharge AS Rate INTO #DailyRate1 FROM DailyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #DailyRate1 (BoothType, Rate) SELECT drc_txt_BoothType, drc_cur_'
-        + SUBSTRING('JanFebMarAprMayJunJulAugSepOctNovDec', DATEPART(m, @Day1) * 3 - 2, 3)
-        + SUBSTRING('SunMonTueWedThuFriSat', DATEPART(dw, @Day1) * 3 - 2, 3) + 'Charge FROM DailyRentalCharges'
-    EXEC (@sql)
-
-    SELECT L.lay_txt_BoothNumber AS BoothNumber,
-           LEFT(L.lay_txt_BoothType, 10) AS BoothType,
-           CONVERT(money, ISNULL(R.Rate, 0)) AS Price,
-           CONVERT(money, ISNULL(R1.Rate, 0)) AS Price1,
-           CONVERT(money, 0) AS First6,
-           CONVERT(money, 0) AS Nsf,
-           CONVERT(money, 0) AS AppFee
-    FROM Layouts L
-    LEFT JOIN #DailyRate R ON R.BoothType = L.lay_txt_BoothType
-    LEFT JOIN #DailyRate1 R1 ON R1.BoothType = L.lay_txt_BoothType
-    WHERE (@LayoutPart = '' OR @LayoutPart = 'All Parts'
-           OR CONVERT(varchar(20), L.lay_num_PartId) = @LayoutPart
-           OR L.lay_num_PartId IN (SELECT prt_seq_PartId FROM PARTS WHERE prt_txt_PartDescription = @LayoutPart))
-      AND (@BoothNumber = '' OR L.lay_txt_BoothNumber LIKE @BoothNumber + '%'
-           OR @Booths LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%')
-      AND @NotIn NOT LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%'
-      AND NOT EXISTS (SELECT 1 FROM #Booked K WHERE K.BoothNumber = L.lay_txt_BoothNumber)
-    ORDER BY L.lay_txt_BoothNumber
-
-    DROP TABLE #DailyRate1
-    DROP TABLE #DailyRate
-    DROP TABLE #Booked
-    DROP TABLE #Days
+    EXEC MRA_ListAvailableBooths 2, @MarketDay, @BoothNumber, @LayoutPart, @BoothNotIn, @MarketDay1
 END
 GO
 
@@ -317,64 +327,7 @@ CREATE PROCEDURE MRA_GetAllAvailableBoothsDaily
     @MarketDay1 nvarchar(100) = ''
 AS
 BEGIN
-    DECLARE @Day datetime
-    DECLARE @Day1 datetime
-    DECLARE @Booths nvarchar(4000)
-    DECLARE @NotIn nvarchar(4000)
-    DECLARE @sql nvarchar(1000)
-
-    SET @Day = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, ISNULL(@MarketDay, '')), 101))
-    SET @Day1 = @Day
-    IF ISNULL(@MarketDay1, '') <> ''
-        SET @Day1 = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, @MarketDay1), 101))
-    SET @BoothNumber = ISNULL(@BoothNumber, '')
-    SET @Booths = ',' + REPLACE(REPLACE(@BoothNumber, '''', ''), ' ', '') + ','
-    SET @NotIn = ',' + REPLACE(REPLACE(ISNULL(@BoothNotIn, ''), '''', ''), ' ', '') + ','
-    SET @LayoutPart = ISNULL(@LayoutPart, '')
-
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_dtm_RentalDate AS NextDate INTO #Days FROM BoothRentalDates WHERE 1 = 0
-    INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day, DATEADD(d, 1, @Day))
-    IF @Day1 <> @Day
-        INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day1, DATEADD(d, 1, @Day1))
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_txt_BoothNumber AS BoothNumber, brd_num_RentalType AS RentalType,
-           brd_num_VendorId AS VendorId, brd_cur_RentalCharges AS Charge
-    INTO #Booked FROM BoothRentalDates WHERE 1 = 0
-    EXEC MRA_FillBookedBooths
-
-    SELECT drc_txt_BoothType AS BoothType, drc_cur_JanSunCharge AS Rate INTO #DailyRate FROM DailyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #DailyRate (BoothType, Rate) SELECT drc_txt_BoothType, drc_cur_'
-        + SUBSTRING('JanFebMarAprMayJunJulAugSepOctNovDec', DATEPART(m, @Day) * 3 - 2, 3)
-        + SUBSTRING('SunMonTueWedThuFriSat', DATEPART(dw, @Day) * 3 - 2, 3) + 'Charge FROM DailyRentalCharges'
-    EXEC (@sql)
-    SELECT drc_txt_BoothType AS BoothType, drc_cur_JanSunCharge AS Rate INTO #DailyRate1 FROM DailyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #DailyRate1 (BoothType, Rate) SELECT drc_txt_BoothType, drc_cur_'
-        + SUBSTRING('JanFebMarAprMayJunJulAugSepOctNovDec', DATEPART(m, @Day1) * 3 - 2, 3)
-        + SUBSTRING('SunMonTueWedThuFriSat', DATEPART(dw, @Day1) * 3 - 2, 3) + 'Charge FROM DailyRentalCharges'
-    EXEC (@sql)
-
-    SELECT L.lay_txt_BoothNumber AS BoothNumber,
-           LEFT(L.lay_txt_BoothType, 10) AS BoothType,
-           CONVERT(money, ISNULL(R.Rate, 0)) AS Price,
-           CONVERT(money, ISNULL(R1.Rate, 0)) AS Price1,
-           CONVERT(money, 0) AS First6,
-           CONVERT(money, 0) AS Nsf,
-           CONVERT(money, 0) AS AppFee
-    FROM Layouts L
-    LEFT JOIN #DailyRate R ON R.BoothType = L.lay_txt_BoothType
-    LEFT JOIN #DailyRate1 R1 ON R1.BoothType = L.lay_txt_BoothType
-    WHERE (@LayoutPart = '' OR @LayoutPart = 'All Parts'
-           OR CONVERT(varchar(20), L.lay_num_PartId) = @LayoutPart
-           OR L.lay_num_PartId IN (SELECT prt_seq_PartId FROM PARTS WHERE prt_txt_PartDescription = @LayoutPart))
-      AND (@BoothNumber = '' OR L.lay_txt_BoothNumber LIKE @BoothNumber + '%'
-           OR @Booths LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%')
-      AND @NotIn NOT LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%'
-      AND NOT EXISTS (SELECT 1 FROM #Booked K WHERE K.BoothNumber = L.lay_txt_BoothNumber)
-    ORDER BY L.lay_txt_BoothNumber
-
-    DROP TABLE #DailyRate1
-    DROP TABLE #DailyRate
-    DROP TABLE #Booked
-    DROP TABLE #Days
+    EXEC MRA_ListAvailableBooths 2, @MarketDay, @BoothNumber, @LayoutPart, @BoothNotIn, @MarketDay1
 END
 GO
 
@@ -389,64 +342,7 @@ CREATE PROCEDURE MRA_GetAllAvailableBoothsDailySlabwise
     @Slab int = 0
 AS
 BEGIN
-    DECLARE @Day datetime
-    DECLARE @Day1 datetime
-    DECLARE @Booths nvarchar(4000)
-    DECLARE @NotIn nvarchar(4000)
-    DECLARE @sql nvarchar(1000)
-
-    SET @Day = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, ISNULL(@MarketDay, '')), 101))
-    SET @Day1 = @Day
-    IF ISNULL(@MarketDay1, '') <> ''
-        SET @Day1 = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, @MarketDay1), 101))
-    SET @BoothNumber = ISNULL(@BoothNumber, '')
-    SET @Booths = ',' + REPLACE(REPLACE(@BoothNumber, '''', ''), ' ', '') + ','
-    SET @NotIn = ',' + REPLACE(REPLACE(ISNULL(@BoothNotIn, ''), '''', ''), ' ', '') + ','
-    SET @LayoutPart = ISNULL(@LayoutPart, '')
-
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_dtm_RentalDate AS NextDate INTO #Days FROM BoothRentalDates WHERE 1 = 0
-    INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day, DATEADD(d, 1, @Day))
-    IF @Day1 <> @Day
-        INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day1, DATEADD(d, 1, @Day1))
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_txt_BoothNumber AS BoothNumber, brd_num_RentalType AS RentalType,
-           brd_num_VendorId AS VendorId, brd_cur_RentalCharges AS Charge
-    INTO #Booked FROM BoothRentalDates WHERE 1 = 0
-    EXEC MRA_FillBookedBooths
-
-    SELECT drc_txt_BoothType AS BoothType, drc_cur_JanSunCharge AS Rate INTO #DailyRate FROM DailyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #DailyRate (BoothType, Rate) SELECT drc_txt_BoothType, drc_cur_'
-        + SUBSTRING('JanFebMarAprMayJunJulAugSepOctNovDec', DATEPART(m, @Day) * 3 - 2, 3)
-        + SUBSTRING('SunMonTueWedThuFriSat', DATEPART(dw, @Day) * 3 - 2, 3) + 'Charge FROM DailyRentalCharges'
-    EXEC (@sql)
-    SELECT drc_txt_BoothType AS BoothType, drc_cur_JanSunCharge AS Rate INTO #DailyRate1 FROM DailyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #DailyRate1 (BoothType, Rate) SELECT drc_txt_BoothType, drc_cur_'
-        + SUBSTRING('JanFebMarAprMayJunJulAugSepOctNovDec', DATEPART(m, @Day1) * 3 - 2, 3)
-        + SUBSTRING('SunMonTueWedThuFriSat', DATEPART(dw, @Day1) * 3 - 2, 3) + 'Charge FROM DailyRentalCharges'
-    EXEC (@sql)
-
-    SELECT L.lay_txt_BoothNumber AS BoothNumber,
-           LEFT(L.lay_txt_BoothType, 10) AS BoothType,
-           CONVERT(money, ISNULL(R.Rate, 0)) AS Price,
-           CONVERT(money, ISNULL(R1.Rate, 0)) AS Price1,
-           CONVERT(money, 0) AS First6,
-           CONVERT(money, 0) AS Nsf,
-           CONVERT(money, 0) AS AppFee
-    FROM Layouts L
-    LEFT JOIN #DailyRate R ON R.BoothType = L.lay_txt_BoothType
-    LEFT JOIN #DailyRate1 R1 ON R1.BoothType = L.lay_txt_BoothType
-    WHERE (@LayoutPart = '' OR @LayoutPart = 'All Parts'
-           OR CONVERT(varchar(20), L.lay_num_PartId) = @LayoutPart
-           OR L.lay_num_PartId IN (SELECT prt_seq_PartId FROM PARTS WHERE prt_txt_PartDescription = @LayoutPart))
-      AND (@BoothNumber = '' OR L.lay_txt_BoothNumber LIKE @BoothNumber + '%'
-           OR @Booths LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%')
-      AND @NotIn NOT LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%'
-      AND NOT EXISTS (SELECT 1 FROM #Booked K WHERE K.BoothNumber = L.lay_txt_BoothNumber)
-    ORDER BY L.lay_txt_BoothNumber
-
-    DROP TABLE #DailyRate1
-    DROP TABLE #DailyRate
-    DROP TABLE #Booked
-    DROP TABLE #Days
+    EXEC MRA_ListAvailableBooths 2, @MarketDay, @BoothNumber, @LayoutPart, @BoothNotIn, @MarketDay1
 END
 GO
 
@@ -461,44 +357,7 @@ CREATE PROCEDURE MRA_ShowAvailableBooths
     @MarketDay1 nvarchar(100) = ''
 AS
 BEGIN
-    DECLARE @Day datetime
-    DECLARE @Day1 datetime
-    DECLARE @Booths nvarchar(4000)
-    DECLARE @NotIn nvarchar(4000)
-
-    SET @Day = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, ISNULL(@MarketDay, '')), 101))
-    SET @Day1 = @Day
-    IF ISNULL(@MarketDay1, '') <> ''
-        SET @Day1 = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, @MarketDay1), 101))
-    SET @BoothNumber = ISNULL(@BoothNumber, '')
-    SET @Booths = ',' + REPLACE(REPLACE(@BoothNumber, '''', ''), ' ', '') + ','
-    SET @NotIn = ',' + REPLACE(REPLACE(ISNULL(@BoothNotIn, ''), '''', ''), ' ', '') + ','
-    SET @LayoutPart = ISNULL(@LayoutPart, '')
-
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_dtm_RentalDate AS NextDate INTO #Days FROM BoothRentalDates WHERE 1 = 0
-    INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day, DATEADD(d, 1, @Day))
-    IF @Day1 <> @Day
-        INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day1, DATEADD(d, 1, @Day1))
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_txt_BoothNumber AS BoothNumber, brd_num_RentalType AS RentalType,
-           brd_num_VendorId AS VendorId, brd_cur_RentalCharges AS Charge
-    INTO #Booked FROM BoothRentalDates WHERE 1 = 0
-    EXEC MRA_FillBookedBooths
-
-    SELECT L.lay_txt_BoothNumber AS BoothNumber,
-           ISNULL(B.btp_txt_BoothDescription, L.lay_txt_BoothType) AS Description
-    FROM Layouts L
-    LEFT JOIN BoothTypes B ON B.btp_txt_BoothType = L.lay_txt_BoothType
-    WHERE (@LayoutPart = '' OR @LayoutPart = 'All Parts'
-           OR CONVERT(varchar(20), L.lay_num_PartId) = @LayoutPart
-           OR L.lay_num_PartId IN (SELECT prt_seq_PartId FROM PARTS WHERE prt_txt_PartDescription = @LayoutPart))
-      AND (@BoothNumber = '' OR L.lay_txt_BoothNumber LIKE @BoothNumber + '%'
-           OR @Booths LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%')
-      AND @NotIn NOT LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%'
-      AND NOT EXISTS (SELECT 1 FROM #Booked K WHERE K.BoothNumber = L.lay_txt_BoothNumber)
-    ORDER BY L.lay_txt_BoothNumber
-
-    DROP TABLE #Booked
-    DROP TABLE #Days
+    EXEC MRA_ListAvailableBooths 3, @MarketDay, @BoothNumber, @LayoutPart, @BoothNotIn, @MarketDay1
 END
 GO
 
@@ -515,68 +374,7 @@ CREATE PROCEDURE MRA_GetAllAvailableBoothsOutSideBooths
     @SearchByDate1 nvarchar(100) = ''
 AS
 BEGIN
-    DECLARE @Day datetime
-    DECLARE @Day1 datetime
-    DECLARE @Column varchar(10)
-    DECLARE @Booths nvarchar(4000)
-    DECLARE @NotIn nvarchar(4000)
-    DECLARE @sql nvarchar(1000)
-
-    SET @Day = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, ISNULL(@SearchByDate, '')), 101))
-    SET @Day1 = @Day
-    IF ISNULL(@SearchByDate1, '') <> ''
-        SET @Day1 = CONVERT(datetime, CONVERT(varchar(10), CONVERT(datetime, @SearchByDate1), 101))
-    SET @BoothNumber = ISNULL(@BoothNumber, '')
-    SET @Booths = ',' + REPLACE(REPLACE(@BoothNumber, '''', ''), ' ', '') + ','
-    SET @NotIn = ',' + REPLACE(REPLACE(ISNULL(@BoothNotIn, ''), '''', ''), ' ', '') + ','
-    SET @LayoutPart = ISNULL(@LayoutPart, '')
-    SET @Column = SUBSTRING('JanFebMarAprMayJunJulAugSepOctNovDec', DATEPART(m, @Day) * 3 - 2, 3)
-        + SUBSTRING('SunMonTueWedThuFriSat', DATEPART(dw, @Day) * 3 - 2, 3)
-
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_dtm_RentalDate AS NextDate INTO #Days FROM BoothRentalDates WHERE 1 = 0
-    INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day, DATEADD(d, 1, @Day))
-    IF @Day1 <> @Day
-        INSERT INTO #Days (MarketDate, NextDate) VALUES (@Day1, DATEADD(d, 1, @Day1))
-    SELECT brd_dtm_RentalDate AS MarketDate, brd_txt_BoothNumber AS BoothNumber, brd_num_RentalType AS RentalType,
-           brd_num_VendorId AS VendorId, brd_cur_RentalCharges AS Charge
-    INTO #Booked FROM BoothRentalDates WHERE 1 = 0
-    EXEC MRA_FillBookedBooths
-
-    SELECT drc_txt_BoothType AS BoothType, drc_cur_JanSunCharge AS Rate INTO #DailyRate FROM DailyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #DailyRate (BoothType, Rate) SELECT drc_txt_BoothType, drc_cur_' + @Column + 'Charge FROM DailyRentalCharges'
-    EXEC (@sql)
-    SELECT wrc_txt_BoothType AS BoothType, wrc_cur_JanSunCharge AS Rate INTO #WeeklyRate FROM WeeklyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #WeeklyRate (BoothType, Rate) SELECT wrc_txt_BoothType, wrc_cur_' + @Column + 'Charge FROM WeeklyRentalCharges'
-    EXEC (@sql)
-    SELECT mrc_txt_BoothType AS BoothType, mrc_cur_JanSunCharge AS Rate INTO #MonthlyRate FROM MonthlyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #MonthlyRate (BoothType, Rate) SELECT mrc_txt_BoothType, mrc_cur_' + @Column + 'Charge FROM MonthlyRentalCharges'
-    EXEC (@sql)
-
-    SELECT L.lay_txt_BoothNumber AS BoothNumber,
-           LEFT(L.lay_txt_BoothType, 10) AS Description,
-           CONVERT(money, ISNULL(W.Rate, 0)) AS WeeklyRate,
-           CONVERT(money, ISNULL(R.Rate, 0)) AS DailyRate,
-           CONVERT(money, 0) AS Amount,
-           CONVERT(money, ISNULL(M.Rate, 0)) AS MonthlyRate,
-           CONVERT(money, 0) AS Amount1
-    FROM Layouts L
-    LEFT JOIN #DailyRate R ON R.BoothType = L.lay_txt_BoothType
-    LEFT JOIN #WeeklyRate W ON W.BoothType = L.lay_txt_BoothType
-    LEFT JOIN #MonthlyRate M ON M.BoothType = L.lay_txt_BoothType
-    WHERE ((@LayoutPart = '' AND L.lay_num_PartId IN (8, 9))
-           OR CONVERT(varchar(20), L.lay_num_PartId) = @LayoutPart
-           OR L.lay_num_PartId IN (SELECT prt_seq_PartId FROM PARTS WHERE prt_txt_PartDescription = @LayoutPart))
-      AND (@BoothNumber = '' OR L.lay_txt_BoothNumber LIKE @BoothNumber + '%'
-           OR @Booths LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%')
-      AND @NotIn NOT LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%'
-      AND NOT EXISTS (SELECT 1 FROM #Booked K WHERE K.BoothNumber = L.lay_txt_BoothNumber)
-    ORDER BY L.lay_txt_BoothNumber
-
-    DROP TABLE #MonthlyRate
-    DROP TABLE #WeeklyRate
-    DROP TABLE #DailyRate
-    DROP TABLE #Booked
-    DROP TABLE #Days
+    EXEC MRA_ListAvailableBooths 4, @SearchByDate, @BoothNumber, @LayoutPart, @BoothNotIn, @SearchByDate1
 END
 GO
 

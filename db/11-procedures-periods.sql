@@ -23,45 +23,26 @@
 --    8 ChargePerDay  9 MarketDays  10 Total (charge and taxes)
 --   11 AutoCheckIn: 'True' when same-day bookings check the vendor in and the first date is today
 --
--- A booth is taken on a market date when it has, for that date:
---   an active BoothRentalDates row (not absent) or an active DailyRentals row, or, unless an
---   OnHoldSpaces row made it available that day, a weekly, combined weekly, monthly or combined
---   monthly rental covering that weekday, or a reservation: a reserved weekly booking of the same
---   weekday within the reserved weeks before, or a reserved (combined) monthly booking of that
---   weekday within the reserved months before.
+-- A booth is taken on a market date by the rule of MRA_FillBookedBooths (10-procedures-daily.sql),
+-- with the reserved weeks and months of arguments 11 and 12.
 --
 -- The charge expression and the date list are built by the service from dates, never from the
 -- client's text; only they go into the dynamic SQL. The client's booth, part and exclusion
 -- values are used as parameters in static SQL.
 
--- Weekly: charge = one WeeklyRentalCharges day rate per market date (wrc_cur_<Mon><Ddd>Charge).
-
-CREATE PROCEDURE SPR_MR_GetAvailableBoothsWeekly
-    @FirstMarketDate varchar(50) = '',
-    @LastMarketDate varchar(50) = '',
-    @PeriodStart varchar(50) = '',
-    @PeriodEnd varchar(50) = '',
-    @StartYearMonth varchar(50) = '',
-    @EndYearMonth varchar(50) = '',
-    @MarketDates varchar(max) = '',
-    @MarketDateCount int = 0,
-    @MarketDayCodes varchar(100) = '',
-    @ChargeColumns varchar(max) = '',
-    @WeeklyReservationPeriod int = 0,
-    @MonthlyReservationPeriod int = 0,
-    @StartDayPosition int = 0,
-    @AllowVacation int = 0,
-    @Monday int = 0,
-    @Tuesday int = 0,
-    @Wednesday int = 0,
-    @Thursday int = 0,
-    @Friday int = 0,
-    @Saturday int = 0,
-    @Sunday int = 0,
-    @BoothNumber varchar(100) = '',
-    @PartId varchar(50) = '',
-    @BoothNotIn varchar(max) = '',
-    @DayChargeColumns varchar(max) = ''
+-- The four period procedures in one: @ChargeTable and @Prefix name the charge table and its
+-- column prefix (WeeklyRentalCharges wrc, CombinedWeeklyCharges cwc, MonthlyRentalCharges mrc,
+-- CombinedMonthlyCharges cmc); the other arguments are those of the same name above.
+CREATE PROCEDURE SPR_MR_ListAvailableBooths
+    @ChargeTable varchar(50),
+    @Prefix varchar(3),
+    @MarketDates varchar(max),
+    @ChargeColumns varchar(max),
+    @WeeklyReservationPeriod int,
+    @MonthlyReservationPeriod int,
+    @BoothNumber varchar(100),
+    @PartId varchar(50),
+    @BoothNotIn varchar(max)
 AS
 BEGIN
     DECLARE @sql varchar(max)
@@ -95,18 +76,15 @@ BEGIN
     END
 
     SELECT wrc_txt_BoothType AS BoothType, wrc_cur_JanSunCharge AS Charge INTO #BoothCharges FROM WeeklyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #BoothCharges (BoothType, Charge) SELECT wrc_txt_BoothType, ISNULL(' + @ChargeColumns + ', 0) FROM WeeklyRentalCharges'
+    SET @sql = 'INSERT INTO #BoothCharges (BoothType, Charge) SELECT ' + @Prefix + '_txt_BoothType, ISNULL(' + @ChargeColumns + ', 0) FROM ' + @ChargeTable
     EXEC (@sql)
 
     SELECT DISTINCT CONVERT(datetime, CONVERT(varchar(10), MarketDate, 101)) AS MarketDate INTO #Dates FROM #MarketDates
-    SELECT MarketDate,
-           DATEADD(d, 1, MarketDate) AS NextDate,
-           DATEPART(dw, MarketDate) AS DayNo,
-           LEFT(CONVERT(varchar(8), MarketDate, 112), 6) AS YearMonth,
-           LEFT(CONVERT(varchar(8), DATEADD(m, -@MonthlyReservationPeriod, MarketDate), 112), 6) AS ReservedFromMonth,
-           DATEADD(d, -7 * @WeeklyReservationPeriod, MarketDate) AS ReservedFromDate
-    INTO #Days
-    FROM #Dates
+    SELECT MarketDate, DATEADD(d, 1, MarketDate) AS NextDate INTO #Days FROM #Dates
+    SELECT brd_dtm_RentalDate AS MarketDate, brd_txt_BoothNumber AS BoothNumber, brd_num_RentalType AS RentalType,
+           brd_num_VendorId AS VendorId, brd_cur_RentalCharges AS Charge
+    INTO #Booked FROM BoothRentalDates WHERE 1 = 0
+    EXEC MRA_FillBookedBooths @WeeklyReservationPeriod, @MonthlyReservationPeriod
 
     SET @Today = CONVERT(datetime, CONVERT(varchar(10), GETDATE(), 101))
     SET @FirstDate = (SELECT MIN(MarketDate) FROM #Days)
@@ -140,49 +118,7 @@ BEGIN
       AND (@BoothNumber = '' OR L.lay_txt_BoothNumber LIKE @BoothNumber + '%')
       AND ',' + REPLACE(REPLACE(@BoothNotIn, '''', ''), ' ', '') + ',' NOT LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%'
       AND EXISTS (SELECT 1 FROM #Days)
-      AND NOT EXISTS
-          (SELECT 1 FROM #Days D
-           WHERE EXISTS (SELECT 1 FROM BoothRentalDates
-                         WHERE brd_txt_BoothNumber = L.lay_txt_BoothNumber AND brd_num_DeletionLog = 0 AND brd_bln_Absentee = 0
-                           AND brd_dtm_RentalDate >= D.MarketDate AND brd_dtm_RentalDate < D.NextDate)
-              OR EXISTS (SELECT 1 FROM DailyRentals
-                         WHERE drn_txt_BoothNumber = L.lay_txt_BoothNumber AND drn_num_DeletionLog = 0
-                           AND drn_dtm_RentalDay >= D.MarketDate AND drn_dtm_RentalDay < D.NextDate)
-              OR (NOT EXISTS (SELECT 1 FROM OnHoldSpaces
-                              WHERE ohs_txt_BoothNumber = L.lay_txt_BoothNumber AND ohs_bln_Rented = 0 AND ohs_bln_Deleted = 0
-                                AND ohs_dtm_OnHoldDay >= D.MarketDate AND ohs_dtm_OnHoldDay < D.NextDate)
-                  AND (EXISTS (SELECT 1 FROM WeeklyRentals
-                               WHERE wrn_txt_BoothNumber = L.lay_txt_BoothNumber AND wrn_num_DeletionLog = 0
-                                 AND ((wrn_dtm_RentalWeekday >= D.MarketDate AND wrn_dtm_RentalWeekday < D.NextDate)
-                                      OR (wrn_bln_BoothReserved = 1 AND DATEPART(dw, wrn_dtm_RentalWeekday) = D.DayNo
-                                          AND wrn_dtm_RentalWeekday < D.MarketDate AND wrn_dtm_RentalWeekday >= D.ReservedFromDate)))
-                       OR EXISTS (SELECT 1 FROM CombinedWeeklyRentals
-                                  WHERE cwr_txt_BoothNumber = L.lay_txt_BoothNumber AND cwr_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND cwr_bln_Sunday = 1) OR (D.DayNo = 2 AND cwr_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND cwr_bln_Tuesday = 1) OR (D.DayNo = 4 AND cwr_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND cwr_bln_Thursday = 1) OR (D.DayNo = 6 AND cwr_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND cwr_bln_Saturday = 1))
-                                    AND ((cwr_dtm_RentalStartDate < D.NextDate AND cwr_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (cwr_bln_BoothReserved = 1 AND cwr_dtm_RentalEndDate < D.MarketDate
-                                             AND cwr_dtm_RentalEndDate >= D.ReservedFromDate)))
-                       OR EXISTS (SELECT 1 FROM MonthlyRentals
-                                  WHERE mrn_txt_BoothNumber = L.lay_txt_BoothNumber AND mrn_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND mrn_bln_Sunday = 1) OR (D.DayNo = 2 AND mrn_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND mrn_bln_Tuesday = 1) OR (D.DayNo = 4 AND mrn_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND mrn_bln_Thursday = 1) OR (D.DayNo = 6 AND mrn_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND mrn_bln_Saturday = 1))
-                                    AND ((mrn_dtm_RentalStartDate < D.NextDate AND mrn_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (mrn_bln_BoothReserved = 1 AND mrn_txt_RentalYearMonth < D.YearMonth
-                                             AND mrn_txt_RentalYearMonth >= D.ReservedFromMonth)))
-                       OR EXISTS (SELECT 1 FROM CombinedMonthlyRentals
-                                  WHERE cmr_txt_BoothNumber = L.lay_txt_BoothNumber AND cmr_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND cmr_bln_Sunday = 1) OR (D.DayNo = 2 AND cmr_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND cmr_bln_Tuesday = 1) OR (D.DayNo = 4 AND cmr_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND cmr_bln_Thursday = 1) OR (D.DayNo = 6 AND cmr_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND cmr_bln_Saturday = 1))
-                                    AND ((cmr_dtm_RentalStartDate < D.NextDate AND cmr_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (cmr_bln_BoothReserved = 1 AND cmr_txt_RentalYearMonth < D.YearMonth
-                                             AND cmr_txt_RentalYearMonth >= D.ReservedFromMonth))))))
+      AND NOT EXISTS (SELECT 1 FROM #Booked K WHERE K.BoothNumber = L.lay_txt_BoothNumber)
 
     SELECT BoothNumber,
            BoothType,
@@ -198,6 +134,41 @@ BEGIN
            @AutoCheckIn AS AutoCheckIn
     FROM #Available
     ORDER BY BoothNumber
+END
+GO
+
+-- Weekly: charge = one WeeklyRentalCharges day rate per market date (wrc_cur_<Mon><Ddd>Charge).
+
+CREATE PROCEDURE SPR_MR_GetAvailableBoothsWeekly
+    @FirstMarketDate varchar(50) = '',
+    @LastMarketDate varchar(50) = '',
+    @PeriodStart varchar(50) = '',
+    @PeriodEnd varchar(50) = '',
+    @StartYearMonth varchar(50) = '',
+    @EndYearMonth varchar(50) = '',
+    @MarketDates varchar(max) = '',
+    @MarketDateCount int = 0,
+    @MarketDayCodes varchar(100) = '',
+    @ChargeColumns varchar(max) = '',
+    @WeeklyReservationPeriod int = 0,
+    @MonthlyReservationPeriod int = 0,
+    @StartDayPosition int = 0,
+    @AllowVacation int = 0,
+    @Monday int = 0,
+    @Tuesday int = 0,
+    @Wednesday int = 0,
+    @Thursday int = 0,
+    @Friday int = 0,
+    @Saturday int = 0,
+    @Sunday int = 0,
+    @BoothNumber varchar(100) = '',
+    @PartId varchar(50) = '',
+    @BoothNotIn varchar(max) = '',
+    @DayChargeColumns varchar(max) = ''
+AS
+BEGIN
+    EXEC SPR_MR_ListAvailableBooths 'WeeklyRentalCharges', 'wrc', @MarketDates, @ChargeColumns,
+        @WeeklyReservationPeriod, @MonthlyReservationPeriod, @BoothNumber, @PartId, @BoothNotIn
 END
 GO
 
@@ -231,140 +202,8 @@ CREATE PROCEDURE SPR_MR_GetAvailableBoothsCombinedWeekly
     @DayChargeColumns varchar(max) = ''
 AS
 BEGIN
-    DECLARE @sql varchar(max)
-    DECLARE @Today datetime
-    DECLARE @FirstDate datetime
-    DECLARE @DayCount int
-    DECLARE @RentalTaxable int
-    DECLARE @SalesTaxPct decimal(9, 4)
-    DECLARE @SecondTaxable int
-    DECLARE @SecondTaxPct decimal(9, 4)
-    DECLARE @TaxOnSecond int
-    DECLARE @CheckInVendor int
-    DECLARE @AutoCheckIn varchar(5)
-
-    SET @WeeklyReservationPeriod = ISNULL(@WeeklyReservationPeriod, 0)
-    SET @MonthlyReservationPeriod = ISNULL(@MonthlyReservationPeriod, 0)
-    SET @BoothNumber = ISNULL(@BoothNumber, '')
-    SET @PartId = ISNULL(@PartId, '')
-    SET @BoothNotIn = ISNULL(@BoothNotIn, '')
-    SET @ChargeColumns = ISNULL(@ChargeColumns, '')
-    IF LEFT(@ChargeColumns, 1) = '+'
-        SET @ChargeColumns = '0' + @ChargeColumns
-    IF @ChargeColumns = ''
-        SET @ChargeColumns = '0'
-
-    SELECT brd_dtm_RentalDate AS MarketDate INTO #MarketDates FROM BoothRentalDates WHERE 1 = 0
-    IF ISNULL(@MarketDates, '') <> ''
-    BEGIN
-        SET @sql = 'INSERT INTO #MarketDates (MarketDate) SELECT CONVERT(datetime, ' + REPLACE(@MarketDates, ',', ') UNION ALL SELECT CONVERT(datetime, ') + ')'
-        EXEC (@sql)
-    END
-
-    SELECT cwc_txt_BoothType AS BoothType, cwc_cur_JanCharge AS Charge INTO #BoothCharges FROM CombinedWeeklyCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #BoothCharges (BoothType, Charge) SELECT cwc_txt_BoothType, ISNULL(' + @ChargeColumns + ', 0) FROM CombinedWeeklyCharges'
-    EXEC (@sql)
-
-    SELECT DISTINCT CONVERT(datetime, CONVERT(varchar(10), MarketDate, 101)) AS MarketDate INTO #Dates FROM #MarketDates
-    SELECT MarketDate,
-           DATEADD(d, 1, MarketDate) AS NextDate,
-           DATEPART(dw, MarketDate) AS DayNo,
-           LEFT(CONVERT(varchar(8), MarketDate, 112), 6) AS YearMonth,
-           LEFT(CONVERT(varchar(8), DATEADD(m, -@MonthlyReservationPeriod, MarketDate), 112), 6) AS ReservedFromMonth,
-           DATEADD(d, -7 * @WeeklyReservationPeriod, MarketDate) AS ReservedFromDate
-    INTO #Days
-    FROM #Dates
-
-    SET @Today = CONVERT(datetime, CONVERT(varchar(10), GETDATE(), 101))
-    SET @FirstDate = (SELECT MIN(MarketDate) FROM #Days)
-    SET @DayCount = (SELECT COUNT(*) FROM #Days)
-    SET @RentalTaxable = ISNULL((SELECT CASE WHEN spm_bln_RentalTaxable = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    SET @SalesTaxPct = ISNULL((SELECT spm_num_RentalTaxPercentage FROM Sysparms), 0)
-    SET @SecondTaxable = ISNULL((SELECT CASE WHEN spm_bln_RentalSecondTaxable = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    SET @SecondTaxPct = ISNULL((SELECT spm_num_RentalSecondTaxPercentage FROM Sysparms), 0)
-    SET @TaxOnSecond = ISNULL((SELECT CASE WHEN spm_bln_ApplyRentalTaxOnSecond = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    SET @CheckInVendor = ISNULL((SELECT CASE WHEN spm_bln_CheckInVendor = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    IF @CheckInVendor = 1 AND @FirstDate = @Today
-        SET @AutoCheckIn = 'True'
-    ELSE
-        SET @AutoCheckIn = 'False'
-
-    SELECT L.lay_txt_BoothNumber AS BoothNumber,
-           LEFT(L.lay_txt_BoothType, 10) AS BoothType,
-           C.Charge AS Charge,
-           ISNULL(B.btp_txt_BoothDescription, '') AS BoothDescription,
-           CASE WHEN @RentalTaxable = 1 AND B.btp_bln_SalesTaxApplicable = 1
-                THEN CONVERT(decimal(12, 2), C.Charge * @SalesTaxPct / 100) ELSE 0 END AS SalesTax,
-           CASE WHEN @SecondTaxable = 1 AND B.btp_bln_SecondLevelTaxApplicable = 1
-                THEN CONVERT(decimal(12, 2), C.Charge * @SecondTaxPct / 100) ELSE 0 END AS SecondLevelTax,
-           CASE WHEN @TaxOnSecond = 1 AND @SecondTaxable = 1 AND B.btp_bln_SecondLevelTaxApplicable = 1
-                THEN CONVERT(decimal(12, 2), CONVERT(decimal(12, 2), C.Charge * @SecondTaxPct / 100) * @SalesTaxPct / 100) ELSE 0 END AS TaxOnSecond
-    INTO #Available
-    FROM Layouts L
-    INNER JOIN BoothTypes B ON B.btp_txt_BoothType = L.lay_txt_BoothType
-    INNER JOIN #BoothCharges C ON C.BoothType = L.lay_txt_BoothType
-    WHERE (@PartId = '' OR CONVERT(varchar(20), L.lay_num_PartId) = @PartId)
-      AND (@BoothNumber = '' OR L.lay_txt_BoothNumber LIKE @BoothNumber + '%')
-      AND ',' + REPLACE(REPLACE(@BoothNotIn, '''', ''), ' ', '') + ',' NOT LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%'
-      AND EXISTS (SELECT 1 FROM #Days)
-      AND NOT EXISTS
-          (SELECT 1 FROM #Days D
-           WHERE EXISTS (SELECT 1 FROM BoothRentalDates
-                         WHERE brd_txt_BoothNumber = L.lay_txt_BoothNumber AND brd_num_DeletionLog = 0 AND brd_bln_Absentee = 0
-                           AND brd_dtm_RentalDate >= D.MarketDate AND brd_dtm_RentalDate < D.NextDate)
-              OR EXISTS (SELECT 1 FROM DailyRentals
-                         WHERE drn_txt_BoothNumber = L.lay_txt_BoothNumber AND drn_num_DeletionLog = 0
-                           AND drn_dtm_RentalDay >= D.MarketDate AND drn_dtm_RentalDay < D.NextDate)
-              OR (NOT EXISTS (SELECT 1 FROM OnHoldSpaces
-                              WHERE ohs_txt_BoothNumber = L.lay_txt_BoothNumber AND ohs_bln_Rented = 0 AND ohs_bln_Deleted = 0
-                                AND ohs_dtm_OnHoldDay >= D.MarketDate AND ohs_dtm_OnHoldDay < D.NextDate)
-                  AND (EXISTS (SELECT 1 FROM WeeklyRentals
-                               WHERE wrn_txt_BoothNumber = L.lay_txt_BoothNumber AND wrn_num_DeletionLog = 0
-                                 AND ((wrn_dtm_RentalWeekday >= D.MarketDate AND wrn_dtm_RentalWeekday < D.NextDate)
-                                      OR (wrn_bln_BoothReserved = 1 AND DATEPART(dw, wrn_dtm_RentalWeekday) = D.DayNo
-                                          AND wrn_dtm_RentalWeekday < D.MarketDate AND wrn_dtm_RentalWeekday >= D.ReservedFromDate)))
-                       OR EXISTS (SELECT 1 FROM CombinedWeeklyRentals
-                                  WHERE cwr_txt_BoothNumber = L.lay_txt_BoothNumber AND cwr_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND cwr_bln_Sunday = 1) OR (D.DayNo = 2 AND cwr_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND cwr_bln_Tuesday = 1) OR (D.DayNo = 4 AND cwr_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND cwr_bln_Thursday = 1) OR (D.DayNo = 6 AND cwr_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND cwr_bln_Saturday = 1))
-                                    AND ((cwr_dtm_RentalStartDate < D.NextDate AND cwr_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (cwr_bln_BoothReserved = 1 AND cwr_dtm_RentalEndDate < D.MarketDate
-                                             AND cwr_dtm_RentalEndDate >= D.ReservedFromDate)))
-                       OR EXISTS (SELECT 1 FROM MonthlyRentals
-                                  WHERE mrn_txt_BoothNumber = L.lay_txt_BoothNumber AND mrn_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND mrn_bln_Sunday = 1) OR (D.DayNo = 2 AND mrn_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND mrn_bln_Tuesday = 1) OR (D.DayNo = 4 AND mrn_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND mrn_bln_Thursday = 1) OR (D.DayNo = 6 AND mrn_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND mrn_bln_Saturday = 1))
-                                    AND ((mrn_dtm_RentalStartDate < D.NextDate AND mrn_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (mrn_bln_BoothReserved = 1 AND mrn_txt_RentalYearMonth < D.YearMonth
-                                             AND mrn_txt_RentalYearMonth >= D.ReservedFromMonth)))
-                       OR EXISTS (SELECT 1 FROM CombinedMonthlyRentals
-                                  WHERE cmr_txt_BoothNumber = L.lay_txt_BoothNumber AND cmr_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND cmr_bln_Sunday = 1) OR (D.DayNo = 2 AND cmr_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND cmr_bln_Tuesday = 1) OR (D.DayNo = 4 AND cmr_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND cmr_bln_Thursday = 1) OR (D.DayNo = 6 AND cmr_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND cmr_bln_Saturday = 1))
-                                    AND ((cmr_dtm_RentalStartDate < D.NextDate AND cmr_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (cmr_bln_BoothReserved = 1 AND cmr_txt_RentalYearMonth < D.YearMonth
-                                             AND cmr_txt_RentalYearMonth >= D.ReservedFromMonth))))))
-
-    SELECT BoothNumber,
-           BoothType,
-           CONVERT(money, Charge) AS Charge,
-           BoothDescription,
-           CONVERT(money, SalesTax + TaxOnSecond) AS SalesTax,
-           CONVERT(money, SecondLevelTax) AS SecondLevelTax,
-           CONVERT(money, 0) AS OtherRentalSalesTax,
-           CONVERT(money, 0) AS OtherRentalSecondTax,
-           CONVERT(money, CONVERT(decimal(12, 2), Charge / @DayCount)) AS ChargePerDay,
-           @DayCount AS MarketDays,
-           CONVERT(money, Charge + SalesTax + TaxOnSecond + SecondLevelTax) AS Total,
-           @AutoCheckIn AS AutoCheckIn
-    FROM #Available
-    ORDER BY BoothNumber
+    EXEC SPR_MR_ListAvailableBooths 'CombinedWeeklyCharges', 'cwc', @MarketDates, @ChargeColumns,
+        @WeeklyReservationPeriod, @MonthlyReservationPeriod, @BoothNumber, @PartId, @BoothNotIn
 END
 GO
 
@@ -398,140 +237,8 @@ CREATE PROCEDURE SPR_MR_GetAvailableBoothsMonthly
     @DayChargeColumns varchar(max) = ''
 AS
 BEGIN
-    DECLARE @sql varchar(max)
-    DECLARE @Today datetime
-    DECLARE @FirstDate datetime
-    DECLARE @DayCount int
-    DECLARE @RentalTaxable int
-    DECLARE @SalesTaxPct decimal(9, 4)
-    DECLARE @SecondTaxable int
-    DECLARE @SecondTaxPct decimal(9, 4)
-    DECLARE @TaxOnSecond int
-    DECLARE @CheckInVendor int
-    DECLARE @AutoCheckIn varchar(5)
-
-    SET @WeeklyReservationPeriod = ISNULL(@WeeklyReservationPeriod, 0)
-    SET @MonthlyReservationPeriod = ISNULL(@MonthlyReservationPeriod, 0)
-    SET @BoothNumber = ISNULL(@BoothNumber, '')
-    SET @PartId = ISNULL(@PartId, '')
-    SET @BoothNotIn = ISNULL(@BoothNotIn, '')
-    SET @ChargeColumns = ISNULL(@ChargeColumns, '')
-    IF LEFT(@ChargeColumns, 1) = '+'
-        SET @ChargeColumns = '0' + @ChargeColumns
-    IF @ChargeColumns = ''
-        SET @ChargeColumns = '0'
-
-    SELECT brd_dtm_RentalDate AS MarketDate INTO #MarketDates FROM BoothRentalDates WHERE 1 = 0
-    IF ISNULL(@MarketDates, '') <> ''
-    BEGIN
-        SET @sql = 'INSERT INTO #MarketDates (MarketDate) SELECT CONVERT(datetime, ' + REPLACE(@MarketDates, ',', ') UNION ALL SELECT CONVERT(datetime, ') + ')'
-        EXEC (@sql)
-    END
-
-    SELECT mrc_txt_BoothType AS BoothType, mrc_cur_JanSunCharge AS Charge INTO #BoothCharges FROM MonthlyRentalCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #BoothCharges (BoothType, Charge) SELECT mrc_txt_BoothType, ISNULL(' + @ChargeColumns + ', 0) FROM MonthlyRentalCharges'
-    EXEC (@sql)
-
-    SELECT DISTINCT CONVERT(datetime, CONVERT(varchar(10), MarketDate, 101)) AS MarketDate INTO #Dates FROM #MarketDates
-    SELECT MarketDate,
-           DATEADD(d, 1, MarketDate) AS NextDate,
-           DATEPART(dw, MarketDate) AS DayNo,
-           LEFT(CONVERT(varchar(8), MarketDate, 112), 6) AS YearMonth,
-           LEFT(CONVERT(varchar(8), DATEADD(m, -@MonthlyReservationPeriod, MarketDate), 112), 6) AS ReservedFromMonth,
-           DATEADD(d, -7 * @WeeklyReservationPeriod, MarketDate) AS ReservedFromDate
-    INTO #Days
-    FROM #Dates
-
-    SET @Today = CONVERT(datetime, CONVERT(varchar(10), GETDATE(), 101))
-    SET @FirstDate = (SELECT MIN(MarketDate) FROM #Days)
-    SET @DayCount = (SELECT COUNT(*) FROM #Days)
-    SET @RentalTaxable = ISNULL((SELECT CASE WHEN spm_bln_RentalTaxable = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    SET @SalesTaxPct = ISNULL((SELECT spm_num_RentalTaxPercentage FROM Sysparms), 0)
-    SET @SecondTaxable = ISNULL((SELECT CASE WHEN spm_bln_RentalSecondTaxable = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    SET @SecondTaxPct = ISNULL((SELECT spm_num_RentalSecondTaxPercentage FROM Sysparms), 0)
-    SET @TaxOnSecond = ISNULL((SELECT CASE WHEN spm_bln_ApplyRentalTaxOnSecond = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    SET @CheckInVendor = ISNULL((SELECT CASE WHEN spm_bln_CheckInVendor = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    IF @CheckInVendor = 1 AND @FirstDate = @Today
-        SET @AutoCheckIn = 'True'
-    ELSE
-        SET @AutoCheckIn = 'False'
-
-    SELECT L.lay_txt_BoothNumber AS BoothNumber,
-           LEFT(L.lay_txt_BoothType, 10) AS BoothType,
-           C.Charge AS Charge,
-           ISNULL(B.btp_txt_BoothDescription, '') AS BoothDescription,
-           CASE WHEN @RentalTaxable = 1 AND B.btp_bln_SalesTaxApplicable = 1
-                THEN CONVERT(decimal(12, 2), C.Charge * @SalesTaxPct / 100) ELSE 0 END AS SalesTax,
-           CASE WHEN @SecondTaxable = 1 AND B.btp_bln_SecondLevelTaxApplicable = 1
-                THEN CONVERT(decimal(12, 2), C.Charge * @SecondTaxPct / 100) ELSE 0 END AS SecondLevelTax,
-           CASE WHEN @TaxOnSecond = 1 AND @SecondTaxable = 1 AND B.btp_bln_SecondLevelTaxApplicable = 1
-                THEN CONVERT(decimal(12, 2), CONVERT(decimal(12, 2), C.Charge * @SecondTaxPct / 100) * @SalesTaxPct / 100) ELSE 0 END AS TaxOnSecond
-    INTO #Available
-    FROM Layouts L
-    INNER JOIN BoothTypes B ON B.btp_txt_BoothType = L.lay_txt_BoothType
-    INNER JOIN #BoothCharges C ON C.BoothType = L.lay_txt_BoothType
-    WHERE (@PartId = '' OR CONVERT(varchar(20), L.lay_num_PartId) = @PartId)
-      AND (@BoothNumber = '' OR L.lay_txt_BoothNumber LIKE @BoothNumber + '%')
-      AND ',' + REPLACE(REPLACE(@BoothNotIn, '''', ''), ' ', '') + ',' NOT LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%'
-      AND EXISTS (SELECT 1 FROM #Days)
-      AND NOT EXISTS
-          (SELECT 1 FROM #Days D
-           WHERE EXISTS (SELECT 1 FROM BoothRentalDates
-                         WHERE brd_txt_BoothNumber = L.lay_txt_BoothNumber AND brd_num_DeletionLog = 0 AND brd_bln_Absentee = 0
-                           AND brd_dtm_RentalDate >= D.MarketDate AND brd_dtm_RentalDate < D.NextDate)
-              OR EXISTS (SELECT 1 FROM DailyRentals
-                         WHERE drn_txt_BoothNumber = L.lay_txt_BoothNumber AND drn_num_DeletionLog = 0
-                           AND drn_dtm_RentalDay >= D.MarketDate AND drn_dtm_RentalDay < D.NextDate)
-              OR (NOT EXISTS (SELECT 1 FROM OnHoldSpaces
-                              WHERE ohs_txt_BoothNumber = L.lay_txt_BoothNumber AND ohs_bln_Rented = 0 AND ohs_bln_Deleted = 0
-                                AND ohs_dtm_OnHoldDay >= D.MarketDate AND ohs_dtm_OnHoldDay < D.NextDate)
-                  AND (EXISTS (SELECT 1 FROM WeeklyRentals
-                               WHERE wrn_txt_BoothNumber = L.lay_txt_BoothNumber AND wrn_num_DeletionLog = 0
-                                 AND ((wrn_dtm_RentalWeekday >= D.MarketDate AND wrn_dtm_RentalWeekday < D.NextDate)
-                                      OR (wrn_bln_BoothReserved = 1 AND DATEPART(dw, wrn_dtm_RentalWeekday) = D.DayNo
-                                          AND wrn_dtm_RentalWeekday < D.MarketDate AND wrn_dtm_RentalWeekday >= D.ReservedFromDate)))
-                       OR EXISTS (SELECT 1 FROM CombinedWeeklyRentals
-                                  WHERE cwr_txt_BoothNumber = L.lay_txt_BoothNumber AND cwr_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND cwr_bln_Sunday = 1) OR (D.DayNo = 2 AND cwr_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND cwr_bln_Tuesday = 1) OR (D.DayNo = 4 AND cwr_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND cwr_bln_Thursday = 1) OR (D.DayNo = 6 AND cwr_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND cwr_bln_Saturday = 1))
-                                    AND ((cwr_dtm_RentalStartDate < D.NextDate AND cwr_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (cwr_bln_BoothReserved = 1 AND cwr_dtm_RentalEndDate < D.MarketDate
-                                             AND cwr_dtm_RentalEndDate >= D.ReservedFromDate)))
-                       OR EXISTS (SELECT 1 FROM MonthlyRentals
-                                  WHERE mrn_txt_BoothNumber = L.lay_txt_BoothNumber AND mrn_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND mrn_bln_Sunday = 1) OR (D.DayNo = 2 AND mrn_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND mrn_bln_Tuesday = 1) OR (D.DayNo = 4 AND mrn_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND mrn_bln_Thursday = 1) OR (D.DayNo = 6 AND mrn_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND mrn_bln_Saturday = 1))
-                                    AND ((mrn_dtm_RentalStartDate < D.NextDate AND mrn_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (mrn_bln_BoothReserved = 1 AND mrn_txt_RentalYearMonth < D.YearMonth
-                                             AND mrn_txt_RentalYearMonth >= D.ReservedFromMonth)))
-                       OR EXISTS (SELECT 1 FROM CombinedMonthlyRentals
-                                  WHERE cmr_txt_BoothNumber = L.lay_txt_BoothNumber AND cmr_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND cmr_bln_Sunday = 1) OR (D.DayNo = 2 AND cmr_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND cmr_bln_Tuesday = 1) OR (D.DayNo = 4 AND cmr_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND cmr_bln_Thursday = 1) OR (D.DayNo = 6 AND cmr_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND cmr_bln_Saturday = 1))
-                                    AND ((cmr_dtm_RentalStartDate < D.NextDate AND cmr_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (cmr_bln_BoothReserved = 1 AND cmr_txt_RentalYearMonth < D.YearMonth
-                                             AND cmr_txt_RentalYearMonth >= D.ReservedFromMonth))))))
-
-    SELECT BoothNumber,
-           BoothType,
-           CONVERT(money, Charge) AS Charge,
-           BoothDescription,
-           CONVERT(money, SalesTax + TaxOnSecond) AS SalesTax,
-           CONVERT(money, SecondLevelTax) AS SecondLevelTax,
-           CONVERT(money, 0) AS OtherRentalSalesTax,
-           CONVERT(money, 0) AS OtherRentalSecondTax,
-           CONVERT(money, CONVERT(decimal(12, 2), Charge / @DayCount)) AS ChargePerDay,
-           @DayCount AS MarketDays,
-           CONVERT(money, Charge + SalesTax + TaxOnSecond + SecondLevelTax) AS Total,
-           @AutoCheckIn AS AutoCheckIn
-    FROM #Available
-    ORDER BY BoothNumber
+    EXEC SPR_MR_ListAvailableBooths 'MonthlyRentalCharges', 'mrc', @MarketDates, @ChargeColumns,
+        @WeeklyReservationPeriod, @MonthlyReservationPeriod, @BoothNumber, @PartId, @BoothNotIn
 END
 GO
 
@@ -565,140 +272,8 @@ CREATE PROCEDURE SPR_MR_GetAvailableBoothsCombinedMonthly
     @DayChargeColumns varchar(max) = ''
 AS
 BEGIN
-    DECLARE @sql varchar(max)
-    DECLARE @Today datetime
-    DECLARE @FirstDate datetime
-    DECLARE @DayCount int
-    DECLARE @RentalTaxable int
-    DECLARE @SalesTaxPct decimal(9, 4)
-    DECLARE @SecondTaxable int
-    DECLARE @SecondTaxPct decimal(9, 4)
-    DECLARE @TaxOnSecond int
-    DECLARE @CheckInVendor int
-    DECLARE @AutoCheckIn varchar(5)
-
-    SET @WeeklyReservationPeriod = ISNULL(@WeeklyReservationPeriod, 0)
-    SET @MonthlyReservationPeriod = ISNULL(@MonthlyReservationPeriod, 0)
-    SET @BoothNumber = ISNULL(@BoothNumber, '')
-    SET @PartId = ISNULL(@PartId, '')
-    SET @BoothNotIn = ISNULL(@BoothNotIn, '')
-    SET @ChargeColumns = ISNULL(@ChargeColumns, '')
-    IF LEFT(@ChargeColumns, 1) = '+'
-        SET @ChargeColumns = '0' + @ChargeColumns
-    IF @ChargeColumns = ''
-        SET @ChargeColumns = '0'
-
-    SELECT brd_dtm_RentalDate AS MarketDate INTO #MarketDates FROM BoothRentalDates WHERE 1 = 0
-    IF ISNULL(@MarketDates, '') <> ''
-    BEGIN
-        SET @sql = 'INSERT INTO #MarketDates (MarketDate) SELECT CONVERT(datetime, ' + REPLACE(@MarketDates, ',', ') UNION ALL SELECT CONVERT(datetime, ') + ')'
-        EXEC (@sql)
-    END
-
-    SELECT cmc_txt_BoothType AS BoothType, cmc_cur_JanCharge AS Charge INTO #BoothCharges FROM CombinedMonthlyCharges WHERE 1 = 0
-    SET @sql = 'INSERT INTO #BoothCharges (BoothType, Charge) SELECT cmc_txt_BoothType, ISNULL(' + @ChargeColumns + ', 0) FROM CombinedMonthlyCharges'
-    EXEC (@sql)
-
-    SELECT DISTINCT CONVERT(datetime, CONVERT(varchar(10), MarketDate, 101)) AS MarketDate INTO #Dates FROM #MarketDates
-    SELECT MarketDate,
-           DATEADD(d, 1, MarketDate) AS NextDate,
-           DATEPART(dw, MarketDate) AS DayNo,
-           LEFT(CONVERT(varchar(8), MarketDate, 112), 6) AS YearMonth,
-           LEFT(CONVERT(varchar(8), DATEADD(m, -@MonthlyReservationPeriod, MarketDate), 112), 6) AS ReservedFromMonth,
-           DATEADD(d, -7 * @WeeklyReservationPeriod, MarketDate) AS ReservedFromDate
-    INTO #Days
-    FROM #Dates
-
-    SET @Today = CONVERT(datetime, CONVERT(varchar(10), GETDATE(), 101))
-    SET @FirstDate = (SELECT MIN(MarketDate) FROM #Days)
-    SET @DayCount = (SELECT COUNT(*) FROM #Days)
-    SET @RentalTaxable = ISNULL((SELECT CASE WHEN spm_bln_RentalTaxable = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    SET @SalesTaxPct = ISNULL((SELECT spm_num_RentalTaxPercentage FROM Sysparms), 0)
-    SET @SecondTaxable = ISNULL((SELECT CASE WHEN spm_bln_RentalSecondTaxable = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    SET @SecondTaxPct = ISNULL((SELECT spm_num_RentalSecondTaxPercentage FROM Sysparms), 0)
-    SET @TaxOnSecond = ISNULL((SELECT CASE WHEN spm_bln_ApplyRentalTaxOnSecond = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    SET @CheckInVendor = ISNULL((SELECT CASE WHEN spm_bln_CheckInVendor = 1 THEN 1 ELSE 0 END FROM Sysparms), 0)
-    IF @CheckInVendor = 1 AND @FirstDate = @Today
-        SET @AutoCheckIn = 'True'
-    ELSE
-        SET @AutoCheckIn = 'False'
-
-    SELECT L.lay_txt_BoothNumber AS BoothNumber,
-           LEFT(L.lay_txt_BoothType, 10) AS BoothType,
-           C.Charge AS Charge,
-           ISNULL(B.btp_txt_BoothDescription, '') AS BoothDescription,
-           CASE WHEN @RentalTaxable = 1 AND B.btp_bln_SalesTaxApplicable = 1
-                THEN CONVERT(decimal(12, 2), C.Charge * @SalesTaxPct / 100) ELSE 0 END AS SalesTax,
-           CASE WHEN @SecondTaxable = 1 AND B.btp_bln_SecondLevelTaxApplicable = 1
-                THEN CONVERT(decimal(12, 2), C.Charge * @SecondTaxPct / 100) ELSE 0 END AS SecondLevelTax,
-           CASE WHEN @TaxOnSecond = 1 AND @SecondTaxable = 1 AND B.btp_bln_SecondLevelTaxApplicable = 1
-                THEN CONVERT(decimal(12, 2), CONVERT(decimal(12, 2), C.Charge * @SecondTaxPct / 100) * @SalesTaxPct / 100) ELSE 0 END AS TaxOnSecond
-    INTO #Available
-    FROM Layouts L
-    INNER JOIN BoothTypes B ON B.btp_txt_BoothType = L.lay_txt_BoothType
-    INNER JOIN #BoothCharges C ON C.BoothType = L.lay_txt_BoothType
-    WHERE (@PartId = '' OR CONVERT(varchar(20), L.lay_num_PartId) = @PartId)
-      AND (@BoothNumber = '' OR L.lay_txt_BoothNumber LIKE @BoothNumber + '%')
-      AND ',' + REPLACE(REPLACE(@BoothNotIn, '''', ''), ' ', '') + ',' NOT LIKE '%,' + REPLACE(L.lay_txt_BoothNumber, ' ', '') + ',%'
-      AND EXISTS (SELECT 1 FROM #Days)
-      AND NOT EXISTS
-          (SELECT 1 FROM #Days D
-           WHERE EXISTS (SELECT 1 FROM BoothRentalDates
-                         WHERE brd_txt_BoothNumber = L.lay_txt_BoothNumber AND brd_num_DeletionLog = 0 AND brd_bln_Absentee = 0
-                           AND brd_dtm_RentalDate >= D.MarketDate AND brd_dtm_RentalDate < D.NextDate)
-              OR EXISTS (SELECT 1 FROM DailyRentals
-                         WHERE drn_txt_BoothNumber = L.lay_txt_BoothNumber AND drn_num_DeletionLog = 0
-                           AND drn_dtm_RentalDay >= D.MarketDate AND drn_dtm_RentalDay < D.NextDate)
-              OR (NOT EXISTS (SELECT 1 FROM OnHoldSpaces
-                              WHERE ohs_txt_BoothNumber = L.lay_txt_BoothNumber AND ohs_bln_Rented = 0 AND ohs_bln_Deleted = 0
-                                AND ohs_dtm_OnHoldDay >= D.MarketDate AND ohs_dtm_OnHoldDay < D.NextDate)
-                  AND (EXISTS (SELECT 1 FROM WeeklyRentals
-                               WHERE wrn_txt_BoothNumber = L.lay_txt_BoothNumber AND wrn_num_DeletionLog = 0
-                                 AND ((wrn_dtm_RentalWeekday >= D.MarketDate AND wrn_dtm_RentalWeekday < D.NextDate)
-                                      OR (wrn_bln_BoothReserved = 1 AND DATEPART(dw, wrn_dtm_RentalWeekday) = D.DayNo
-                                          AND wrn_dtm_RentalWeekday < D.MarketDate AND wrn_dtm_RentalWeekday >= D.ReservedFromDate)))
-                       OR EXISTS (SELECT 1 FROM CombinedWeeklyRentals
-                                  WHERE cwr_txt_BoothNumber = L.lay_txt_BoothNumber AND cwr_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND cwr_bln_Sunday = 1) OR (D.DayNo = 2 AND cwr_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND cwr_bln_Tuesday = 1) OR (D.DayNo = 4 AND cwr_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND cwr_bln_Thursday = 1) OR (D.DayNo = 6 AND cwr_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND cwr_bln_Saturday = 1))
-                                    AND ((cwr_dtm_RentalStartDate < D.NextDate AND cwr_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (cwr_bln_BoothReserved = 1 AND cwr_dtm_RentalEndDate < D.MarketDate
-                                             AND cwr_dtm_RentalEndDate >= D.ReservedFromDate)))
-                       OR EXISTS (SELECT 1 FROM MonthlyRentals
-                                  WHERE mrn_txt_BoothNumber = L.lay_txt_BoothNumber AND mrn_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND mrn_bln_Sunday = 1) OR (D.DayNo = 2 AND mrn_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND mrn_bln_Tuesday = 1) OR (D.DayNo = 4 AND mrn_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND mrn_bln_Thursday = 1) OR (D.DayNo = 6 AND mrn_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND mrn_bln_Saturday = 1))
-                                    AND ((mrn_dtm_RentalStartDate < D.NextDate AND mrn_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (mrn_bln_BoothReserved = 1 AND mrn_txt_RentalYearMonth < D.YearMonth
-                                             AND mrn_txt_RentalYearMonth >= D.ReservedFromMonth)))
-                       OR EXISTS (SELECT 1 FROM CombinedMonthlyRentals
-                                  WHERE cmr_txt_BoothNumber = L.lay_txt_BoothNumber AND cmr_bln_Deleted = 0
-                                    AND ((D.DayNo = 1 AND cmr_bln_Sunday = 1) OR (D.DayNo = 2 AND cmr_bln_Monday = 1)
-                                         OR (D.DayNo = 3 AND cmr_bln_Tuesday = 1) OR (D.DayNo = 4 AND cmr_bln_Wednesday = 1)
-                                         OR (D.DayNo = 5 AND cmr_bln_Thursday = 1) OR (D.DayNo = 6 AND cmr_bln_Friday = 1)
-                                         OR (D.DayNo = 7 AND cmr_bln_Saturday = 1))
-                                    AND ((cmr_dtm_RentalStartDate < D.NextDate AND cmr_dtm_RentalEndDate >= D.MarketDate)
-                                         OR (cmr_bln_BoothReserved = 1 AND cmr_txt_RentalYearMonth < D.YearMonth
-                                             AND cmr_txt_RentalYearMonth >= D.ReservedFromMonth))))))
-
-    SELECT BoothNumber,
-           BoothType,
-           CONVERT(money, Charge) AS Charge,
-           BoothDescription,
-           CONVERT(money, SalesTax + TaxOnSecond) AS SalesTax,
-           CONVERT(money, SecondLevelTax) AS SecondLevelTax,
-           CONVERT(money, 0) AS OtherRentalSalesTax,
-           CONVERT(money, 0) AS OtherRentalSecondTax,
-           CONVERT(money, CONVERT(decimal(12, 2), Charge / @DayCount)) AS ChargePerDay,
-           @DayCount AS MarketDays,
-           CONVERT(money, Charge + SalesTax + TaxOnSecond + SecondLevelTax) AS Total,
-           @AutoCheckIn AS AutoCheckIn
-    FROM #Available
-    ORDER BY BoothNumber
+    EXEC SPR_MR_ListAvailableBooths 'CombinedMonthlyCharges', 'cmc', @MarketDates, @ChargeColumns,
+        @WeeklyReservationPeriod, @MonthlyReservationPeriod, @BoothNumber, @PartId, @BoothNotIn
 END
 GO
 
