@@ -388,7 +388,9 @@ GO
 -- own due date falls due), spm_num_GracePeriod (days after the due date before the fee runs),
 -- spm_num_LateFeeAmount (an amount when spm_bln_FixedAmount is set, else a percentage of the
 -- balance due), spm_bln_FlatFee (charged once; otherwise once for every month begun since the
--- fee started to run). No fee for a vendor with ven_bln_ExemptLateFee or without a balance due.
+-- fee started to run). The fees already charged on the vendor's receipts billed since the fee
+-- started to run are taken off, never below 0. No fee for a vendor with ven_bln_ExemptLateFee or
+-- without a balance due.
 CREATE PROCEDURE MRA_VendorLateFeeAmount
     @VendorId bigint = 0
 AS
@@ -406,6 +408,7 @@ BEGIN
     DECLARE @Late datetime
     DECLARE @Months int
     DECLARE @Fee money
+    DECLARE @Charged money
     DECLARE @Accrued varchar(10)
 
     SET @Today = CONVERT(datetime, CONVERT(varchar(10), GETDATE(), 101))
@@ -442,6 +445,12 @@ BEGIN
                     SET @Months = @Months + 1
                 SET @Fee = @Fee * @Months
             END
+            SET @Charged = ISNULL((SELECT SUM(arc_cur_LateFeeAmount) FROM AccountReceipts
+                                   WHERE arc_num_VendorId = @VendorId AND arc_bln_Deleted = 0
+                                     AND arc_dtm_BillDate >= @Late), 0)
+            SET @Fee = @Fee - @Charged
+            IF @Fee < 0
+                SET @Fee = 0
             IF @Fee > 0
                 SET @Accrued = CONVERT(varchar(10), @Late, 101)
         END

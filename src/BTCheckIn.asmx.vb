@@ -968,7 +968,7 @@ Public Class BTCheckIn
     Public Function LoadAllVendors(ByVal SortOrder As String) As String
         Dim StrReturn As String
 
-        StrReturn = clsMarketWalkThrough.LoadMarketWalkThrough()
+        StrReturn = ClsVendors.LoadAllVendors(SortOrder)
 
         Return StrReturn
 

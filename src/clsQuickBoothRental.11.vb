@@ -150,7 +150,7 @@ Partial Public Class clsQuickBoothRental
             Else
                 sqlString.Append(" arc_dtm_BillDate, arc_dtm_SystemDate, arc_dtm_SystemTime) ")
             End If
-            sqlString.Append(" VALUES (@VendorId, " & CInt(UserId) & ", " & Val(dblMemberID) & ", 1, @PCName, ")
+            sqlString.Append(" VALUES (@VendorId, " & CInt(UserId) & ", " & Val(-1 * dblMemberID) & ", 1, @PCName, ")
             If ModeOfPayment.Equals("3") Then
                 sqlString.Append("'" & DtmToday & "','" & DtmToday & "','" & conversiontime & "',@ChequeNumber)")
             Else
@@ -262,7 +262,7 @@ Partial Public Class clsQuickBoothRental
                             sqlString.Append(" drn_num_DeletionLog, drn_cur_RentalCharges, drn_cur_SalesTax, drn_num_Category) ")
                             sqlString.Append(" VALUES ('" & strBoothType & "',@BoothNumber,@VendorId, ")
                             sqlString.Append(" @RentalDay," & strProductId & ",'" & strAccReceiptId & "',")
-                            sqlString.Append(" 0,'" & dblRentalCharge & "','" & dblNetAmount & "'," & strBoothCategory & ")")
+                            sqlString.Append(" 0,'" & dblRentalCharge & "','" & dblSalesTaxRental & "'," & strBoothCategory & ")")
                             cmd.Parameters.Clear()
                             cmd.Parameters.AddWithValue("@BoothNumber", strRentalBoothNumber)
                             cmd.Parameters.AddWithValue("@VendorId", VendorId)

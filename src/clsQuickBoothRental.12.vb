@@ -282,7 +282,7 @@ Partial Public Class clsQuickBoothRental
                         sqlCmd.Parameters.Clear()
                         strSQL.Append(" VALUES (@BoothType, @BoothNumber, @VendorId, ")
                         strSQL.Append(" @RentalDate, @ProdId, @Verisign,")
-                        strSQL.Append(" 0,'" & AdvReceivedBoothCharge & "','" & PayTotalRentalSalesTax & "', @BoothCategory)")
+                        strSQL.Append(" 0,'" & AdvReceivedBoothCharge & "','" & Taxes & "', @BoothCategory)")
                         sqlCmd.Parameters.AddWithValue("@BoothType", BoothType)
                         sqlCmd.Parameters.AddWithValue("@BoothNumber", ReceivedBooth)
                         sqlCmd.Parameters.AddWithValue("@VendorId", VendorId)

@@ -280,7 +280,7 @@ Partial Public Class clsQuickBoothRental
                         sbData.Append(" drn_num_DeletionLog, drn_cur_RentalCharges, drn_cur_SalesTax, drn_num_Category) ")
                         sbData.Append(" VALUES (@BoothType, @BoothNumber, @VendorId, ")
                         sbData.Append(" @RentalDate, @ProductId, @AccountReceiptId,")
-                        sbData.Append(" 0,'" & dblRentalAmt & "','" & dblTotalSalesTax & "', @Category)")
+                        sbData.Append(" 0,'" & dblRentalAmt & "','" & dblSalesTax & "', @Category)")
 
                         cmd1.Parameters.Clear()
                         AddTextParameter(cmd1, "@BoothType", strBoothType)
@@ -483,7 +483,7 @@ Partial Public Class clsQuickBoothRental
         Try
             Dim dblOnAccountUpdate As Double = 0.0
 
-            dblOnAccountUpdate = Val(dblTPriorBalance + dblTotalSubtotal + dblTTotal) - dblTAmountPaid
+            dblOnAccountUpdate = Val(dblTPriorBalance + dblTotalSubtotal + dblTotalSalesTax + dblTTotal) - dblTAmountPaid
 
             dblOnAccountUpdate = -1 * dblOnAccountUpdate
             sbData.Clear()

@@ -261,7 +261,7 @@ Partial Public Class clsQuickBoothRental
                 strInsertCommand.Append(" drn_num_DeletionLog, drn_cur_RentalCharges, drn_cur_SalesTax, drn_num_Category) ")
                 strInsertCommand.Append(" VALUES ('" & strBoothCategory & "',@BoothNumber,@VendorId, ")
                 strInsertCommand.Append(" @RentalDate," & strProductId & ",'" & AccountReceiptId & "',")
-                strInsertCommand.Append(" 0,@BoothCharge,'" & decBoothTotalAmount & "'," & strBoothType & ")")
+                strInsertCommand.Append(" 0,@BoothCharge,'" & decBoothUnitTax & "'," & strBoothType & ")")
 
                 objDBFunctions.SQLQuery = strInsertCommand.ToString
                 cmdDBParameter.CommandText = strInsertCommand.ToString

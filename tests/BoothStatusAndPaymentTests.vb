@@ -136,6 +136,8 @@ Public Class BoothStatusAndPaymentTests
                 Dim row = Db.Rows("SELECT arc_cur_Paid, arc_cur_LateFeeAmount, arc_dtm_PaymentDueDate FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @r", "@r", CInt(answer(0))).Rows(0)
                 Assert.Equal(New Object() {50D, 20D, due}, row.ItemArray)
                 Assert.Equal(-70D, Balance(4020))
+                ' The fee taken with the payment is not charged again: 2 x 10% of $70 less the $20 charged.
+                Assert.Equal("J Late:No Booths booked for this day:$70.00:$0.00:$70.00:True", Post("GetVendorDue", "Vendor_ID", "4020"))
             End Sub)
     End Sub
 

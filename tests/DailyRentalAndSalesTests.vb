@@ -206,6 +206,32 @@ Public Class DailyRentalAndSalesTests
         Assert.Equal({"K502|KOT|$0.00|$0.00|$0.00|$0.00|$20.00"}, outside())
     End Sub
 
+    ' J20, J21: with booth tax on, each daily rental row keeps its own booth's tax, the receipt shows
+    ' the balance owed before it, and an outside booth's tax is owed on the account too.
+    <Fact>
+    Public Sub DailyRentalsKeepEachBoothsTax()
+        AddBooths("KTaxPart", "KTT", "K801", "K802", "K803", "K804", "K805", "K806", "K807", "K808")
+        For Each vendor In {5801, 5803, 5805, 5807}
+            AddVendor(vendor)
+        Next
+        Db.Rows("UPDATE Vendors SET ven_cur_OnAccount = -20 WHERE ven_seq_VendorId IN (5803, 5807)")
+        Dim twoDays = Function(first As String, second As String) first & ":KTT:" & Day & ":$25.00;" & second & ":KTT:" & NextDay & ":$20.00;"
+        Db.Rows("UPDATE SysParms SET spm_bln_RentalTaxable = 1, spm_num_RentalTaxPercentage = 10")
+        Try
+            Assert.Equal({"2.50", "2.50"}, Taxes(Qbor("K801,K802", "KPC801", "", "", "", "1", "")))
+            Dim receipt = SaveDaily("Save_QBOR_Daily", 5803, "KPC803", twoDays("K803", "K804"), "", "", "", "OtherItemBooths", "", "CCTransactionType", "")
+            Assert.Equal({"2.50", "2.00"}, Taxes(receipt))
+            Assert.Equal(20D, CDec(Db.Value("SELECT arc_cur_PriorBalance FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @r", "@r", CInt(receipt))))
+            Assert.Equal({"2.50", "2.00"}, Taxes(SaveDaily("Save_QBOR_Daily_With_Payments", 5805, "KPC805", twoDays("K805", "K806"), "", "", "", "OtherItemBooths", "", "CCTransactionType", "", "PaidAmount", "49.50")))
+            ' Outside booths: 20 owed + 40 rent + 4 tax - 50 paid.
+            Assert.Equal({"2.00", "2.00"}, Taxes(SaveDaily("Save_QBOR_Daily_OutSideBooths", 5807, "KPC807", "K807:KTT:" & NextDay & ":$20.00;K808:KTT:" & NextDay & ":$20.00;", "", "", "",
+                                                        "OtherItemBooths", "", "CCTransactionType", "", "VenPaidAmt", "50")))
+            Assert.Equal(-14D, CDec(Db.Value("SELECT ven_cur_OnAccount FROM Vendors WHERE ven_seq_VendorId = 5807")))
+        Finally
+            Db.Rows("UPDATE SysParms SET spm_bln_RentalTaxable = 0, spm_num_RentalTaxPercentage = 0")
+        End Try
+    End Sub
+
     ' J20, J21, J25, J32: markets named by id in SysParms stamp their sales with their own time zone.
     <Fact>
     Public Sub StampsSalesWithTheMarketsTimeZone()
@@ -411,6 +437,10 @@ Public Class DailyRentalAndSalesTests
     Private Shared Function Items(receipt As String) As String()
         Return Texts("SELECT dor_num_OtherRentalChargeId, dor_num_Quantity, dor_cur_UnitPrice, dor_txt_BoothNumber, dor_txt_Reference FROM DailyOtherRentals " &
                      "WHERE dor_num_AccountRecieptId = @r ORDER BY dor_cur_UnitPrice", "@r", receipt)
+    End Function
+
+    Private Shared Function Taxes(receipt As String) As String()
+        Return Texts("SELECT drn_cur_SalesTax FROM DailyRentals WHERE drn_num_AccountReceiptId = @r ORDER BY drn_dtm_RentalDay, drn_txt_BoothNumber", "@r", receipt)
     End Function
 
     Private Shared Function Paid(receipt As String) As String()

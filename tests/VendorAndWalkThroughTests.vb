@@ -147,6 +147,7 @@ Public Class VendorAndWalkThroughTests
     Public Sub WalksTheMarket()
         AddVendor(7301, "Nwalk Ann")
         AddVendor(7302, "Nwalk Bob")
+        AddVendor(7300, "Nwalk Dee")
         AddUser(7301, "Nwalker")
         Db.Rows("INSERT INTO RegisteredDevices (reg_txt_mac, reg_txt_pcname, reg_bln_allow) VALUES ('NW:01', 'Nwtablet', 1)")
         Dim product = AddProduct("Nwgoods", "Nwcat")
@@ -164,7 +165,10 @@ Public Class VendorAndWalkThroughTests
             Assert.Equal(CStr(walk), Post("SaveWalkThroughHeader", "Str_MW_UserID", "7301", "strAndroidDevId", "NW:01", "WalkID", ""))
             Assert.Equal("Nwtablet", CStr(Db.Value("SELECT mwt_txt_DeviceID FROM MarketWalkthrough WHERE mwt_seq_WalkthroughID = @w", "@w", walk)))
             Assert.StartsWith(walk & "<> Nwalker<> " & Today & "<> <> Pending;", Post("LoadMarketWalkThroughs"))
-            Assert.Equal(Post("LoadMarketWalkThroughs"), Post("LoadAllVendors", "SortOrder", "1"))
+            ' The walker's vendor list: "id : name;", by id (SortOrder 1) or else by name.
+            Dim vendors = Function(order As String) Post("LoadAllVendors", "SortOrder", order).Split(";"c).Where(Function(v) {"7300", "7301", "7302"}.Contains(v.Split(" "c)(0))).ToArray()
+            Assert.Equal({"7300 : Nwalk Dee", "7301 : Nwalk Ann", "7302 : Nwalk Bob"}, vendors("1"))
+            Assert.Equal({"7301 : Nwalk Ann", "7302 : Nwalk Bob", "7300 : Nwalk Dee"}, vendors("2"))
 
             For count = 1 To 2
                 Assert.Equal(CStr(count), Post("SaveWalkThroughObservationDetails", "WalkID", CStr(walk), "StrVenId", "7301", "StrVendorName", "Nwalk Ann",
