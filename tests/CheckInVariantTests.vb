@@ -26,7 +26,7 @@ Public Class CheckInVariantTests
     Public Sub WeltarexChecksInBookedAndReservedBoothsWithPayment()
         Vendor(3001, "HWelt A", 0D, "H1B", 1, "H1O", 3)
         Db.Rows("INSERT INTO VendorProducts (vpr_num_VendorId, vpr_num_ProductId, vpr_num_Priority) VALUES (3001, @p, 0)", "@p", productId)
-        Db.Rows("INSERT INTO Layouts (lay_txt_BoothNumber, lay_txt_BoothType, lay_num_PartId) VALUES ('H1R', 'HV', 1)")
+        Db.Rows("INSERT INTO Layouts (lay_txt_BoothNumber, lay_txt_BoothType, lay_num_PartId) VALUES ('H1R', 'HV', 0)")
         Db.Rows("INSERT INTO WeeklyRentals (wrn_txt_BoothNumber, wrn_txt_BoothType, wrn_num_VendorId, wrn_dtm_RentalWeekday, wrn_num_ProductId, wrn_bln_BoothReserved, wrn_cur_RentalCharges) " &
                 "VALUES ('H1R', 'HV', 3001, @d, @p, 1, 25)", "@d", Date.Today.AddDays(-7), "@p", productId)
         Dim weeks = Db.Value("SELECT spm_num_MaxReservedWeeks FROM SysParms")
@@ -114,7 +114,7 @@ Public Class CheckInVariantTests
     <Fact>
     Public Sub SymetoChecksInEveryBookingOnThePaymentReceipt()
         Vendor(3104, "HSym D", -50D, "H3D", 1, "H3M", 2, "H3W", 3, "H3C", 4, "H3X", 1)
-        Db.Rows("INSERT INTO Layouts (lay_txt_BoothNumber, lay_txt_BoothType, lay_num_PartId) VALUES ('H3R', 'HV', 1)")
+        Db.Rows("INSERT INTO Layouts (lay_txt_BoothNumber, lay_txt_BoothType, lay_num_PartId) VALUES ('H3R', 'HV', 0)")
         Db.Rows("INSERT INTO MonthlyRentals (mrn_txt_BoothType, mrn_txt_BoothNumber, mrn_num_VendorId, mrn_txt_RentalYearMonth, mrn_bln_" & Date.Today.DayOfWeek.ToString() &
                 ", mrn_bln_BoothReserved, mrn_num_ProductId) VALUES ('HV', 'H3R', 3104, @m, 1, 1, @p)", "@m", Date.Today.AddMonths(-1).ToString("yyyyMM", En), "@p", productId)
         Dim months = Db.Value("SELECT spm_num_MaxReservedMonths FROM SysParms")
@@ -229,7 +229,7 @@ Public Class CheckInVariantTests
         Db.Rows("INSERT INTO Vendors (ven_seq_VendorId, ven_txt_VendorName, ven_cur_OnAccount) VALUES (@v, @n, @b)", "@v", id, "@n", name, "@b", balance)
         For i = 0 To bookings.Length - 1 Step 2
             Dim booth = CStr(bookings(i))
-            Db.Rows("INSERT INTO Layouts (lay_txt_BoothNumber, lay_txt_BoothType, lay_num_PartId) VALUES (@b, 'HV', 1)", "@b", booth)
+            Db.Rows("INSERT INTO Layouts (lay_txt_BoothNumber, lay_txt_BoothType, lay_num_PartId) VALUES (@b, 'HV', 0)", "@b", booth)
             Db.Rows("INSERT INTO AccountReceipts (arc_num_VendorId, arc_txt_VendorName, arc_txt_PCName, arc_bln_ReservedOnly) VALUES (@v, @n, @b, @o)",
                     "@v", id, "@n", name, "@b", booth, "@o", booth.EndsWith("O") OrElse booth.EndsWith("P"))
             Db.Rows("INSERT INTO BoothRentalDates (brd_num_AccountReceiptId, brd_num_VendorId, brd_txt_BoothNumber, brd_txt_BoothType, brd_num_Category, brd_num_RentalType, " &
