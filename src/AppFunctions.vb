@@ -94,7 +94,7 @@ Public Class AppFunctions
         Dim blnStringSQInjectList As Boolean = False
         Try
             For iSqlToInjectList As Integer = 0 To strSQLInjectCheckList.Count - 1
-                If strCheckstring.ToUpper.IndexOf(strSQLInjectCheckList(iSqlToInjectList)) <> -1 Then
+                If strCheckstring.ToUpper.IndexOf(CStr(strSQLInjectCheckList(iSqlToInjectList)).ToUpper) <> -1 Then
                     blnStringSQInjectList = True
                     Exit For
                 End If
@@ -134,6 +134,7 @@ Public Class AppFunctions
             Return False
         Finally
             strbMesage = Nothing
+            If objstreamWriter IsNot Nothing Then objstreamWriter.Close()
             objstreamWriter = Nothing
         End Try
         Return True
