@@ -407,6 +407,7 @@ Public Class BTCheckIn
                 StrReturnInfo = Str_ValidateVendor & ":" & BoothInfoString & ":" & FormatCurrency(VendorBalance, 2, , True) & ":" & FormatCurrency(Val(LateFeeAmount), 2, True) & ":" & FormatCurrency(Val(VendorBalance) + Val(LateFeeAmount), 2, , True) & ":" & ApplicableLateFee
             End If
         Catch ex As Exception
+            ClsGeneral.LogEntry(Vendor_ID & " >> GetVendorDue: " & ex.ToString(), appSettings("LogFile") & "MobilRental Log\MRA_GENERAL_" & Format(Now(), "MMM").ToUpper() & ".txt")
             StrReturnInfo = "User inconvenience regretted !"
         End Try
 
