@@ -88,7 +88,7 @@ Public Class ClsTransactions
             If oDataSet.Tables(0).Rows.Count > 0 Then
 
                 For intCnt = 0 To CInt(oDataSet.Tables(0).Rows.Count) - 1
-                    ReturnString = oDataSet.Tables(0).Rows(0).Item(0) & ":" & oDataSet.Tables(0).Rows(0).Item(1) & ":" & oDataSet.Tables(0).Rows(0).Item(2) & ";"
+                    ReturnString = oDataSet.Tables(0).Rows(0).Item(0).ToString
                 Next
             Else
                 ReturnString = CStr(0)
