@@ -237,8 +237,7 @@ Public Class ClsVendorNotes
             pObjSQLStr.Clear()
             pObjSQLStr.Append(" SELECT vno_seq_NotesId,ven_txt_VendorName,convert(varchar(10),vno_dtm_EntryDate,101),vno_mem_Notes,usr_txt_Name ")
             pObjSQLStr.Append(" FROM VendorNotes inner join Vendors on Vendors.ven_seq_VendorId = VendorNotes.vno_num_VendorId")
-            ' CInt throws for ids beyond Int32. The catch then returns whatever has built up,
-            ' which is "" if the error happens before the loop.
+            ' CInt throws for ids beyond Int32. The catch then returns "0".
             pObjSQLStr.Append(" inner join Users on Users.usr_num_UserId = VendorNotes.vno_num_UserId WHERE vno_num_VendorId = " & CInt(VendorID))
             pObjSQLStr.Append(" Order By vno_seq_NotesId Desc")
 
@@ -272,6 +271,7 @@ Public Class ClsVendorNotes
 
         Catch ex As Exception
             strListOfVendorNotes = 0
+            Return "0"
 
         End Try
 
