@@ -25,6 +25,7 @@ Public Class clsBoothStatus
         BoothType = String.Empty
         Price = String.Empty
 
+        Dim connection As SqlConnection = New SqlConnection(_connStr)
         connection.Open()
         cmd.Connection = connection
         Try
@@ -77,6 +78,7 @@ Public Class clsBoothStatus
         CurVenBal = String.Empty
         BalDue = String.Empty
 
+        Dim connection As SqlConnection = New SqlConnection(_connStr)
         connection.Open()
         cmd.Connection = connection
         Try
