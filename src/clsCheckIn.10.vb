@@ -320,13 +320,14 @@ Partial Public Class clsCheckIn
             Try
                 'selecting serial id of recently inserted row
                 SelectQuery.Clear()
-                ' The new receipt is found again by date plus the SystemTime string, which has
+                ' The new receipt is found again by vendor, date and the SystemTime string, which has
                 ' one-second resolution. SystemTime must stay the same value that was inserted,
                 ' and the first matching row is taken.
                 SelectQuery.Append(" SELECT arc_seq_AccountReceiptId ")
                 SelectQuery.Append(" FROM AccountReceipts ")
                 SelectQuery.Append(" WHERE CONVERT(VARCHAR(12), arc_dtm_SystemDate, 101) = CONVERT(VARCHAR(12), @SystemDate, 101) ")
                 SelectQuery.Append(" AND arc_dtm_SystemTime = @SystemTime ")
+                SelectQuery.Append(" AND arc_num_VendorId = @VendorId ")
 
 
                 cmd.CommandText = SelectQuery.ToString
@@ -335,6 +336,7 @@ Partial Public Class clsCheckIn
                 ' comparison finds it.
                 cmd.Parameters.AddWithValue("@SystemDate", RentalDate)
                 cmd.Parameters.AddWithValue("@SystemTime", SystemTime)
+                cmd.Parameters.AddWithValue("@VendorId", VendorId)
 
                 ds = New DataSet
                 ds.Clear()
@@ -413,7 +415,7 @@ Partial Public Class clsCheckIn
                     cmd.Parameters.AddWithValue("@Category", Category(i))
                     cmd.Parameters.AddWithValue("@RentedFlag", True)
                     cmd.Parameters.AddWithValue("@OrgReceiptId", OrgReceiptId(i))
-                    cmd.Parameters.AddWithValue("@AbsenteeFlag", True)
+                    cmd.Parameters.AddWithValue("@AbsenteeFlag", False)
 
                     cmd.ExecuteNonQuery()
                     cmd.Parameters.Clear()
@@ -426,7 +428,7 @@ Partial Public Class clsCheckIn
                     SelectQuery.Clear()
                     SelectQuery.Append(" UPDATE Boothrentaldates ")
                     SelectQuery.Append(" SET brd_num_DeletionLog = @DeletionLog ")
-                    SelectQuery.Append(" WHERE brd_dtm_RentalDate = @RentalDate ")
+                    SelectQuery.Append(" WHERE CONVERT(DATE, brd_dtm_RentalDate, 101) = CONVERT(DATE, @RentalDate, 101) ")
                     SelectQuery.Append(" AND brd_num_DeletionLog = 0 ")
                     SelectQuery.Append(" AND brd_num_VendorID = @VendorId ")
                     SelectQuery.Append(" AND brd_num_RentalType = @RentalType ")
@@ -570,13 +572,13 @@ Partial Public Class clsCheckIn
                     cmd.Parameters.Clear()
                 Next
 
-                ' With no payment, the account value is set to the negated total charge. A total
-                ' of 35 stores -35.
+                ' With no payment, the negated total charge is added to the account value. A total
+                ' of 35 lowers it by 35.
                 If PaymentAmount = 0 Then
                     'updating sellers account 
                     SelectQuery.Clear()
                     SelectQuery.Append(" UPDATE Vendors ")
-                    SelectQuery.Append(" SET ven_cur_OnAccount = @RentalChargeNegative ")
+                    SelectQuery.Append(" SET ven_cur_OnAccount = ven_cur_OnAccount + @RentalChargeNegative ")
                     SelectQuery.Append(" WHERE ven_seq_VendorID = @VendorId ")
 
                     cmd.CommandText = SelectQuery.ToString
