@@ -12,15 +12,13 @@ END
 GO
 
 -- dbo.GetDatetoYM: year and month (yyyyMM) of @Date moved by @Number months ('m') or days ('d').
--- @Date is text; a text that is not a date (the callers pass a column name in quotes) gives NULL.
-CREATE FUNCTION dbo.GetDatetoYM (@Date varchar(50), @Part char(1), @Number int)
+CREATE FUNCTION dbo.GetDatetoYM (@Date datetime, @Part char(1), @Number int)
 RETURNS varchar(6)
 AS
 BEGIN
     RETURN CASE
-        WHEN ISDATE(@Date) = 0 THEN NULL
-        WHEN @Part = 'm' THEN CONVERT(varchar(6), DATEADD(m, @Number, CONVERT(datetime, @Date)), 112)
-        WHEN @Part = 'd' THEN CONVERT(varchar(6), DATEADD(d, @Number, CONVERT(datetime, @Date)), 112)
+        WHEN @Part = 'm' THEN CONVERT(varchar(6), DATEADD(m, @Number, @Date), 112)
+        WHEN @Part = 'd' THEN CONVERT(varchar(6), DATEADD(d, @Number, @Date), 112)
     END
 END
 GO

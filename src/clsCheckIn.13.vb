@@ -209,14 +209,14 @@ Partial Public Class clsCheckIn
 
                 MonthSql.Append("AND ResM.mrn_txt_BoothNumber NOT IN ")
                 MonthSql.Append("(SELECT wrn_txt_BoothNumber FROM WeeklyRentals WHERE wrn_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND wrn_num_DeletionLog = 0")
-                MonthSql.Append("AND dbo.GetDatetoYM('wrn_dtm_RentalWeekday', 'm', 0)  >= replace(convert(varchar(7),dateadd(m," & AdvMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','')")
-                MonthSql.Append("AND dbo.GetDatetoYM('wrn_dtm_RentalWeekday', 'm', 0)  <='" & strCurrentMonth & "'")
+                MonthSql.Append(" AND dbo.GetDatetoYM(wrn_dtm_RentalWeekday, 'm', 0)  >= replace(convert(varchar(7),dateadd(m," & AdvMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','')")
+                MonthSql.Append(" AND dbo.GetDatetoYM(wrn_dtm_RentalWeekday, 'm', 0)  <='" & strCurrentMonth & "'")
                 MonthSql.Append("AND DatePart(dw,wrn_dtm_RentalWeekDay) = " & intWeek & " )")
 
                 MonthSql.Append(" AND ResM.mrn_txt_BoothNumber NOT IN ")
                 MonthSql.Append(" (SELECT cwr_txt_BoothNumber FROM CombinedWeeklyRentals WHERE cwr_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND cwr_bln_Deleted='False'")
-                MonthSql.Append(" AND dbo.GetDatetoYM('cwr_dtm_RentalWeekDay', 'd', 0)  >= replace(convert(varchar(7),dateadd(m," & AdvMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
-                MonthSql.Append(" AND dbo.GetDatetoYM('cwr_dtm_RentalWeekDay', 'd', 0)  <= '" & strCurrentMonth & "'")
+                MonthSql.Append(" AND dbo.GetDatetoYM(cwr_dtm_RentalWeekDay, 'd', 0)  >= replace(convert(varchar(7),dateadd(m," & AdvMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
+                MonthSql.Append(" AND dbo.GetDatetoYM(cwr_dtm_RentalWeekDay, 'd', 0)  <= '" & strCurrentMonth & "'")
                 MonthSql.Append(" AND cwr_bln_" & WeekdayName(intWeek, False, FirstDayOfWeek.Sunday) & " = 'True' )")
 
 
@@ -228,8 +228,8 @@ Partial Public Class clsCheckIn
 
                 MonthSql.Append(" AND ResM.mrn_txt_BoothNumber NOT IN ")
                 MonthSql.Append(" (SELECT drn_txt_BoothNumber FROM DailyRentals WHERE drn_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND drn_num_DeletionLog = 0 AND DatePart(dw,drn_dtm_Rentalday)=" & intWeek & "")
-                MonthSql.Append(" AND dbo.GetDatetoYM('drn_dtm_RentalDay', 'm', 0) >= replace(convert(varchar(7),dateadd(m," & AdvMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
-                MonthSql.Append(" AND dbo.GetDatetoYM('drn_dtm_RentalDay', 'm', 0) <='" & strCurrentMonth & "' AND drn_num_DeletionLog = 0 )")
+                MonthSql.Append(" AND dbo.GetDatetoYM(drn_dtm_RentalDay, 'm', 0) >= replace(convert(varchar(7),dateadd(m," & AdvMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
+                MonthSql.Append(" AND dbo.GetDatetoYM(drn_dtm_RentalDay, 'm', 0) <='" & strCurrentMonth & "' AND drn_num_DeletionLog = 0 )")
 
 
                 MonthSql.Append(" GROUP BY mrn_txt_BoothNumber, mrn_num_VendorId, mrn_txt_BoothType, mrn_dtm_RentalStartDate,mrn_num_category,mrc_cur_" & _

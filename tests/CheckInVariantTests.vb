@@ -120,7 +120,15 @@ Public Class CheckInVariantTests
         Dim months = Db.Value("SELECT spm_num_MaxReservedMonths FROM SysParms")
         Try
             Db.Rows("UPDATE SysParms SET spm_num_MaxReservedMonths = 2")
-            Assert.Contains("H3R: 3104: HSym D;", Post("GetVendorListForCheckIn_Symeto", "VendorName", "HSym D", "OrderingStatus", "0"))
+            ' A booth reserved two months ago and booked by the week since is no longer the vendor's
+            Db.Rows("INSERT INTO Layouts (lay_txt_BoothNumber, lay_txt_BoothType, lay_num_PartId) VALUES ('H3Q', 'HV', 0)")
+            Db.Rows("INSERT INTO MonthlyRentals (mrn_txt_BoothType, mrn_txt_BoothNumber, mrn_num_VendorId, mrn_txt_RentalYearMonth, mrn_bln_" & Date.Today.DayOfWeek.ToString() &
+                    ", mrn_bln_BoothReserved, mrn_num_ProductId) VALUES ('HV', 'H3Q', 3104, @m, 1, 1, @p)", "@m", Date.Today.AddMonths(-2).ToString("yyyyMM", En), "@p", productId)
+            Db.Rows("INSERT INTO WeeklyRentals (wrn_txt_BoothNumber, wrn_txt_BoothType, wrn_num_VendorId, wrn_dtm_RentalWeekday, wrn_num_ProductId) VALUES ('H3Q', 'HV', 3999, @d, @p)",
+                    "@d", Date.Today, "@p", productId)
+            Dim list = Post("GetVendorListForCheckIn_Symeto", "VendorName", "HSym D", "OrderingStatus", "0")
+            Assert.Contains("H3R: 3104: HSym D;", list)
+            Assert.DoesNotContain("H3Q", list)
             NewSecond()
             Assert.Equal("True", Sym("3104", "30", "'H3X'"))
         Finally
