@@ -430,7 +430,7 @@ EndFunction:
                 sqlBuilder.Append(" DELETE FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @AccountReceiptId ")
                 sqlCmnd.CommandText = sqlBuilder.ToString
                 sqlCmnd.CommandType = Data.CommandType.Text
-                sqlCmnd.Parameters.AddWithValue("@AccountReceiptId", intAccountRcptID)
+                sqlCmnd.Parameters.AddWithValue("@AccountReceiptId", strAcntRcptID)
                 sqlCmnd.ExecuteNonQuery()
                 sqlCmnd.Parameters.Clear()
                 sqlTrans.Commit()
@@ -660,7 +660,7 @@ EndFunction:
                 sqlBuilder.Append(" DELETE FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @AccountReceiptId ")
                 sqlCmnd.CommandText = sqlBuilder.ToString
                 sqlCmnd.CommandType = Data.CommandType.Text
-                sqlCmnd.Parameters.AddWithValue("@AccountReceiptId", intAccountRcptID)
+                sqlCmnd.Parameters.AddWithValue("@AccountReceiptId", strAcntRcptID)
                 sqlCmnd.ExecuteNonQuery()
                 sqlCmnd.Parameters.Clear()
                 sqlTrans.Commit()
@@ -675,6 +675,11 @@ EndFunction:
         End If
 
 EndFunction:
+        ' Closes the connection left open when no insert ran. Closing a SqlConnection rolls back
+        ' the transaction still pending on it.
+        If connection.State = ConnectionState.Open Then
+            connection.Close()
+        End If
         Return blnIsCheckIn
 
     End Function
@@ -888,6 +893,11 @@ EndFunction:
             End Try
         End If
 EndFunction:
+        ' Closes the connection left open when no insert ran. Closing a SqlConnection rolls back
+        ' the transaction still pending on it.
+        If connection.State = ConnectionState.Open Then
+            connection.Close()
+        End If
         Return blnIsCheckIn
 
     End Function
