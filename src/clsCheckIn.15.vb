@@ -200,15 +200,18 @@ Partial Public Class clsCheckIn
                     strSQL.Clear()
                     strSQL.Append(" SELECT arc_seq_AccountReceiptId ")
                     strSQL.Append(" FROM AccountReceipts ")
-                    ' The new receipt is found again by its date and the same TimeOfDay string
-                    ' written with it. When several receipts share that second, only the first
+                    ' The new receipt is found again by its vendor, device, date and the same
+                    ' TimeOfDay string written with it. When several receipts share that second, only the first
                     ' row's id is used.
                     strSQL.Append(" WHERE CONVERT(VARCHAR(12), arc_dtm_SystemDate, 101) = CONVERT(VARCHAR(12), @SystemDate, 101) ")
                     strSQL.Append(" And arc_dtm_SystemTime = @SystemTime ")
+                    strSQL.Append(" And arc_num_VendorId = @VendorId And arc_txt_PCName = @PCName ")
                     cmd.CommandText = strSQL.ToString
                     cmd.CommandType = CommandType.Text
                     cmd.Parameters.AddWithValue("@SystemDate", dt)
                     cmd.Parameters.AddWithValue("@SystemTime", TimeOfDay)
+                    cmd.Parameters.AddWithValue("@VendorId", VendorId)
+                    cmd.Parameters.AddWithValue("@PCName", DeviceId)
 
                     ds1 = New DataSet
                     ds1.Clear()
@@ -308,7 +311,7 @@ Partial Public Class clsCheckIn
                             End If
                             cmd.Parameters.AddWithValue("@DatePaid", dt)
                             cmd.Parameters.AddWithValue("@SystemDate", dt)
-                            cmd.Parameters.AddWithValue("@MarketDate", dt)
+                            cmd.Parameters.AddWithValue("@MarketDate", ds1.Tables(0).Rows(i)("psd_dtm_MarketDate"))
                             ' With zero spaces, this row adds its AmountPaid to the paid sum but
                             ' nothing to the owed sum in the HAVING test above.
                             cmd.Parameters.AddWithValue("@NoOfSpaces", 0)
@@ -481,6 +484,8 @@ Public Class clsmail
             ' the exception detail is dropped.
             Return False
         Finally
+            Message.Dispose()
+            objMail.Dispose()
             Message = Nothing
             objMail = Nothing
         End Try

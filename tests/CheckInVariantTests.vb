@@ -129,6 +129,8 @@ Public Class CheckInVariantTests
             Dim list = Post("GetVendorListForCheckIn_Symeto", "VendorName", "HSym D", "OrderingStatus", "0")
             Assert.Contains("H3R: 3104: HSym D;", list)
             Assert.DoesNotContain("H3Q", list)
+            Db.Rows("INSERT INTO PaymentbyServiceDate (psd_num_VendorID, psd_txt_BoothType, psd_txt_RentalType, psd_txt_Type, psd_num_ModeofPayment, psd_cur_AmountPaid, " &
+                    "psd_dtm_MarketDate, psd_num_NoOfSpaces, psd_cur_DailyRent, psd_num_Category) VALUES (3104, 'HV', 'D', 'B', 1, 5, @d, 1, 20, 1)", "@d", Date.Today.AddDays(-7))
             NewSecond()
             Assert.Equal("True", Sym("3104", "30", "'H3X'"))
         Finally
@@ -141,6 +143,9 @@ Public Class CheckInVariantTests
         Assert.Equal("H3C C-M,H3D D,H3M M,H3R M,H3W W", CheckIns(3104))
         Assert.Equal("H3C,H3D,H3M,H3R,H3W", Joined("SELECT vci_txt_BoothNumber FROM VendorCheckIn WHERE vci_int_ReceiptID = @r", id))
         Assert.Equal("30.0000", Joined("SELECT pay_cur_AmountPaid FROM Payments WHERE pay_num_AccountReceiptId = @r", id))
+        ' What a week-old market day still owed is paid on that day
+        Dim owed = Db.Rows("SELECT psd_dtm_MarketDate, psd_cur_AmountPaid FROM PaymentbyServiceDate WHERE psd_num_AccountReceiptId = @r", "@r", id).Rows(0)
+        Assert.Equal({Date.Today.AddDays(-7), 15D}, {CDate(owed(0)), CDec(owed(1))})
         Assert.Equal(-20D, Balance(3104))
     End Sub
 
