@@ -68,6 +68,11 @@ Partial Public Class clsCheckIn
 
                     p_StFullyDay.Append("SELECT med_dtm_MonthEndDate FROM MonthEndingDates WHERE med_txt_YearMonth = " & "'" & Format(p_dtRentalDate, "yyyyMM") & "'")
 
+                    p_objClsFunctions.SQLQuery = p_StFullyDay.ToString
+                    p_SMass.CommandText = p_StFullyDay.ToString
+                    p_Ds = New DataSet
+                    p_objClsFunctions.GetDataSet(p_Ds, p_SMass)
+
                     If p_Ds.Tables(0).Rows.Count > 0 Then
                         ' A date on or before this month's end keeps its own month, and a later
                         ' date moves to the next month.
