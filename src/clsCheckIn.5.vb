@@ -657,7 +657,7 @@ Partial Public Class clsCheckIn
                     ' rental id 0.
                     oDbCommand.Parameters.AddWithValue("@ItemType", "R")
                     oDbCommand.Parameters.AddWithValue("@RentalId", Convert.ToInt32(0))
-                    oDbCommand.Parameters.AddWithValue("@Amount", nSalesTax)
+                    oDbCommand.Parameters.AddWithValue("@Amount", nDailyEntryFee)
                     oDbCommand.Parameters.AddWithValue("@PaidAmount", nDailyEntryFee)
                     oDbCommand.ExecuteNonQuery()
                     oDbCommand.Parameters.Clear()
