@@ -86,6 +86,7 @@ Partial Public Class clsCheckIn
 
         ' initialize Integer variable to hold last account receipt id
         Dim intLastAccountReceiptId As Integer
+        Dim blnNewReceipt As Boolean = (accrecID = 0)
         Discount = 0.0
 
 
@@ -379,9 +380,10 @@ Partial Public Class clsCheckIn
                     sb.Clear()
                     ' For an existing receipt, the charges for these booths are added to its
                     ' rental charge.
-                    sb.Append(" update accountreceipts set arc_cur_RentalChg=arc_cur_RentalChg+" & dblBoothCharges & " where arc_seq_AccountReceiptId=" & intLastAccountReceiptId & " ")
+                    sb.Append(" update accountreceipts set arc_cur_RentalChg=arc_cur_RentalChg+@BoothCharges where arc_seq_AccountReceiptId=" & intLastAccountReceiptId & " ")
                     Command.CommandText = sb.ToString
                     Command.CommandType = CommandType.Text
+                    Command.Parameters.AddWithValue("@BoothCharges", dblBoothCharges)
                     Command.ExecuteNonQuery()
                     Command.Parameters.Clear()
                     '#End Region
@@ -712,14 +714,15 @@ Partial Public Class clsCheckIn
                         sb.Append(" UPDATE Vendors ")
                         ' The net change is the payment minus the booth charges. A payment of 60
                         ' against 55 in charges adds 5. The payment amount goes into the command
-                        ' text as its string form.
-                        sb.Append(" SET ven_cur_OnAccount = ven_cur_OnAccount + @RentalChargeNegative +" & DailyRent & " ")
+                        ' text as a parameter.
+                        sb.Append(" SET ven_cur_OnAccount = ven_cur_OnAccount + @RentalChargeNegative + @PaymentAmount ")
                         sb.Append(" WHERE ven_seq_VendorID = @VendorId ")
 
 
                         Command.CommandText = sb.ToString
                         Command.CommandType = CommandType.Text
                         Command.Parameters.AddWithValue("@RentalChargeNegative", dblBoothCharges * -1)
+                        Command.Parameters.AddWithValue("@PaymentAmount", DailyRent)
                         Command.Parameters.AddWithValue("@VendorId", VendorId)
                         Command.ExecuteNonQuery()
                         Command.Parameters.Clear()
@@ -782,7 +785,12 @@ Partial Public Class clsCheckIn
                 Command.Parameters.Clear()
 
                 sb.Clear()
-                sb.Append(" DELETE FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @AccountReceiptId ")
+                If blnNewReceipt Then
+                    sb.Append(" DELETE FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @AccountReceiptId ")
+                Else
+                    sb.Append(" update accountreceipts set arc_cur_RentalChg=arc_cur_RentalChg-@BoothCharges where arc_seq_AccountReceiptId=@AccountReceiptId ")
+                    Command.Parameters.AddWithValue("@BoothCharges", dblBoothCharges)
+                End If
 
 
                 Command.CommandText = sb.ToString
