@@ -78,66 +78,75 @@ Partial Public Class clsCheckIn
         connection.Open()
         Dim Trans As SqlTransaction
         Trans = connection.BeginTransaction
-        command.Connection = connection
-        command.Transaction = Trans
-        sql.Clear()
-        ' LIKE '%CheckInPaymentLog' matches any object whose name ends with this text.
-        sql.Append(" select * from sysobjects where name like '%CheckInPaymentLog' ")
-        command.CommandText = sql.ToString
-        command.CommandType = CommandType.Text
-        SelectDS = New DataSet
-        SelectDS.Clear()
-        adapter.SelectCommand = command
-        adapter.Fill(SelectDS)
-        command.Parameters.Clear()
-        If SelectDS.Tables(0).Rows.Count > 0 Then
-        Else
-            ' The log table is created on first use. Its columns must stay in step with the insert
-            ' below.
+        Dim curtime As String
+        Try
+            command.Connection = connection
+            command.Transaction = Trans
             sql.Clear()
-            sql.Append(" CREATE TABLE CheckInPaymentLog ( ")
-            sql.Append(" [cpl_int_VendorID] [int] NULL, ")
-            sql.Append(" [cpl_cur_PaymentAmount] [money] default 0.00, ")
-            sql.Append(" [cpl_vch_DeviceID] [nvarchar](50) NULL, ")
-            sql.Append(" [cpl_vch_UserID] [nvarchar](20) NULL, ")
-            sql.Append(" [cpl_vch_SelectedBoothsString] [nvarchar](max) NULL, ")
-            sql.Append(" [cpl_dtm_DateTime] [datetime] Default GETDATE(), ")
-            sql.Append(" [cpl_bln_Status] [bit] Default 0 )")
-
+            ' LIKE '%CheckInPaymentLog' matches any object whose name ends with this text.
+            sql.Append(" select * from sysobjects where name like '%CheckInPaymentLog' ")
             command.CommandText = sql.ToString
             command.CommandType = CommandType.Text
+            SelectDS = New DataSet
+            SelectDS.Clear()
+            adapter.SelectCommand = command
+            adapter.Fill(SelectDS)
+            command.Parameters.Clear()
+            If SelectDS.Tables(0).Rows.Count > 0 Then
+            Else
+                ' The log table is created on first use. Its columns must stay in step with the insert
+                ' below.
+                sql.Clear()
+                sql.Append(" CREATE TABLE CheckInPaymentLog ( ")
+                sql.Append(" [cpl_int_VendorID] [int] NULL, ")
+                sql.Append(" [cpl_cur_PaymentAmount] [money] default 0.00, ")
+                sql.Append(" [cpl_vch_DeviceID] [nvarchar](50) NULL, ")
+                sql.Append(" [cpl_vch_UserID] [nvarchar](20) NULL, ")
+                sql.Append(" [cpl_vch_SelectedBoothsString] [nvarchar](max) NULL, ")
+                sql.Append(" [cpl_dtm_DateTime] [datetime] Default GETDATE(), ")
+                sql.Append(" [cpl_bln_Status] [bit] Default 0 )")
+
+                command.CommandText = sql.ToString
+                command.CommandType = CommandType.Text
+                command.ExecuteNonQuery()
+                command.Parameters.Clear()
+            End If
+
+            ' The same string is captured once and reused when the log row is marked done. Both the
+            ' insert and the update convert it identically, so they match the same row. Whole seconds
+            ' only: ToString drops milliseconds.
+            curtime = Now.ToString
+            sql.Clear()
+            sql.Append(" Insert into CheckInPaymentLog (cpl_int_VendorID,cpl_cur_PaymentAmount,cpl_vch_DeviceID,cpl_vch_UserID,cpl_vch_SelectedBoothsString,cpl_dtm_DateTime,cpl_bln_Status) Values ( ")
+            sql.Append(" @VendorID, ")
+            sql.Append(" @PaidAmount, ")
+            sql.Append(" @DeviceID, ")
+            sql.Append(" @UserID, ")
+            sql.Append(" @SelectedBooths, ")
+            sql.Append(" @CheckInDate, ")
+            sql.Append(" 0 )")
+            command.CommandText = sql.ToString
+            command.CommandType = CommandType.Text
+            command.Parameters.AddWithValue("@VendorId", VendorId)
+            command.Parameters.AddWithValue("@PaidAmount", PaymentAmount)
+            command.Parameters.AddWithValue("@DeviceID", DeviceId)
+            command.Parameters.AddWithValue("@UserID", UserId)
+            command.Parameters.AddWithValue("@CheckInDate", curtime)
+            command.Parameters.AddWithValue("@SelectedBooths", SelectedBoothsString)
             command.ExecuteNonQuery()
             command.Parameters.Clear()
-        End If
-        Dim curtime As String
-
-        ' The same string is captured once and reused when the log row is marked done. Both the
-        ' insert and the update convert it identically, so they match the same row. Whole seconds
-        ' only: ToString drops milliseconds.
-        curtime = Now.ToString
-        sql.Clear()
-        sql.Append(" Insert into CheckInPaymentLog (cpl_int_VendorID,cpl_cur_PaymentAmount,cpl_vch_DeviceID,cpl_vch_UserID,cpl_vch_SelectedBoothsString,cpl_dtm_DateTime,cpl_bln_Status) Values ( ")
-        sql.Append(" @VendorID, ")
-        sql.Append(" @PaidAmount, ")
-        sql.Append(" @DeviceID, ")
-        sql.Append(" @UserID, ")
-        sql.Append(" @SelectedBooths, ")
-        sql.Append(" @CheckInDate, ")
-        sql.Append(" 0 )")
-        command.CommandText = sql.ToString
-        command.CommandType = CommandType.Text
-        command.Parameters.AddWithValue("@VendorId", VendorId)
-        command.Parameters.AddWithValue("@PaidAmount", PaymentAmount)
-        command.Parameters.AddWithValue("@DeviceID", DeviceId)
-        command.Parameters.AddWithValue("@UserID", UserId)
-        command.Parameters.AddWithValue("@CheckInDate", curtime)
-        command.Parameters.AddWithValue("@SelectedBooths", SelectedBoothsString)
-        command.ExecuteNonQuery()
-        command.Parameters.Clear()
-        ' The returned balance is stored negated; for example, 40 becomes -40 as the prior
-        ' balance.
-        PreviousBalance = ClsVendors.GetVendorBalanceDue(VendorId)
-        PreviousBalance = PreviousBalance * (-1)
+            ' The returned balance is stored negated; for example, 40 becomes -40 as the prior
+            ' balance.
+            PreviousBalance = ClsVendors.GetVendorBalanceDue(VendorId)
+            PreviousBalance = PreviousBalance * (-1)
+        Catch ex As Exception
+            Try
+                Trans.Rollback()
+            Finally
+                connection.Close()
+            End Try
+            Throw
+        End Try
 
         If CheckInBool = False Then
             Try
@@ -182,10 +191,10 @@ Partial Public Class clsCheckIn
                     command.Parameters.AddWithValue("@SystemTime", SystemTime)
                     command.ExecuteNonQuery()
                     command.Parameters.Clear()
-                    ' The commit makes the receipt visible before it is looked up on the reopened
-                    ' connection below.
-                    Trans.Commit()
                 End If
+                ' The commit makes the receipt visible before it is looked up on the reopened
+                ' connection below.
+                Trans.Commit()
             Catch ex As Exception
                 Trans.Rollback()
                 IsChecked = False
@@ -232,6 +241,8 @@ Partial Public Class clsCheckIn
                         IsChecked = False
                         GoTo End1
                     End If
+                Else
+                    accountreceipt = CInt(accrecID)
                 End If
             Catch ex As Exception
                 IsChecked = False
