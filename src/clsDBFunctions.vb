@@ -51,7 +51,7 @@ Public Class clsDBFunctions
     Public Function BeginTransactions() As Boolean
         If OpenDBConnection() Then
             Try
-                m_cnMP2.BeginTransaction()
+                SqlTrans = m_cnMP2.BeginTransaction()
                 m_IsTransactionStarted = True
             Catch ex As Exception
                 m_IsTransactionStarted = False
@@ -70,6 +70,7 @@ Public Class clsDBFunctions
                 m_IsTransactionStarted = False
             Catch ex As Exception
                 m_IsTransactionStarted = True
+                Throw
             End Try
 
         End If
@@ -81,6 +82,7 @@ Public Class clsDBFunctions
                 m_IsTransactionStarted = False
             Catch ex As Exception
                 m_IsTransactionStarted = True
+                Throw
             End Try
 
         End If
@@ -187,6 +189,7 @@ lblError:
     ' Execute the query, return T/F 
     Public Function ExecuteQuery(Optional ByRef cmdQuery As SqlCommand = Nothing) As Boolean
 
+        On Error GoTo lblError
         If Not OpenDBConnection() Then GoTo ExitHere
 
 
@@ -352,10 +355,11 @@ lblError:
         IsPrevious = CurrentPage > 1
         strErrMsg = ""
         SetLimitedReader = True
+        Exit Function
 ExitHere:
         CloseDBConnection()
         sqlCmd = Nothing
-        SetLimitedReader = True
+        SetLimitedReader = False
         Exit Function
 lblError:
         If Not drData Is Nothing Then
@@ -667,7 +671,7 @@ ExitHere:
         CloseDBConnection()
         sqlCmd = Nothing
         daData = Nothing
-        SetLimitedDataset = True
+        SetLimitedDataset = (strErrMsg = "")
         Return SetLimitedDataset
 lblError:
         CloseDBConnection()
@@ -888,6 +892,7 @@ lblError:
         Dim objUtilities As clsUtility
         Dim daStored As New SqlDataAdapter
         objUtilities = New clsUtility
+        On Error GoTo lblError
         If Not OpenDBConnection() Then GoTo ExitHere
 
         ' get the rows from the price table with the latest valuedate
