@@ -102,8 +102,8 @@ Public Class clsPaymentGateway
                 _Result = "1"
             Catch ex As Exception
                 _Result = "0"
-                ErrorMsg = ex.Message & "MobilRental Log\MRA_" & Format(Now, "MMM").ToUpper
-                clsGeneral.LogEntry("EDGEEXPRESS:Insertion into VerifoneUnsaved failed. [" & OrderID & ", " & CurrentDate & ", " & ResponseMessage & "]", AppSettings("LogFile") & ErrorMsg)
+                ErrorMsg = "MobilRental Log\MRA_" & Format(Now, "MMM").ToUpper
+                clsGeneral.LogEntry("EDGEEXPRESS:Insertion into VerifoneUnsaved failed. [" & OrderID & ", " & CurrentDate & ", " & ResponseMessage & "] " & ex.Message, AppSettings("LogFile") & ErrorMsg)
             End Try
 
         Catch ex As Exception
