@@ -55,7 +55,7 @@ Public Class clsPayments
                 strResult = "No Vendors with the name found"
             End If
         Catch ex As Exception
-            strResult = "No Vendors with the name found"
+            strResult = "Error occurred while accessing Vendors " & vbCrLf & ex.Message
         End Try
 
         Return strResult
@@ -703,6 +703,10 @@ Public Class clsPayments
             If strCheckEnabled = 0 Then
 
                 If strCompanyid.Equals("50") AndAlso NewCCCharges > 0 Then
+                    intRentalType = GetRentalTypeofReceipt(VendorID, strReceiptID)
+                End If
+
+                If strCompanyid.Equals("50") AndAlso intRentalType <> 4 AndAlso NewCCCharges > 0 Then
                     'Update Other Charges in Account Receipts Table
                     strSQL.Clear()
                     strSQL.Append(" UPDATE AccountReceipts SET arc_cur_OtherChg = '" & NewCCCharges & "',arc_bln_payment='False' ")
@@ -902,11 +906,11 @@ Public Class clsPayments
 
         For i = 0 To oRs.Tables(0).Rows.Count - 1
             If blnHasItem = False Then
-                If CDbl((oRs.Tables(0).Rows(0).Item(13).ToString())) > dblAmountpaidforPrior And CDbl(oRs.Tables(0).Rows(0).Item(0).ToString()) >= lngLastPaidReceiptId Then
-                    strReceiptIds = strReceiptIds & oRs.Tables(0).Rows(0).Item(0).ToString() & ","
+                If CDbl((oRs.Tables(0).Rows(i).Item(13).ToString())) > dblAmountpaidforPrior And CDbl(oRs.Tables(0).Rows(i).Item(0).ToString()) >= lngLastPaidReceiptId Then
+                    strReceiptIds = strReceiptIds & oRs.Tables(0).Rows(i).Item(0).ToString() & ","
                 End If
 
-                dblAmountpaidforPrior = dblAmountpaidforPrior - CDbl(oRs.Tables(0).Rows(0).Item(13).ToString())
+                dblAmountpaidforPrior = dblAmountpaidforPrior - CDbl(oRs.Tables(0).Rows(i).Item(13).ToString())
                 If dblAmountpaidforPrior <= 0 Then
                     dblAmountpaidforPrior = dblAmountpaidforPrior + CDbl(oRs1.Tables(0).Rows(0).Item(7).ToString())
                     blnHasItem = True
@@ -916,12 +920,12 @@ Public Class clsPayments
                     Exit For
                 End If
             Else
-                If CDbl((oRs.Tables(0).Rows(0).Item(13).ToString())) >= dblAmountpaidforPrior And CDbl(oRs.Tables(0).Rows(0).Item(0).ToString()) >= lngLastPaidReceiptId Then
-                    strReceiptIds = strReceiptIds & oRs.Tables(0).Rows(0).Item(0).ToString() & ","
+                If CDbl((oRs.Tables(0).Rows(i).Item(13).ToString())) >= dblAmountpaidforPrior And CDbl(oRs.Tables(0).Rows(i).Item(0).ToString()) >= lngLastPaidReceiptId Then
+                    strReceiptIds = strReceiptIds & oRs.Tables(0).Rows(i).Item(0).ToString() & ","
 
                 End If
 
-                dblAmountpaidforPrior = dblAmountpaidforPrior - CDbl(oRs.Tables(0).Rows(0).Item(13).ToString())
+                dblAmountpaidforPrior = dblAmountpaidforPrior - CDbl(oRs.Tables(0).Rows(i).Item(13).ToString())
                 If dblAmountpaidforPrior <= 0 Then
                     Exit For
                 End If
@@ -934,7 +938,7 @@ Public Class clsPayments
         Else
             strReceiptIds = Left(strReceiptIds, Len(strReceiptIds) - 1)
         End If
-        strSql = " Select  arc_num_RentalType  as RentalType From AccountReceipts Where arc_seq_AccountReceiptID=" & strReceiptIds
+        strSql = " Select  arc_num_RentalType  as RentalType From AccountReceipts Where arc_seq_AccountReceiptID IN (" & strReceiptIds & ")"
         oDBFunctions.SQLQuery = strSql
         oCommand.CommandText = strSql
         oDBFunctions.GetDataSet(oRs3, oCommand)
