@@ -367,7 +367,8 @@ Partial Public Class clsQuickBoothRental
                         strQBOR_OtherItemCategory = strData.Tables(0).Rows(0).Item(0).ToString()
                     Else
                         strQBOR_OtherItemCategory = "No Category Available"
-                        Return strQBOR_AccountReceiptId
+                        strMethodNameLine = "SELECT: OTHER RENTAL CHARGES"
+                        Return strMethodNameLine
                     End If
 
                 Catch ex As Exception
@@ -427,7 +428,7 @@ Partial Public Class clsQuickBoothRental
                 sbSQLQuery.Append(" VALUES ('" & Val(GrandTotalBoothRentalCharge + GrandTotalTaxAmount) + Val(aggOtherItemChargeAndTax) & "','" & datToday & "',")
                 sbSQLQuery.Append(" '" & Replace(ChequeNumber, "'", "''") & "'," & CInt(ModeOfPayment) & ",")
                 sbSQLQuery.Append(" '" & strQBOR_AccountReceiptId & "','" & datToday & "', " & strBRDCategory & ",'" & VariablePaymentMethod & "'," & _
-                               CInt(Math.Round(GrandTotalBoothRentalCharge + GrandTotalTaxAmount + aggOtherItemChargeAndTax * Convert.ToDouble(dblRewardPointCost))) & "," & _
+                               CInt(Math.Round((GrandTotalBoothRentalCharge + GrandTotalTaxAmount + aggOtherItemChargeAndTax) * Convert.ToDouble(dblRewardPointCost))) & "," & _
                                Convert.ToInt32(Math.Round(dblRewardPointCost)) & ")")
 
 
