@@ -136,17 +136,16 @@ Partial Public Class clsQuickBoothRental
 
         Do While CDate(strDate) >= dtStart
             For jDay = 0 To 6
-                If Weekday(CDate(strDate), FirstDayOfWeek.Sunday) = jDay + 1 And InStr(strMarketDayCode, CStr(jDay)) > 0 Then
+                If Weekday(CDate(strDate), FirstDayOfWeek.Sunday) = jDay + 1 And InStr(strMarketDayCode, CStr(jDay + 1)) > 0 Then
                     If blnHasExclusions Then
-                        dsExclusive.Tables(0).Rows.Find("exd_dtm_ExclusiveDate='" & strDate & "'")
-                        If dsExclusive.Tables(0).Rows.Count = 0 Then
+                        If dsExclusive.Tables(0).Select("exd_dtm_ExclusiveDate=#" & CDate(strDate).ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#").Length = 0 Then
                             dtEnd = CDate(strDate)
+                            Exit Do
                         End If
+                    Else
+                        dtEnd = CDate(strDate)
                         Exit Do
                     End If
-                Else
-                    dtEnd = CDate(strDate)
-                    Exit Do
                 End If
             Next
             strDate = CStr(DateAdd("d", -1, strDate))
