@@ -412,7 +412,7 @@ Partial Public Class clsQuickBoothRental
                 If ds.Tables(0).Rows.Count > 0 Then
                     For strLoopVendor As Integer = 0 To ds.Tables(0).Rows.Count - 1
                         strBoothNumber = ds.Tables(0).Rows(strLoopVendor).Item(0).ToString() & Space((7 - Len(ds.Tables(0).Rows(strLoopVendor).Item(0).ToString)))
-                        strPartName = Left(ds.Tables(0).Rows(strLoopVendor).Item(1).ToString, 15) & Space((10 - Len(Left(ds.Tables(0).Rows(strLoopVendor).Item(1).ToString, 15))))
+                        strPartName = Left(ds.Tables(0).Rows(strLoopVendor).Item(1).ToString, 15) & Space(Math.Max(0, 10 - Len(Left(ds.Tables(0).Rows(strLoopVendor).Item(1).ToString, 15))))
                         strMaxSpaces = Space((10 - Len(ds.Tables(0).Rows(strLoopVendor).Item(2).ToString))) & FormatCurrency(ds.Tables(0).Rows(strLoopVendor).Item(2).ToString, 2, , True, True)
                         strSalesTax = FormatCurrency(ds.Tables(0).Rows(strLoopVendor).Item(4).ToString, 2, , True, True)
                         strSecondLevelTax = FormatCurrency(ds.Tables(0).Rows(strLoopVendor).Item(5).ToString, 2, , True, True)
