@@ -461,15 +461,15 @@ Partial Public Class clsQuickBoothRental
                     For m_row = 0 To DS2.Tables(0).Rows.Count - 1
                         ' The output uses fixed widths: the booth is padded to 7 characters, and
                         ' the vendor name is cut to 15 and padded to at least 10. Space rejects a
-                        ' negative count, so a booth number over 7 characters or charge text over
-                        ' 10 ends in the catch, and the whole result becomes "False".
-                        BoothNumberWR = DS2.Tables(0).Rows(m_row).Item(0).ToString + Space(7 - Len(DS2.Tables(0).Rows(m_row).Item(0).ToString))
+                        ' negative count, so charge text over 10 ends in the catch, and the whole
+                        ' result becomes "False".
+                        BoothNumberWR = DS2.Tables(0).Rows(m_row).Item(0).ToString + Space(Math.Max(0, 7 - Len(DS2.Tables(0).Rows(m_row).Item(0).ToString)))
                         VendorNameWR = Left(DS2.Tables(0).Rows(m_row).Item(1).ToString, 15) + Space(Math.Max(0, 10 - Len(Left(DS2.Tables(0).Rows(m_row).Item(1).ToString, 15))))
                         ' Padding is measured on the raw charge text, not on the formatted value.
                         ' "125.5" gets 5 spaces before a currency value with two decimals, group
                         ' separators, and parentheses for negatives.
                         CodeWR = Space(10 - Len(DS2.Tables(0).Rows(m_row).Item(2).ToString)) + FormatCurrency(DS2.Tables(0).Rows(m_row).Item(2).ToString, 2, , TriState.True, TriState.True)
-                        If Not String.IsNullOrEmpty(CStr(DS2.Tables(0).Rows(m_row).Item(4))) Then
+                        If Not String.IsNullOrEmpty(DS2.Tables(0).Rows(m_row).Item(4).ToString) Then
                             VarMPAC = IIf(DS2.Tables(0).Rows(m_row).Item(4).ToString.ToUpper.Equals("TRUE"), "1", "0")
                         Else
                             VarMPAC = "0"
