@@ -245,15 +245,16 @@ Partial Public Class clsQuickBoothRental
                 Dim AllMarketDates() As String
                 Dim dtrWEStartDAte As Date = Convert.ToDateTime(MonthStartArray.GetValue(0).ToString())
                 Dim dtrWEEndDate As Date = Convert.ToDateTime(MonthEndArray.GetValue(0).ToString())
-                ' Steps through the period a week at a time and joins each call's dates with
-                ' commas. An empty result from any call leaves an empty entry in the list, which
-                ' later fails CDate.
+                ' Steps through the period a week at a time and joins each week's dates with
+                ' commas. A week with no market dates adds nothing to the list.
                 While dtrWEStartDAte <= dtrWEEndDate
-                    If strDays = "" Then
-                        strNewDate = GetThisMonthMarketDays(dtrWEStartDAte, dtrWEEndDate, strSelectedMarketDays)
-                        strDays = strNewDate
-                    Else
-                        strDays = strDays & "," & GetThisMonthMarketDays(dtrWEStartDAte, dtrWEEndDate, strSelectedMarketDays)
+                    strNewDate = GetThisMonthMarketDays(dtrWEStartDAte, dtrWEEndDate, strSelectedMarketDays)
+                    If strNewDate <> "" Then
+                        If strDays = "" Then
+                            strDays = strNewDate
+                        Else
+                            strDays = strDays & "," & strNewDate
+                        End If
                     End If
 
                     dtrWEStartDAte = dtrWEStartDAte.AddDays(7)
@@ -424,7 +425,7 @@ Partial Public Class clsQuickBoothRental
                         ' Column 0 is padded to 7 characters and column 1 is cut to 15 characters,
                         ' for a fixed-width display.
                         TextBoxStartDate = objDSMkts.Tables(0).Rows(i).Item(0).ToString() & Space(7 - Len(objDSMkts.Tables(0).Rows(i).Item(0).ToString))
-                        CurrentMonth = Left(objDSMkts.Tables(0).Rows(i).Item(1).ToString(), 15) & Space(10 - Len(Left(objDSMkts.Tables(0).Rows(i).Item(1).ToString(), 15)))
+                        CurrentMonth = Left(objDSMkts.Tables(0).Rows(i).Item(1).ToString(), 15) & Space(Math.Max(0, 10 - Len(Left(objDSMkts.Tables(0).Rows(i).Item(1).ToString(), 15))))
                         ' Charges use two decimals with the current culture's currency format.
                         ' Column 3 is not read.
                         cmbMonth = Space(10 - Len(objDSMkts.Tables(0).Rows(i).Item(2).ToString)) & FormatCurrency(objDSMkts.Tables(0).Rows(i).Item(2).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
