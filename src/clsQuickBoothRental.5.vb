@@ -495,7 +495,7 @@ Partial Public Class clsQuickBoothRental
                         ' Pads the booth number to 7 characters so the columns line up in the
                         ' list.
                         NewBooth = ds2.Tables(0).Rows(i)(0).ToString() + Space(7 - Len(ds2.Tables(0).Rows(i)(0).ToString()))
-                        BoothSz = Left(ds2.Tables(0).Rows(i)(1).ToString(), 15) + Space(10 - Len(Left(ds2.Tables(0).Rows(i)(1).ToString(), 15))) 'BoothSize
+                        BoothSz = Left(ds2.Tables(0).Rows(i)(1).ToString(), 15) + Space(Math.Max(0, 10 - Len(Left(ds2.Tables(0).Rows(i)(1).ToString(), 15)))) 'BoothSize
                         MarketPrice = Space(10 - Len(ds2.Tables(0).Rows(i)(2).ToString())) + FormatCurrency(ds2.Tables(0).Rows(i)(2).ToString(), 2, , TriState.True, TriState.True)
                         ' Prices are formatted with two decimals, a leading zero, and negatives in
                         ' parentheses, using the current culture's currency symbol.
@@ -508,7 +508,7 @@ Partial Public Class clsQuickBoothRental
                         Charge10 = FormatCurrency(ds2.Tables(0).Rows(i)(10).ToString(), 2, , TriState.True, TriState.True)
                         ' The flag is "1" only when column 11 reads "true" in any case. It is set
                         ' again for every row.
-                        If Not String.IsNullOrEmpty(ds2.Tables(0).Rows(i)(11)) Then AvailableFlag = IIf(ds2.Tables(0).Rows(i)(11).ToString().ToUpper().Equals("TRUE"), "1", "0") Else AvailableFlag = "0"
+                        If Not String.IsNullOrEmpty(ds2.Tables(0).Rows(i)(11).ToString()) Then AvailableFlag = IIf(ds2.Tables(0).Rows(i)(11).ToString().ToUpper().Equals("TRUE"), "1", "0") Else AvailableFlag = "0"
                         ' Each booth record is colon-separated in fixed positions: booth, size,
                         ' market price, 0.00, 0.00, market price again, 0.00, day price, monthly
                         ' price, charges 6 to 10, then the availability flag. Records are
