@@ -109,8 +109,8 @@ Partial Public Class clsQuickBoothRental
                     strBoothNumber = FindBoothsRS.Tables(0).Rows(i).Item(0).ToString + Space(7 - Len(FindBoothsRS.Tables(0).Rows(i).Item(0).ToString))
 
                     ' Cuts the text to 15 characters but pads it to 10. Text of 11 to 15
-                    ' characters also gives a negative Space count and the same "False" result.
-                    strSpace = Left(FindBoothsRS.Tables(0).Rows(i).Item(6).ToString, 15) + Space(10 - Len(Left(FindBoothsRS.Tables(0).Rows(i).Item(6).ToString, 15)))
+                    ' characters gets no padding.
+                    strSpace = Left(FindBoothsRS.Tables(0).Rows(i).Item(6).ToString, 15) + Space(Math.Max(0, 10 - Len(Left(FindBoothsRS.Tables(0).Rows(i).Item(6).ToString, 15))))
                     ' Padding is measured on the raw value, not the formatted one: "25" gets 8
                     ' spaces and then 25 as currency with two decimals. Negative amounts appear in
                     ' parentheses and thousands are grouped.
@@ -415,7 +415,7 @@ Partial Public Class clsQuickBoothRental
                                 End If
                             Next
 
-                            If Not blnMatch Then
+                            If Not blnMatch AndAlso CDate(dtmWeekStartDate.AddDays(i).ToShortDateString) <= dtmWeekEndDate Then
                                 If strResultingMarketDays = "" Then
                                     strResultingMarketDays = dtmWeekStartDate.AddDays(i).ToShortDateString
                                 Else
@@ -526,10 +526,10 @@ Partial Public Class clsQuickBoothRental
                 For i = 0 To FindBoothsRS.Tables(0).Rows.Count - 1
 
                     ' Uses the same fixed-width rules as the monthly listing: IDs padded to 7
-                    ' characters, descriptions cut to 15 and padded to 10. Longer values give a
-                    ' negative Space count and raise an error.
+                    ' characters, descriptions cut to 15 and padded to 10. Longer IDs give a
+                    ' negative Space count and raise an error; longer descriptions get no padding.
                     strMasterLocationID = FindBoothsRS.Tables(0).Rows(i).Item(0).ToString + Space(7 - Len(FindBoothsRS.Tables(0).Rows(i).Item(0).ToString))
-                    strMasterLocationDescription = Left(FindBoothsRS.Tables(0).Rows(i).Item(1).ToString, 15) + Space(10 - Len(Left(FindBoothsRS.Tables(0).Rows(i).Item(1).ToString, 15)))
+                    strMasterLocationDescription = Left(FindBoothsRS.Tables(0).Rows(i).Item(1).ToString, 15) + Space(Math.Max(0, 10 - Len(Left(FindBoothsRS.Tables(0).Rows(i).Item(1).ToString, 15))))
                     trace = Space(10 - Len(FindBoothsRS.Tables(0).Rows(i).Item(4).ToString)) + FormatCurrency(FindBoothsRS.Tables(0).Rows(i).Item(4).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
                     strMonthlyRate = Space(10 - Len(FindBoothsRS.Tables(0).Rows(i).Item(5).ToString)) + FormatCurrency(FindBoothsRS.Tables(0).Rows(i).Item(5).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
                     ' Weekly and daily rates are right-aligned in 15 characters and the other
