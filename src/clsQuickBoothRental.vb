@@ -13,8 +13,8 @@ Imports System.Text
 
 Partial Public Class clsQuickBoothRental
     ''' <summary>
-    ''' A single connection is held for the class and each method opens and closes it itself, so the
-    ''' close in every Finally is what leaves it ready for the next call.
+    ''' Each method builds, opens and closes its own connection from this connection string, so the
+    ''' close in every Finally is what releases it.
     ''' </summary>
     Public Shared _connStr As String = ConfigurationManager.ConnectionStrings("ConnectionString").ConnectionString
     Public Shared connection As New SqlConnection(_connStr)
@@ -34,6 +34,7 @@ Partial Public Class clsQuickBoothRental
         Dim strCharItem As String = String.Empty
         Dim strPrice As String = String.Empty
         Dim intCount, intPartID As Integer
+        Dim connection As New SqlConnection(_connStr)
 
         Try
 
@@ -64,7 +65,7 @@ Partial Public Class clsQuickBoothRental
         End Try
 
         ' Open throws InvalidOperationException on a connection that is already open, so the
-        ' Finally above must always close the shared connection before this point, even when no
+        ' Finally above must always close the connection before this point, even when no
         ' part name was given.
         connection.Open()
         SQLQuery.Connection = connection
@@ -133,6 +134,7 @@ Partial Public Class clsQuickBoothRental
         Dim strAppFee1, strAppFee2, strAppFee As String
         Dim strPrice1 As String = String.Empty
         Dim intCount, intPartID As Integer
+        Dim connection As New SqlConnection(_connStr)
 
         strNsf = String.Empty
 
@@ -174,8 +176,8 @@ Partial Public Class clsQuickBoothRental
                     ' and throws.
                     strBooth = objDs.Tables(0).Rows(intCount).Item(0).ToString + Space(7 - Len(objDs.Tables(0).Rows(intCount).Item(0).ToString))
                     ' The text is cut to 15 characters but padded only to 10. Any value over 10
-                    ' characters makes Space throw.
-                    strSpace = Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15) + Space(10 - Len(Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15)))
+                    ' characters gets no padding.
+                    strSpace = Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15) + Space(Math.Max(0, 10 - Len(Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15))))
                     strFirst6 = Space(10 - Len(objDs.Tables(0).Rows(intCount).Item(4).ToString)) + FormatCurrency(objDs.Tables(0).Rows(intCount).Item(4).ToString, 2, TriState.UseDefault, True, True)
                     strNsf = Space(10 - Len(objDs.Tables(0).Rows(intCount).Item(5).ToString)) + FormatCurrency(objDs.Tables(0).Rows(intCount).Item(5).ToString, 2, TriState.UseDefault, True, True)
                     strPrice = Space(15 - Len(objDs.Tables(0).Rows(intCount).Item(2).ToString)) + FormatCurrency(objDs.Tables(0).Rows(intCount).Item(2).ToString, 2, TriState.UseDefault, True, True)
@@ -224,6 +226,7 @@ Partial Public Class clsQuickBoothRental
         Dim strPrice1 As String = String.Empty
         Dim intCount, intPartID As Integer
         Dim i_IsLabor As Integer
+        Dim connection As New SqlConnection(_connStr)
 
         strNsf = String.Empty
 
@@ -284,7 +287,7 @@ Partial Public Class clsQuickBoothRental
             If objDs.Tables(0).Rows.Count > 0 Then
                 For intCount = 0 To objDs.Tables(0).Rows.Count - 1
                     strBooth = objDs.Tables(0).Rows(intCount).Item(0).ToString + Space(7 - Len(objDs.Tables(0).Rows(intCount).Item(0).ToString))
-                    strSpace = Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15) + Space(10 - Len(Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15)))
+                    strSpace = Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15) + Space(Math.Max(0, 10 - Len(Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15))))
                     strFirst6 = Space(10 - Len(objDs.Tables(0).Rows(intCount).Item(4).ToString)) + FormatCurrency(objDs.Tables(0).Rows(intCount).Item(4).ToString, 2, TriState.UseDefault, True, True)
                     strNsf = Space(10 - Len(objDs.Tables(0).Rows(intCount).Item(5).ToString)) + FormatCurrency(objDs.Tables(0).Rows(intCount).Item(5).ToString, 2, TriState.UseDefault, True, True)
                     strPrice = Space(15 - Len(objDs.Tables(0).Rows(intCount).Item(2).ToString)) + FormatCurrency(objDs.Tables(0).Rows(intCount).Item(2).ToString, 2, TriState.UseDefault, True, True)
