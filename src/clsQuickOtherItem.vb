@@ -89,7 +89,7 @@ Public Class clsQuickOtherItem
             Throw (New Exception(ex.Message))
         End Try
 
-        strRetString = strRetString.Substring(0, strRetString.Length - 1)
+        If strRetString.EndsWith(";") Then strRetString = strRetString.Substring(0, strRetString.Length - 1)
 
         FinalString = strRetString & "--" & dblOtherTaxPercentage
 
@@ -169,7 +169,7 @@ Public Class clsQuickOtherItem
             Throw (New Exception(ex.Message))
         End Try
 
-        strRetString = strRetString.Substring(0, strRetString.Length - 1)
+        If strRetString.EndsWith(";") Then strRetString = strRetString.Substring(0, strRetString.Length - 1)
 
         FinalString = strRetString & "--" & dblOtherTaxPercentage
 
@@ -386,7 +386,7 @@ Public Class clsQuickOtherItem
             Catch ex As Exception
 
                 strCategoryId = "No Category Available"
-                Return strReceiptId
+                Return strCategoryId
             End Try
 
             Try
@@ -440,10 +440,10 @@ Public Class clsQuickOtherItem
 
 
         Catch ex As Exception
-            strReceiptId = "UPDATE: ACCOUNT RECEIPTS"
 
             strFileName = "MobilRental Log\MRA_" + PCname + "_" + Format(Now(), "MMM").ToUpper
             clsGeneral.LogEntry("QOR_ITEMSAVE: UserId: " + UserId + ". Updation of AccountReceipts unsuccessful. [" + strOurVacationClubId + ", " + VendorName + ", " + CStr(dblRentalCharged) + ", " + CStr(dblTotalOICharge) + ", " + CStr(dblSTotalOtherItemCharge) + ", " + CStr(strNote) + ", " & strReceiptId & "]", appSettings("LogFile") + strFileName)
+            strReceiptId = "UPDATE: ACCOUNT RECEIPTS"
 
             Return strReceiptId
         End Try

@@ -283,14 +283,14 @@ Public Class DailyRentalAndSalesTests
         End Try
     End Sub
 
-    ' J25: with no items at all both lists answer what the code builds from "False".
+    ' J25: with no items at all both lists answer "False" and the tax percentage.
     <Fact>
     Public Sub ItemListsWithoutItems()
         Dim items = Db.Rows("SELECT * FROM OtherRentalCharges")
         Db.Rows("DELETE FROM OtherRentalCharges")
         Try
-            Assert.Equal("Fals--0", Post("QOR_ItemsList"))
-            Assert.Equal("Fals--0", Post("QOR_ItemsList_Daily"))
+            Assert.Equal("False--0", Post("QOR_ItemsList"))
+            Assert.Equal("False--0", Post("QOR_ItemsList_Daily"))
         Finally
             For Each row As DataRow In items.Rows
                 Dim values As New List(Of Object)
