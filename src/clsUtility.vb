@@ -67,6 +67,7 @@ err:
         End If
     End Sub
     Function txtUpCase(ByVal txtBox As TextBox) As Int16
+        If txtBox.Text = "" Then Return 0
         txtUpCase = Asc(UCase(txtBox.Text))
     End Function
     Function JoinSQLParts(ByRef vntParts As Object, Optional ByVal strCriteria As String = Nothing) As String
@@ -162,7 +163,7 @@ err:
                     End If
                 End If
                 ' Remove the sort order from the field name
-                strFields(lngIndex) = Replace(Replace(strFields(lngIndex), " DESC", ""), " ASC", "")
+                strFields(lngIndex) = Replace(Replace(strFields(lngIndex), " DESC", "", 1, -1, vbTextCompare), " ASC", "", 1, -1, vbTextCompare)
 
                 ' Now, find the sort in the SELECT statement
                 lngStart = InStr(1, strSelect, Trim(strFields(lngIndex)), vbBinaryCompare)
