@@ -37,7 +37,7 @@ Public Class clsVendorDirectory
             sbSQLQuery.Append(" AND BoothRentaldates.brd_bln_Absentee = 0 ")
             sbSQLQuery.Append(" AND BoothRentaldates.brd_bln_Vacation = 0) ")
             ' Vendors whose company name is empty text are left out of the list.
-            sbSQLQuery.Append(" AND ven_txt_CompanyName <> ''")
+            sbSQLQuery.Append(" AND (ven_txt_CompanyName IS NULL OR ven_txt_CompanyName <> '')")
 
             If CompanyName <> "" Then
                 ' Single quotes are doubled so the text stays inside the SQL literal, e.g. O'Brien
@@ -81,10 +81,9 @@ Public Class clsVendorDirectory
             pObjSQLStr.Append(" WHERE cpn_num_CouponID ")
             pObjSQLStr.Append(" IN (SELECT lay_num_CouponID FROM Layouts ")
             pObjSQLStr.Append(" INNER JOIN BoothRentaldates ON lay_txt_BoothNumber = brd_txt_BoothNumber ")
-            ' Here the rental date is compared directly to the mm/dd/yyyy string rather than to a
-            ' converted copy of the column, so SQL Server has to convert between the two types
-            ' before comparing. Also, no deletion, absentee or vacation filter applies here.
-            pObjSQLStr.Append(" WHERE (brd_dtm_RentalDate = CONVERT(VarChar(15), getdate(), 101)) AND lay_bln_AllowAds = 1) ")
+            ' The rental date is converted to mm/dd/yyyy text so a row matches today whatever its
+            ' time of day, and the same deletion, absentee and vacation filter applies here.
+            pObjSQLStr.Append(" WHERE (CONVERT(VarChar(15), brd_dtm_RentalDate, 101) = CONVERT(VarChar(15), getdate(), 101)) AND brd_num_DeletionLog = 0 AND brd_bln_Absentee = 0 AND brd_bln_Vacation = 0 AND lay_bln_AllowAds = 1) ")
             pObjclsAL.SQLQuery = pObjSQLStr.ToString
             pObjSQLCmd.CommandText = pObjSQLStr.ToString
             pObjclsAL.GetDataSet(dsCateg, pObjSQLCmd)
@@ -296,11 +295,12 @@ Public Class clsVendorDirectory
         Dim ds As New DataSet
 
         Dim strOutput As String = String.Empty
-        ' Open sits outside the Try, so a failure to open reaches the caller instead of returning
-        ' "0", and the Finally does not run.
-        connection.Open()
-        SqlCmd.Connection = connection
+        Dim connection As New SqlConnection(_connStr)
+        ' Open sits inside the Try, so a failure to open returns "0" and the Finally closes the
+        ' connection.
         Try
+            connection.Open()
+            SqlCmd.Connection = connection
             SqlCmd.CommandText = "spGetLatLong"
             SqlCmd.CommandType = CommandType.StoredProcedure
             SqlCmd.Parameters.AddWithValue("@BoothNo", BoothNumber)
