@@ -225,13 +225,13 @@ Partial Public Class clsCheckIn
                 sbTemp.Append(" AND cmr_txt_RentalYearMonth <='" + strCurrentMOnth + "' AND cmr_bln_Deleted='False')")
                 sbTemp.Append("AND ResM.mrn_txt_BoothNumber NOT IN ")
                 sbTemp.Append("(SELECT wrn_txt_BoothNumber FROM WeeklyRentals WHERE wrn_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND wrn_num_DeletionLog = 0")
-                sbTemp.Append("AND dbo.GetDatetoYM('wrn_dtm_RentalWeekday', 'm', 0)  >=replace(convert(varchar(7),dateadd(m," & intMonthlyEndDays & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','')")
-                sbTemp.Append("AND dbo.GetDatetoYM('wrn_dtm_RentalWeekday', 'm', 0)  <='" + strbeforedate + "'")
+                sbTemp.Append(" AND dbo.GetDatetoYM(wrn_dtm_RentalWeekday, 'm', 0)  >=replace(convert(varchar(7),dateadd(m," & intMonthlyEndDays & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','')")
+                sbTemp.Append(" AND dbo.GetDatetoYM(wrn_dtm_RentalWeekday, 'm', 0)  <='" + strbeforedate + "'")
                 sbTemp.Append("AND DatePart(dw,wrn_dtm_RentalWeekDay) = " & CStr(iCurrentWDay) & " )")
                 sbTemp.Append(" AND ResM.mrn_txt_BoothNumber NOT IN ")
                 sbTemp.Append(" (SELECT cwr_txt_BoothNumber FROM CombinedWeeklyRentals WHERE cwr_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND cwr_bln_Deleted='False'")
-                sbTemp.Append(" AND dbo.GetDatetoYM('cwr_dtm_RentalWeekDay', 'd', 0)  >= replace(convert(varchar(7),dateadd(m," & intMonthlyEndDays & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
-                sbTemp.Append(" AND dbo.GetDatetoYM('cwr_dtm_RentalWeekDay', 'd', 0)  <= '" + strbeforedate + "'")
+                sbTemp.Append(" AND dbo.GetDatetoYM(cwr_dtm_RentalWeekDay, 'd', 0)  >= replace(convert(varchar(7),dateadd(m," & intMonthlyEndDays & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
+                sbTemp.Append(" AND dbo.GetDatetoYM(cwr_dtm_RentalWeekDay, 'd', 0)  <= '" + strbeforedate + "'")
 
                 sbTemp.Append(" AND cwr_bln_" & WeekdayName(iCurrentWDay, False, FirstDayOfWeek.Sunday) & " = 'True' )")
                 'get monthly rentals
@@ -243,8 +243,8 @@ Partial Public Class clsCheckIn
                 sbTemp.Append(" AND mrn_bln_" & WeekdayName(iCurrentWDay, False, FirstDayOfWeek.Sunday) & " = 'True' ) ")
                 sbTemp.Append(" AND ResM.mrn_txt_BoothNumber NOT IN ")
                 sbTemp.Append(" (SELECT drn_txt_BoothNumber FROM DailyRentals WHERE drn_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND drn_num_DeletionLog = 0 AND DatePart(dw,drn_dtm_Rentalday)=" & CStr(iCurrentWDay) & "")
-                sbTemp.Append(" AND dbo.GetDatetoYM('drn_dtm_RentalDay', 'm', 0) >=replace(convert(varchar(7),dateadd(m," & intMonthlyEndDays & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
-                sbTemp.Append(" AND dbo.GetDatetoYM('drn_dtm_RentalDay', 'm', 0) <='" + strbeforedate + "' AND drn_num_DeletionLog = 0 )")
+                sbTemp.Append(" AND dbo.GetDatetoYM(drn_dtm_RentalDay, 'm', 0) >=replace(convert(varchar(7),dateadd(m," & intMonthlyEndDays & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
+                sbTemp.Append(" AND dbo.GetDatetoYM(drn_dtm_RentalDay, 'm', 0) <='" + strbeforedate + "' AND drn_num_DeletionLog = 0 )")
                 sbTemp.Append(" GROUP BY mrn_txt_BoothNumber, mrn_num_VendorId, mrn_txt_BoothType, mrn_dtm_RentalStartDate,mrn_num_category,mrc_cur_" & strRentalMonth & strWeekDay & "Charge,ven_txt_VendorName")
             End If
             oSB.Append(sbTemp)
