@@ -528,7 +528,7 @@ Partial Public Class clsCheckIn
                     sqlCommand.Parameters.AddWithValue("@Category", nCategory)
                     sqlCommand.Parameters.AddWithValue("@RentedFlag", True)
                     sqlCommand.Parameters.AddWithValue("@OrgReceiptId", nOriginalReceiptId)
-                    sqlCommand.Parameters.AddWithValue("@AbsenteeFlag", True)
+                    sqlCommand.Parameters.AddWithValue("@AbsenteeFlag", False)
                     sqlCommand.ExecuteNonQuery()
                     sqlCommand.Parameters.Clear()
 

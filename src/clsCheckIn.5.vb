@@ -542,7 +542,7 @@ Partial Public Class clsCheckIn
                     oDbCommand.CommandText = String.Empty
                     oDbCommand.Parameters.Clear()
                     sSql = String.Empty
-                    ' The replacement row is marked rented and absentee, with booking log 1. It
+                    ' The replacement row is marked rented and present, with booking log 1. It
                     ' points at the new receipt and keeps the earlier receipt id as the original.
                     sSql = " INSERT INTO WeeklyRentals "
                     sSql += " (wrn_txt_BoothType, wrn_txt_BoothNumber, wrn_num_NoOfCardPass, wrn_num_vendorID, "
@@ -576,7 +576,7 @@ Partial Public Class clsCheckIn
                     oDbCommand.Parameters.AddWithValue("@Category", nCategory)
                     oDbCommand.Parameters.AddWithValue("@RentedFlag", Convert.ToBoolean(True))
                     oDbCommand.Parameters.AddWithValue("@OrgReceiptId", nOriginalReceiptID)
-                    oDbCommand.Parameters.AddWithValue("@AbsenteeFlag", Convert.ToBoolean(True))
+                    oDbCommand.Parameters.AddWithValue("@AbsenteeFlag", Convert.ToBoolean(False))
                     oDbCommand.ExecuteNonQuery()
                     oDbCommand.Parameters.Clear()
 

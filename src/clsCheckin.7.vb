@@ -301,7 +301,7 @@ Partial Public Class clsCheckIn
                     command.Parameters.AddWithValue("@Category", Integer.Parse(BoothCategoryarray(1)))
                     command.Parameters.AddWithValue("@RentedFlag", True)
                     command.Parameters.AddWithValue("@OrgReceiptId", DBNull.Value)
-                    command.Parameters.AddWithValue("@AbsenteeFlag", True)
+                    command.Parameters.AddWithValue("@AbsenteeFlag", False)
                     command.Parameters.AddWithValue("@wrn_ReservedOnly", False)
                     command.ExecuteNonQuery()
                     command.Parameters.Clear()
