@@ -478,19 +478,21 @@ Partial Public Class clsCheckIn
                     oDbCommand.CommandText = String.Empty
                     oDbCommand.Parameters.Clear()
                     sSql = String.Empty
-                    ' The new receipt's id is read back by matching today's day string and the
-                    ' stored time string, not by an identity value returned from the insert. If
-                    ' more than one receipt shares that date and time, only the first row returned
+                    ' The new receipt's id is read back by matching the vendor, today's day string
+                    ' and the stored time string, not by an identity value returned from the
+                    ' insert. If more than one receipt shares these, only the first row returned
                     ' is used.
                     sSql = " SELECT arc_seq_AccountReceiptId "
                     sSql += " FROM AccountReceipts "
                     sSql += " WHERE CONVERT(VARCHAR(12), arc_dtm_SystemDate, 101) = CONVERT(VARCHAR(12), @SystemDate, 101) "
                     sSql += " AND arc_dtm_SystemTime = @SystemTime "
+                    sSql += " AND arc_num_VendorId = @VendorId "
 
                     oDbCommand.CommandText = sSql
                     oDbCommand.CommandType = CommandType.Text
                     oDbCommand.Parameters.AddWithValue("@SystemDate", dtCurrentDate)
                     oDbCommand.Parameters.AddWithValue("@SystemTime", sSystemTime)
+                    oDbCommand.Parameters.AddWithValue("@VendorId", sVendorId)
 
                     oDSet = New DataSet
                     oDSet.Clear()

@@ -434,9 +434,9 @@ Partial Public Class clsCheckIn
 
             Try
 
-                ' The new receipt is found by its system date and the SystemTime text, not by an
-                ' id returned from the insert. If several receipts share that date and second, the
-                ' first row returned is used.
+                ' The new receipt is found by its vendor, system date and the SystemTime text, not
+                ' by an id returned from the insert. If several receipts share these, the first
+                ' row returned is used.
                 sql.Clear()
                 sql.Append(" SELECT arc_seq_AccountReceiptId ")
                 sql.Append(" FROM AccountReceipts ")
@@ -444,12 +444,14 @@ Partial Public Class clsCheckIn
                 ' compared.
                 sql.Append(" WHERE CONVERT(VARCHAR(12), arc_dtm_SystemDate, 101) = CONVERT(VARCHAR(12), @SystemDate, 101) ")
                 sql.Append(" AND arc_dtm_SystemTime = @SystemTime ")
+                sql.Append(" AND arc_num_VendorId = @VendorId ")
 
                 cmd.CommandText = sql.ToString
                 cmd.CommandType = CommandType.Text
 
                 cmd.Parameters.AddWithValue("@SystemDate", VndCurrDate)
                 cmd.Parameters.AddWithValue("@SystemTime", SystemTime)
+                cmd.Parameters.AddWithValue("@VendorId", VendorId)
 
                 ds = New DataSet
                 ds.Clear()
