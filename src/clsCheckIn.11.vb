@@ -612,9 +612,7 @@ Partial Public Class clsCheckIn
                     sqlCommand.Parameters.AddWithValue("@RentalDay", systemDate)
                     sqlCommand.Parameters.AddWithValue("@ItemType", "R")
                     sqlCommand.Parameters.AddWithValue("@RentalId", 0)
-                    sqlCommand.Parameters.AddWithValue("@Amount", dSalesTax)
-                    ' The entry fee goes into the paid amount, and the amount column gets
-                    ' dSalesTax, which is 0.
+                    sqlCommand.Parameters.AddWithValue("@Amount", dOtherChg)
                     sqlCommand.Parameters.AddWithValue("@PaidAmount", dOtherChg)
 
                     sqlCommand.ExecuteNonQuery()

@@ -511,9 +511,9 @@ Partial Public Class clsCheckIn
                     cmd.Parameters.AddWithValue("@RentalDay", VndCurrDate)
                     cmd.Parameters.AddWithValue("@ItemType", "R")
                     cmd.Parameters.AddWithValue("@RentalId", 0)
-                    ' TaxPct stays 0 throughout, so Amount here and the tax and discount values
-                    ' below are written as 0; the booth's charge goes in as the paid amount.
-                    cmd.Parameters.AddWithValue("@Amount", TaxPct)
+                    ' TaxPct stays 0 throughout, so the tax and discount values below are written
+                    ' as 0; the booth's charge goes in as the amount and the paid amount.
+                    cmd.Parameters.AddWithValue("@Amount", WeeklyCharge(RowProcess))
                     cmd.Parameters.AddWithValue("@PaidAmount", WeeklyCharge(RowProcess))
 
                     cmd.ExecuteNonQuery()
