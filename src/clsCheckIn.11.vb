@@ -667,7 +667,7 @@ Partial Public Class clsCheckIn
                         'vendors account has to be updated 
                         stringWriter.Clear()
                         stringWriter.Append(" UPDATE Vendors ")
-                        stringWriter.Append(" SET ven_cur_OnAccount = @RentalChargeNegative ")
+                        stringWriter.Append(" SET ven_cur_OnAccount = ven_cur_OnAccount + @RentalChargeNegative ")
                         stringWriter.Append(" WHERE ven_seq_VendorID = @VendorId ")
 
                         sqlCommand.CommandText = stringWriter.ToString
@@ -763,14 +763,13 @@ Partial Public Class clsCheckIn
                         sqlCommand.ExecuteNonQuery()
                         sqlCommand.Parameters.Clear()
 
-                        ' This is also a replacement, not an increment. Rental 40 and payment 25
-                        ' give -15; an overpayment of 50 gives +10. Monthly entry fees never reach
-                        ' this update.
+                        ' This also adds to the balance. Rental 40 and payment 25 add -15; an
+                        ' overpayment of 50 adds +10. Monthly entry fees never reach this update.
                         If nPaymentAmount <> dRentalCharge And sRentalTypeInitial.Equals("W") Then
                             'Update Vendors Table For The Account on Balance Field.
                             stringWriter.Clear()
                             stringWriter.Append(" UPDATE Vendors ")
-                            stringWriter.Append(" SET ven_cur_OnAccount = @RentalChargeNegative ")
+                            stringWriter.Append(" SET ven_cur_OnAccount = ven_cur_OnAccount + @RentalChargeNegative ")
                             stringWriter.Append(" WHERE ven_seq_VendorID = @VendorId ")
 
                             sqlCommand.CommandText = stringWriter.ToString

@@ -699,15 +699,15 @@ Partial Public Class clsCheckIn
 
                 End If
                 If Not (sRentalTypeInit.Equals("D")) Then
-                    ' With nothing paid, the balance is overwritten, not added to, with the
-                    ' negative rental charge. For example, a charge of 25 sets it to -25, and for
-                    ' monthly vendors the charge of 0 sets it to 0.
+                    ' With nothing paid, the negative rental charge is added to the balance. For
+                    ' example, a charge of 25 lowers it by 25, and for monthly vendors the charge
+                    ' of 0 leaves it as it is.
                     If nPaidAmount = Convert.ToDouble(0) Then
                         oDbCommand.CommandText = String.Empty
                         oDbCommand.Parameters.Clear()
                         sSql = String.Empty
                         sSql = " UPDATE Vendors "
-                        sSql += " SET ven_cur_OnAccount = @RentalChargeNegative "
+                        sSql += " SET ven_cur_OnAccount = ven_cur_OnAccount + @RentalChargeNegative "
                         sSql += " WHERE ven_seq_VendorID = @VendorId "
 
 
@@ -800,15 +800,15 @@ Partial Public Class clsCheckIn
                         oDbCommand.ExecuteNonQuery()
                         oDbCommand.Parameters.Clear()
 
-                        ' A weekly payment that differs from the charge overwrites the balance
-                        ' with paid minus charge. For example, a charge of 25 paid with 20 gives
-                        ' -5, and paid with 30 gives 5.
+                        ' A weekly payment that differs from the charge adds paid minus charge to
+                        ' the balance. For example, a charge of 25 paid with 20 adds -5, and paid
+                        ' with 30 adds 5.
                         If Not (nPaidAmount = nRentalCharge) And sRentalTypeInit.Equals("W") Then
                             oDbCommand.CommandText = String.Empty
                             oDbCommand.Parameters.Clear()
                             sSql = String.Empty
                             sSql = " UPDATE Vendors "
-                            sSql += " SET ven_cur_OnAccount = @RentalChargeNegative "
+                            sSql += " SET ven_cur_OnAccount = ven_cur_OnAccount + @RentalChargeNegative "
                             sSql += " WHERE ven_seq_VendorID = @VendorId "
 
                             oDbCommand.CommandText = sSql
