@@ -587,11 +587,10 @@ Partial Public Class clsCheckIn
                     sSql = String.Empty
                     ' Today's live booking row is retired here before its replacement is inserted.
                     ' This keeps at most one row with DeletionLog 0 for this vendor, booth and
-                    ' day. The date is compared exactly with today at midnight, not by the day
-                    ' string used in the first lookup.
+                    ' day. Only the date part is compared, so the time stored with it is ignored.
                     sSql = " UPDATE Boothrentaldates "
                     sSql += " SET brd_num_DeletionLog = @DeletionLog "
-                    sSql += " WHERE brd_dtm_RentalDate = @RentalDate "
+                    sSql += " WHERE CONVERT(DATE, brd_dtm_RentalDate, 101) = CONVERT(DATE, @RentalDate, 101) "
                     sSql += " AND brd_num_DeletionLog = 0 "
                     sSql += " AND brd_num_VendorID = @VendorId "
                     sSql += " AND brd_num_RentalType = @RentalType "
