@@ -424,7 +424,7 @@ Partial Public Class clsQuickBoothRental
                     For i As Integer = 0 To objDSMkts.Tables(0).Rows.Count - 1
                         ' Column 0 is padded to 7 characters and column 1 is cut to 15 characters,
                         ' for a fixed-width display.
-                        TextBoxStartDate = objDSMkts.Tables(0).Rows(i).Item(0).ToString() & Space(7 - Len(objDSMkts.Tables(0).Rows(i).Item(0).ToString))
+                        TextBoxStartDate = objDSMkts.Tables(0).Rows(i).Item(0).ToString() & Space(Math.Max(0, 7 - Len(objDSMkts.Tables(0).Rows(i).Item(0).ToString)))
                         CurrentMonth = Left(objDSMkts.Tables(0).Rows(i).Item(1).ToString(), 15) & Space(Math.Max(0, 10 - Len(Left(objDSMkts.Tables(0).Rows(i).Item(1).ToString(), 15))))
                         ' Charges use two decimals with the current culture's currency format.
                         ' Column 3 is not read.

@@ -494,7 +494,7 @@ Partial Public Class clsQuickBoothRental
                     For i As Integer = 0 To ds2.Tables(0).Rows.Count - 1
                         ' Pads the booth number to 7 characters so the columns line up in the
                         ' list.
-                        NewBooth = ds2.Tables(0).Rows(i)(0).ToString() + Space(7 - Len(ds2.Tables(0).Rows(i)(0).ToString()))
+                        NewBooth = ds2.Tables(0).Rows(i)(0).ToString() + Space(Math.Max(0, 7 - Len(ds2.Tables(0).Rows(i)(0).ToString())))
                         BoothSz = Left(ds2.Tables(0).Rows(i)(1).ToString(), 15) + Space(Math.Max(0, 10 - Len(Left(ds2.Tables(0).Rows(i)(1).ToString(), 15)))) 'BoothSize
                         MarketPrice = Space(10 - Len(ds2.Tables(0).Rows(i)(2).ToString())) + FormatCurrency(ds2.Tables(0).Rows(i)(2).ToString(), 2, , TriState.True, TriState.True)
                         ' Prices are formatted with two decimals, a leading zero, and negatives in

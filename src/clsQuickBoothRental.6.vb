@@ -104,9 +104,8 @@ Partial Public Class clsQuickBoothRental
                 For i = 0 To FindBoothsRS.Tables(0).Rows.Count - 1
 
                     ' Pads the booth number to 7 characters, so a 3-character number gets 4
-                    ' spaces. A number longer than 7 makes the Space count negative, which raises
-                    ' an error, and the method then returns "False".
-                    strBoothNumber = FindBoothsRS.Tables(0).Rows(i).Item(0).ToString + Space(7 - Len(FindBoothsRS.Tables(0).Rows(i).Item(0).ToString))
+                    ' spaces. A number longer than 7 gets no padding.
+                    strBoothNumber = FindBoothsRS.Tables(0).Rows(i).Item(0).ToString + Space(Math.Max(0, 7 - Len(FindBoothsRS.Tables(0).Rows(i).Item(0).ToString)))
 
                     ' Cuts the text to 15 characters but pads it to 10. Text of 11 to 15
                     ' characters gets no padding.
@@ -526,9 +525,9 @@ Partial Public Class clsQuickBoothRental
                 For i = 0 To FindBoothsRS.Tables(0).Rows.Count - 1
 
                     ' Uses the same fixed-width rules as the monthly listing: IDs padded to 7
-                    ' characters, descriptions cut to 15 and padded to 10. Longer IDs give a
-                    ' negative Space count and raise an error; longer descriptions get no padding.
-                    strMasterLocationID = FindBoothsRS.Tables(0).Rows(i).Item(0).ToString + Space(7 - Len(FindBoothsRS.Tables(0).Rows(i).Item(0).ToString))
+                    ' characters, descriptions cut to 15 and padded to 10. Longer IDs and
+                    ' descriptions get no padding.
+                    strMasterLocationID = FindBoothsRS.Tables(0).Rows(i).Item(0).ToString + Space(Math.Max(0, 7 - Len(FindBoothsRS.Tables(0).Rows(i).Item(0).ToString)))
                     strMasterLocationDescription = Left(FindBoothsRS.Tables(0).Rows(i).Item(1).ToString, 15) + Space(Math.Max(0, 10 - Len(Left(FindBoothsRS.Tables(0).Rows(i).Item(1).ToString, 15))))
                     trace = Space(10 - Len(FindBoothsRS.Tables(0).Rows(i).Item(4).ToString)) + FormatCurrency(FindBoothsRS.Tables(0).Rows(i).Item(4).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
                     strMonthlyRate = Space(10 - Len(FindBoothsRS.Tables(0).Rows(i).Item(5).ToString)) + FormatCurrency(FindBoothsRS.Tables(0).Rows(i).Item(5).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)

@@ -172,9 +172,8 @@ Partial Public Class clsQuickBoothRental
             objclsDBFunctions.GetDataSet(objDs, SQLQuery)
             If objDs.Tables(0).Rows.Count > 0 Then
                 For intCount = 0 To objDs.Tables(0).Rows.Count - 1
-                    ' Booth IDs here must be at most 7 characters, or Space gets a negative count
-                    ' and throws.
-                    strBooth = objDs.Tables(0).Rows(intCount).Item(0).ToString + Space(7 - Len(objDs.Tables(0).Rows(intCount).Item(0).ToString))
+                    ' Booth IDs longer than 7 characters get no padding.
+                    strBooth = objDs.Tables(0).Rows(intCount).Item(0).ToString + Space(Math.Max(0, 7 - Len(objDs.Tables(0).Rows(intCount).Item(0).ToString)))
                     ' The text is cut to 15 characters but padded only to 10. Any value over 10
                     ' characters gets no padding.
                     strSpace = Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15) + Space(Math.Max(0, 10 - Len(Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15))))
@@ -286,7 +285,7 @@ Partial Public Class clsQuickBoothRental
             objclsDBFunctions.GetDataSet(objDs, SQLQuery)
             If objDs.Tables(0).Rows.Count > 0 Then
                 For intCount = 0 To objDs.Tables(0).Rows.Count - 1
-                    strBooth = objDs.Tables(0).Rows(intCount).Item(0).ToString + Space(7 - Len(objDs.Tables(0).Rows(intCount).Item(0).ToString))
+                    strBooth = objDs.Tables(0).Rows(intCount).Item(0).ToString + Space(Math.Max(0, 7 - Len(objDs.Tables(0).Rows(intCount).Item(0).ToString)))
                     strSpace = Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15) + Space(Math.Max(0, 10 - Len(Left(objDs.Tables(0).Rows(intCount).Item(1).ToString, 15))))
                     strFirst6 = Space(10 - Len(objDs.Tables(0).Rows(intCount).Item(4).ToString)) + FormatCurrency(objDs.Tables(0).Rows(intCount).Item(4).ToString, 2, TriState.UseDefault, True, True)
                     strNsf = Space(10 - Len(objDs.Tables(0).Rows(intCount).Item(5).ToString)) + FormatCurrency(objDs.Tables(0).Rows(intCount).Item(5).ToString, 2, TriState.UseDefault, True, True)

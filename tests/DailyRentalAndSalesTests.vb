@@ -73,6 +73,10 @@ Public Class DailyRentalAndSalesTests
         Assert.Equal(both, Entries(Post("ListAvailableBoothsMulti", "MarketDay", Day, "BoothNumber", "", "PartName", "KListPart", "BoothNotIn", "", "MarketDay1", NextDay)))
         Assert.Equal(both, Entries(Post("ListAvailableBoothsDaily", "MarketDay", Day, "BoothNumber", "", "PartName", "KListPart", "BoothNotIn", "", "MarketDay1", NextDay)))
         WithMarket(1, Sub() Assert.Equal(both, Entries(Post("ListAvailableBoothsDaily", "MarketDay", Day, "BoothNumber", "", "PartName", "KListPart", "BoothNotIn", "", "MarketDay1", NextDay))))
+        ' A booth number over 7 characters is listed unpadded
+        AddBooths("KLongPart", "KLT2", "K104LONG")
+        Assert.Equal({"K104LONG|KLT2|$0.00|$0.00|$0.00|$25.00|$20.00"},
+                     Entries(Post("ListAvailableBoothsDaily", "MarketDay", Day, "BoothNumber", "", "PartName", "KLongPart", "BoothNotIn", "", "MarketDay1", NextDay)))
         Assert.Equal({"K101|KLT booth", "K103|KLT booth"},
                      Entries(Post("ShowAvailableBooths", "MarketDay", Day, "BoothNumber", "", "PartName", "KListPart", "BoothNotIn", "", "MarketDay1", NextDay)))
         Assert.Equal({"K101|KLT|$0.00|$0.00|$0.00|$0.00|$25.00", "K102|KLT|$0.00|$0.00|$0.00|$0.00|$25.00"},
