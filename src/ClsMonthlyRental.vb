@@ -291,6 +291,7 @@ Public Class ClsMonthlyRental
                                    ByVal BookingList As String, _
                                    ByVal StrQORBoothNo As String, _
                                    ByVal CCTransactionType As String) As String
+        Dim connection As New SqlConnection(_connStr)
 
         Dim config = System.Configuration.ConfigurationManager.AppSettings
         Dim strStringReferences() As String

@@ -11,6 +11,7 @@ Partial Public Class clsCheckIn
     ''' </summary>
     Public Shared Function Coliseum_CheckInVendor_Weekly(VendorId As Integer, DeviceId As String, PaymentAmount As Double, _
                                                          UserId As Integer, VendorName As String) As Boolean
+        Dim connection As New SqlConnection(_connStr)
 
         Dim cmd As New SqlCommand
         Dim da As New SqlDataAdapter

@@ -13,6 +13,7 @@ Partial Public Class clsCheckIn
     ''' thrown inside the Try.
     ''' </summary>
     Public Shared Function Symeto_CheckInVendor(VendorId As String, DeviceId As String, PaymentAmount As String, PaidAmount As String, UserId As String, BoothExcluded As String) As Boolean
+        Dim connection As New SqlConnection(_connStr)
 
         Dim blTran, blDaily, blMonthly, blCMonthly, blWeekly, blReserveBooth As Boolean
         blTran = False
@@ -106,7 +107,7 @@ Partial Public Class clsCheckIn
             sqlDa.SelectCommand = sqlCmd
             sqlDa.Fill(dsVendor)
             sqlCmd.Parameters.Clear()
-            ' The steps below open the shared connection themselves.
+            ' The steps below open their own connections.
             connection.Close()
 
 

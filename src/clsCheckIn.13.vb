@@ -9,6 +9,7 @@ Imports System.Text
 Partial Public Class clsCheckIn
 
     Private Shared Function SymetoCheckInReservedBooths(ByVal SearchValue As Integer, ByVal BoothExcluded As String, ByVal DeviceId As String, ByVal strActRcptID As String) As Boolean
+        Dim connection As New SqlConnection(_connStr)
         ' ---------------------------------------------------
         ' Checks the vendor in on all of today's reserved
         ' booths that are not checked in yet.

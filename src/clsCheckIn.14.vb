@@ -13,6 +13,7 @@ Partial Public Class clsCheckIn
     ''' </summary>
     Public Shared Function Symeto_CheckInVendor_Daily(ByVal VendorId As Int32, ByVal DeviceId As String, ByVal PaymentAmount As Double, ByVal PaidAmount As Double, _
                                                          ByVal UserId As Integer, ByVal VendorName As String, ByVal BoothExcluded As String, ByVal strAcntRcptID As String) As Boolean
+        Dim connection As New SqlConnection(_connStr)
 
         Dim blnIsCheckIn As Boolean = False
         Dim sqlCmnd As New SqlCommand
@@ -229,6 +230,7 @@ EndFunction:
     ''' </summary>
     Public Shared Function Symeto_CheckInVendor_Monthly(ByVal VendorId As Int32, ByVal DeviceId As String, ByVal PaymentAmount As Double, ByVal PaidAmount As Double, _
                                                            ByVal UserId As Integer, ByVal VendorName As String, ByVal BoothExcluded As String, ByVal strAcntRcptID As String) As Boolean
+        Dim connection As New SqlConnection(_connStr)
 
 
         Dim blnIsCheckIn As Boolean = False
@@ -463,6 +465,7 @@ EndFunction:
     ''' </summary>
     Public Shared Function Symeto_CheckInVendor_CMonthly(ByVal VendorId As Int32, ByVal DeviceId As String, ByVal PaymentAmount As Double, ByVal PaidAmount As Double, _
                                                             ByVal UserId As Integer, ByVal VendorName As String, ByVal BoothExcluded As String, ByVal strAcntRcptID As String) As Boolean
+        Dim connection As New SqlConnection(_connStr)
 
 
         Dim blnIsCheckIn As Boolean = False
@@ -692,6 +695,7 @@ EndFunction:
     ''' </summary>
     Public Shared Function Symeto_CheckInVendor_Weekly(ByVal VendorId As Int32, ByVal DeviceId As String, ByVal PaymentAmount As Double, ByVal PaidAmount As Double, _
                                                           ByVal UserId As Integer, ByVal VendorName As String, ByVal BoothExcluded As String, ByVal strAcntRcptID As String) As Boolean
+        Dim connection As New SqlConnection(_connStr)
 
         Dim blnIsCheckIn As Boolean = False
         Dim sqlCmnd As New SqlCommand
@@ -770,7 +774,7 @@ EndFunction:
 
         strCheckInMonthYear = strYear + strMonthYear
 
-        ' Fetched once, before the shared connection is opened, and reused for every booth in the
+        ' Fetched once, before the connection is opened, and reused for every booth in the
         ' loop below.
         strAlreadyCheckIN = CheckIfAlreadyCheckedINSymeto(VendorId, BoothExcluded)
 

@@ -18,6 +18,7 @@ Partial Public Class clsCheckIn
                         ByVal PaidAmount As Double, _
                         ByVal UserId As Integer, ByVal VendorName As String, _
                         ByVal BoothExcluded As String) As String
+        Dim connection As New SqlConnection(_connStr)
 
         Dim AccountReceiptId As String = "False"
         Dim cmd As New SqlCommand()
@@ -53,7 +54,7 @@ Partial Public Class clsCheckIn
         If mnth.Length = 1 Then mnth = "0" & mnth
         Dim AllBoothNumbers2 As String = yr & mnth
 
-        ' Each phase opens the shared connection and its Finally closes it, so every later phase
+        ' Each phase opens the connection and its Finally closes it, so every later phase
         ' must open it again and reattach cmd.
         connection.Open()
         cmd.Connection = connection

@@ -17,6 +17,7 @@ Partial Public Class clsCheckIn
     ''' rentals today, it returns True without taking any payment.
     ''' </summary>
     Public Shared Function Coliseum_CheckInVendor(ByVal VendorId As String, ByVal DeviceId As String, ByVal PaymentAmount As String, ByVal UserId As String) As Boolean
+        Dim connection As New SqlConnection(_connStr)
         Dim blnReturnValue As Boolean = False
         Dim adpGetScalarValue As New SqlDataAdapter
         Dim cmdGetScalarValue As New SqlCommand

@@ -11,6 +11,7 @@ Partial Public Class clsCheckIn
     ''' </summary>
     Public Shared Function Weltarex_CheckInVendor_Weekly_ResOnly(ByVal VendorId As Integer, ByVal DeviceId As String, _
                                             ByVal PaymentAmount As Double, ByVal UserId As Integer, ByVal VendorName As String, ByVal StrSelectedBooths As String(), ByRef accrecID As Long, ByVal IsWeeklyResPayment As Boolean, ByRef BookingLog As Integer) As Boolean
+        Dim connection As New SqlConnection(_connStr)
         ' This is the same variable as InsertTransaction below, because Visual Basic names are not
         ' case-sensitive.
         Dim insertTransaction As Boolean = False

@@ -11,6 +11,7 @@ Partial Public Class clsCheckIn
                                                         ByVal DeviceId As String,
                                                         ByVal PaymentAmount As Double,
                                                         ByVal UserId As Integer) As Boolean
+        Dim connection As New SqlConnection(_connStr)
 
         Dim InsertSucceed As Boolean = False
 
@@ -160,6 +161,7 @@ Partial Public Class clsCheckIn
                                                           ByVal PaymentAmount As Double,
                                                           ByVal UserId As Integer,
                                                           ByVal VendorName As String) As Boolean
+        Dim connection As New SqlConnection(_connStr)
 
         ' Returns True only after the detail transaction commits. Every other path returns False,
         ' including the case where all booths are already checked in.
@@ -735,7 +737,7 @@ Partial Public Class clsCheckIn
         End If
 
         ' Reached only when every booth was already found in VendorInfo, so it returns False.
-        ' Closing the shared connection drops the unused transaction begun above.
+        ' Closing the connection drops the unused transaction begun above.
         connection.Close()
         Return InsertSucceed
 

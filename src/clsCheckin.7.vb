@@ -10,6 +10,7 @@ Partial Public Class clsCheckIn
     ''' later rolls back.
     ''' </summary>
     Public Shared Function Weltarex_CheckInVendor_Weekly(ByVal VendorId As Integer, ByVal DeviceId As String, ByVal PaymentAmount As Double, ByVal UserId As Integer, ByVal VendorName As String, ByVal StrSelectedBooths() As String, ByRef accrecID As Long, ByRef BookingLog As Integer) As Boolean
+        Dim connection As New SqlConnection(_connStr)
         ' This stays False on every exit path except the successful commit of the second
         ' transaction.
         Dim IsChecked As Boolean = False

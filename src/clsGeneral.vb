@@ -939,6 +939,7 @@ Public Class clsGeneral
   '***********************************************************************************
 
   Public Shared Function RegisterDevice(ByVal MACAddress As String, ByVal DeviceName As String, ByVal CheckInAccess As String, ByVal PaymentsAccess As String, ByVal QBRAccess As String, ByVal QORAccess As String, ByVal BoothStatusAccess As String, ByVal OMRReports As String) As String 'Registers the Device Name (which is the PC Name) and MAC Address for the calling PC
+    Dim connection As New SqlConnection(connectionstring)
     Dim dtRD As DataTable
     Dim cmd As New SqlCommand
     Dim adp As New SqlDataAdapter

@@ -31,6 +31,7 @@ Partial Public Class clsQuickBoothRental
     End Function
 
     Public Shared Function ShowAvailableBooths(ByVal MarketDay As String, ByVal BoothNumber As String, ByVal PartName As String, ByVal BoothNotIn As String, ByVal MarketDay1 As String) As String
+        Dim connection As New SqlConnection(_connStr)
         Dim dsBooths, dsPart As DataSet
         Dim objDB As New clsDBFunctions
         dsBooths = New DataSet

@@ -454,6 +454,7 @@ Partial Public Class clsQuickBoothRental
     ''' <returns>string</returns>
     ''' <remarks></remarks>
     Public Shared Function ListAvailableBoothsOutsideBooths(ByVal MarketDay As String, ByVal BoothNumber As String, ByVal PartName As String, ByVal BoothNotIn As String, ByVal MarketDay1 As String) As String
+        Dim connection As New SqlConnection(_connStr)
 
         Dim FindBoothsRS As New DataSet
         Dim dbTemp As New clsDBFunctions
@@ -499,7 +500,7 @@ Partial Public Class clsQuickBoothRental
             Throw New Exception(ex.Message)
         Finally
             dbTemp = Nothing
-            ' Closes the shared connection before it is reopened for the procedure call below.
+            ' Closes the connection before it is reopened for the procedure call below.
             connection.Close()
         End Try
         connection.Open()

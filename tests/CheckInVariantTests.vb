@@ -182,7 +182,7 @@ Public Class CheckInVariantTests
     End Sub
 
     ' J11: daily and monthly booths of a vendor; a second call finds the monthly booth checked in and
-    ' must leave the shared connection usable for the next vendor's weekly check-in.
+    ' must leave the next vendor's weekly check-in working.
     <Fact>
     Public Sub ColiseumChecksInDailyMonthlyAndWeeklyBookings()
         WithEntryFee(Sub()
