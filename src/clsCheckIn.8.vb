@@ -154,7 +154,7 @@ Partial Public Class clsCheckIn
         sb.Clear()
         ' A table whose name ends in CheckInPaymentLog counts as present. Otherwise it is created
         ' on first use, inside the open transaction.
-        sb.Append(" select * from sysobjects where name like '%CheckInPaymentLog' ") 'dev 2169
+        sb.Append(" select * from sysobjects where name like '%CheckInPaymentLog' ")
         Command.CommandText = sb.ToString
         Command.CommandType = CommandType.Text
         DatasetBoothMaster = New DataSet

@@ -1,7 +1,7 @@
 Imports System.Globalization
 
-' Booth status map, mark absent, cancel a booking (J13-J15); vendor balance, vendors with balances,
-' payments on account and the card terminal's results (J16-J18). Vendors 4000-4999, booths J...
+' Booth status map, mark absent, cancel a booking; vendor balance, vendors with balances,
+' payments on account and the card terminal's results. Vendors 4000-4999, booths J...
 Public Class BoothStatusAndPaymentTests
     Private Shared ReadOnly Day As String = Date.Today.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture)
     Private Const Form As String = "TranID=JT1&OpenEdgeTransType=SALE&CardType=VISA&CardNumber=1111&EntryLegend=CHIP&EntryMethod=EMV&approvalCode=A1&ResponseCode=00&ResponseMessage=OK&ReceiptMessage=R&PCName=JDev&UserName=JUser&Card=VISA&AIDName=A&TVR=T&ATC=C&TSI=S&RESPCD=00&strTotalAmt=5.00"

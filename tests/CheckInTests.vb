@@ -6,7 +6,7 @@ Public Class CheckInTests
         Assert.Equal("Please enter a valid numeric Vendor ID", Post("GetVendorForCheckIn", "Vendor_ID", "12x"))
     End Sub
 
-    ' J07: a vendor found by the start of the name and by the RFID tag (leading zeros dropped).
+    ' A vendor found by the start of the name and by the RFID tag (leading zeros dropped).
     <Fact>
     Public Sub FindsAVendorByNameAndRfidTag()
         AddVendor(2701, "Gfinder Ann", -12.5D, "4711")
@@ -22,7 +22,7 @@ Public Class CheckInTests
         End Try
     End Sub
 
-    ' J08: listed, shown, checked in once with each booth's own rental type, then gone from the lists.
+    ' Listed, shown, checked in once with each booth's own rental type, then gone from the lists.
     <Fact>
     Public Sub ChecksAVendorInOnce()
         AddVendor(2702, "Gcheck Bob", -5D)
@@ -48,7 +48,7 @@ Public Class CheckInTests
         Assert.Equal("No Vendor", Post("GetVendorListForCheckIn", "VendorName", "Gcheck", "OrderingStatus", "0"))
     End Sub
 
-    ' J08: a booth checked in by its number; a booth whose number starts another's is still its own.
+    ' A booth checked in by its number; a booth whose number starts another's is still its own.
     <Fact>
     Public Sub ChecksABoothInByItsNumber()
         AddVendor(2703, "Gbooth Cy", 0D)
@@ -62,7 +62,7 @@ Public Class CheckInTests
         Assert.Equal("Booth Not Booked For Today", Post("CheckInVendor", "SearchValue", "G399", "DeviceID", "GDEV3", "OptionToken", "2"))
     End Sub
 
-    ' J08: OrderingStatus "0" orders the list by booth, "1" by vendor id, anything else by name.
+    ' OrderingStatus "0" orders the list by booth, "1" by vendor id, anything else by name.
     <Fact>
     Public Sub OrdersTheCheckInList()
         AddVendor(2706, "Gorder Cat", 0D)
@@ -76,7 +76,7 @@ Public Class CheckInTests
         Assert.Equal({"2707", "2708", "2706"}, ListedIds("2"))
     End Sub
 
-    ' J08: the code's own answers for unknown vendors, vendors without booths and bad input.
+    ' The code's own answers for unknown vendors, vendors without booths and bad input.
     <Fact>
     Public Sub AnswersUnknownVendorsAndVendorsWithoutBooths()
         AddVendor(2709, "Gnobooth Di", 0D)
@@ -93,7 +93,7 @@ Public Class CheckInTests
         Assert.Equal(0, CheckIns(2709).Length)
     End Sub
 
-    ' J08, J12: nothing is shown or checked in on a day the market is closed.
+    ' Nothing is shown or checked in on a day the market is closed.
     <Fact>
     Public Sub RefusesCheckInWhenTheMarketIsClosed()
         AddVendor(2715, "Gclosed Ed", 0D)
@@ -110,7 +110,7 @@ Public Class CheckInTests
         End Try
     End Sub
 
-    ' J12: booked (B), reserved-only (RO) and reserved from last week (R) booths with their charges.
+    ' Booked (B), reserved-only (RO) and reserved from last week (R) booths with their charges.
     <Fact>
     Public Sub ShowsEachBoothsStatusForBelvilio()
         AddVendor(2710, "Gbel Flo", -3D)
@@ -133,7 +133,7 @@ Public Class CheckInTests
         Assert.Equal("Vendor Already Checked In", Post("GetCheckInDetails_Belvilio", "SearchValue", "2710", "OptionToken", "1"))
     End Sub
 
-    ' J08, J12: a market whose name contains "Coliseum" shows today's charge of each booth.
+    ' A market whose name contains "Coliseum" shows today's charge of each booth.
     <Fact>
     Public Sub ShowsChargesForAColiseumMarket()
         AddVendor(2711, "Gcol Gus", 0D)
@@ -157,7 +157,7 @@ Public Class CheckInTests
         End Try
     End Sub
 
-    ' J26: a held vendor is reported with the comment, released, then reported not held.
+    ' A held vendor is reported with the comment, released, then reported not held.
     <Fact>
     Public Sub ReleasesAVendorOnHold()
         AddVendor(2712, "Ghold Hal", 0D)
@@ -171,7 +171,7 @@ Public Class CheckInTests
         Assert.Equal("False", Post("CheckOnHoldVendor", "Vendor_ID", "2998"))
     End Sub
 
-    ' J28: the kiosk card lists today's booths of the product with their coupons.
+    ' The kiosk card lists today's booths of the product with their coupons.
     <Fact>
     Public Sub ShowsTheKioskCard()
         AddVendor(2714, "Gkiosk Jo", 0D)

@@ -1,7 +1,7 @@
 Imports System.Globalization
 Imports System.Threading
 
-' J09-J11: the Weltarex, Symeto and Coliseum check-ins, on vendors 3001-3299 and booths H<n><x> of
+' The Weltarex, Symeto and Coliseum check-ins, on vendors 3001-3299 and booths H<n><x> of
 ' type HV, whose charges today are 12.00 a week (wrc) and 7.00 a monthly entry (awrc).
 Public Class CheckInVariantTests
     Private Shared ReadOnly En As CultureInfo = CultureInfo.InvariantCulture
@@ -20,7 +20,7 @@ Public Class CheckInVariantTests
         End SyncLock
     End Sub
 
-    ' J09: booked (B), reserved weekly (R) and reserved-only (RO) booths listed, checked in with one
+    ' Booked (B), reserved weekly (R) and reserved-only (RO) booths listed, checked in with one
     ' payment on one weekly receipt, and gone from the list.
     <Fact>
     Public Sub WeltarexChecksInBookedAndReservedBoothsWithPayment()
@@ -71,7 +71,7 @@ Public Class CheckInVariantTests
                                                          "PaymentAmt", "0", "SelectedBoothsInfo", "", "StrUserID", "1"))
     End Sub
 
-    ' J10: the list and the details for a market other than 2, 7 and 12 (no charges), by vendor and by booth.
+    ' The list and the details for a market other than 2, 7 and 12 (no charges), by vendor and by booth.
     <Fact>
     Public Sub SymetoListsAndDetailsTodaysBookings()
         Vendor(3101, "HSym A", -15D, "H2D", 1, "H2O", 3)
@@ -181,7 +181,7 @@ Public Class CheckInVariantTests
                      End Sub)
     End Sub
 
-    ' J11: daily and monthly booths of a vendor; a second call finds the monthly booth checked in and
+    ' Daily and monthly booths of a vendor; a second call finds the monthly booth checked in and
     ' must leave the next vendor's weekly check-in working.
     <Fact>
     Public Sub ColiseumChecksInDailyMonthlyAndWeeklyBookings()

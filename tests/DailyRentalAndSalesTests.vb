@@ -1,14 +1,14 @@
 Imports System.Globalization
 
-' Market days and free booths (J19), renting booths for a day (J20), outside booths (J21),
-' selling other items (J25) and shopper admission tickets (J32). Data: vendors 5000-5999;
+' Market days and free booths, renting booths for a day, outside booths,
+' selling other items and shopper admission tickets. Data: vendors 5000-5999;
 ' booths, parts, items, categories, users' names and PCs start with K. Booths rent at $25.00
 ' today and $20.00 tomorrow.
 Public Class DailyRentalAndSalesTests
     Private Shared ReadOnly Day As String = Shown(Date.Today)
     Private Shared ReadOnly NextDay As String = Shown(Date.Today.AddDays(1))
 
-    ' J19: the open days of the market's window (less an excluded date), the parts and the booth
+    ' The open days of the market's window (less an excluded date), the parts and the booth
     ' tax; the window's length follows the market id or name.
     <Fact>
     Public Sub MarketDetailsListTheDaysPartsAndTax()
@@ -38,7 +38,7 @@ Public Class DailyRentalAndSalesTests
         End Try
     End Sub
 
-    ' J19, J32: the next market day is today, or else the first open day after it.
+    ' The next market day is today, or else the first open day after it.
     <Fact>
     Public Sub NextMarketDayIsTheFirstOpenDay()
         Assert.Equal(Day, Post("GetNextMarketDay"))
@@ -56,7 +56,7 @@ Public Class DailyRentalAndSalesTests
         End Try
     End Sub
 
-    ' J19: the booths of a part free on a day (and on a second one) with each list's fields, and
+    ' The booths of a part free on a day (and on a second one) with each list's fields, and
     ' each list's answer when none is free.
     <Fact>
     Public Sub ListsTheFreeBoothsOfAPart()
@@ -89,7 +89,7 @@ Public Class DailyRentalAndSalesTests
         Assert.Equal("False", Post("ListAvailableBoothsOutSideBooths", "MarketDay", NextDay, "BoothNumber", "K102", "PartName", "", "BoothNotIn", "", "MarketDay1", ""))
     End Sub
 
-    ' J20: a booth and an item paid by card; the booth is then taken, and a re-check of it answers
+    ' A booth and an item paid by card; the booth is then taken, and a re-check of it answers
     ' "0" (none free) or "-1" (some taken) without writing anything.
     <Fact>
     Public Sub RentsABoothForTheDay()
@@ -115,7 +115,7 @@ Public Class DailyRentalAndSalesTests
         Assert.Equal(0, CInt(Db.Value("SELECT COUNT(*) FROM AccountReceipts WHERE arc_txt_PCName = 'KPC202'")))
     End Sub
 
-    ' J20: booths for several days with an item given back ("(x)" is a negative charge) for the
+    ' Booths for several days with an item given back ("(x)" is a negative charge) for the
     ' booth rented tomorrow; both booths are then taken on their days.
     <Fact>
     Public Sub RentsBoothsForSeveralDays()
@@ -132,7 +132,7 @@ Public Class DailyRentalAndSalesTests
         Assert.Equal("False", Post("ListAvailableBoothsMulti", "MarketDay", Day, "BoothNumber", "", "PartName", "KDailyPart", "BoothNotIn", "", "MarketDay1", NextDay))
     End Sub
 
-    ' J20: booths for two days and an item, partly paid: the payment goes to the days in turn and
+    ' Booths for two days and an item, partly paid: the payment goes to the days in turn and
     ' the rest is owed on the vendor's account.
     <Fact>
     Public Sub RentsBoothsWithAPartPayment()
@@ -151,7 +151,7 @@ Public Class DailyRentalAndSalesTests
         Assert.Equal(-20D, CDec(Db.Value("SELECT ven_cur_OnAccount FROM Vendors WHERE ven_seq_VendorId = 5401")))
     End Sub
 
-    ' J20: booths for two days paid by cheque (Save_QBOR_Multi).
+    ' Booths for two days paid by cheque (Save_QBOR_Multi).
     <Fact>
     Public Sub RentsBoothsForSeveralDaysByCheque()
         AddBooths("KMultiPart", "KMT", "K451")
@@ -165,7 +165,7 @@ Public Class DailyRentalAndSalesTests
                      Texts("SELECT pay_cur_AmountPaid, pay_num_ModeOfPayment, pay_txt_InstrumentNo FROM Payments WHERE pay_num_AccountReceiptId = @r", "@r", receipt))
     End Sub
 
-    ' J20: the web methods re-check every booked booth first and save nothing when one is taken;
+    ' The web methods re-check every booked booth first and save nothing when one is taken;
     ' an empty booking list sells the items alone (Save_QBOR_Multi answers "0" for it).
     <Fact>
     Public Sub SavesCheckTheBookingsFirst()
@@ -190,7 +190,7 @@ Public Class DailyRentalAndSalesTests
         Assert.Equal({"3.00|3"}, Texts("SELECT pay_cur_AmountPaid, pay_num_Category FROM Payments WHERE pay_num_AccountReceiptId = @r", "@r", receipt))
     End Sub
 
-    ' J21: an outside booth's vendor is found by the booth's name; the booth, made available
+    ' An outside booth's vendor is found by the booth's name; the booth, made available
     ' tomorrow, is rented for that day with a part payment.
     <Fact>
     Public Sub RentsAnOutsideBooth()
@@ -210,7 +210,7 @@ Public Class DailyRentalAndSalesTests
         Assert.Equal({"K502|KOT|$0.00|$0.00|$0.00|$0.00|$20.00"}, outside())
     End Sub
 
-    ' J20, J21: with booth tax on, each daily rental row keeps its own booth's tax, the receipt shows
+    ' With booth tax on, each daily rental row keeps its own booth's tax, the receipt shows
     ' the balance owed before it, and an outside booth's tax is owed on the account too.
     <Fact>
     Public Sub DailyRentalsKeepEachBoothsTax()
@@ -236,7 +236,7 @@ Public Class DailyRentalAndSalesTests
         End Try
     End Sub
 
-    ' J20, J21, J25, J32: markets named by id in SysParms stamp their sales with their own time zone.
+    ' Markets named by id in SysParms stamp their sales with their own time zone.
     <Fact>
     Public Sub StampsSalesWithTheMarketsTimeZone()
         AddBooths("KZonePart", "KZT", "K551", "K552")
@@ -258,7 +258,7 @@ Public Class DailyRentalAndSalesTests
                "SELECT stk_dtm_Time FROM ShopperAdmissionTicket WHERE stk_txt_Terminal = @pc")
     End Sub
 
-    ' J25, J20: items with their daily charge and taxable flag, then the tax rate; a sale (one item
+    ' Items with their daily charge and taxable flag, then the tax rate; a sale (one item
     ' given back) goes to the walk-in vendor of SysParms.
     <Fact>
     Public Sub SellsOtherItemsToTheWalkInVendor()
@@ -287,7 +287,7 @@ Public Class DailyRentalAndSalesTests
         End Try
     End Sub
 
-    ' J25: with no items at all both lists answer "False" and the tax percentage.
+    ' With no items at all both lists answer "False" and the tax percentage.
     <Fact>
     Public Sub ItemListsWithoutItems()
         Dim items = Db.Rows("SELECT * FROM OtherRentalCharges")
@@ -309,7 +309,7 @@ Public Class DailyRentalAndSalesTests
         End Try
     End Sub
 
-    ' J32: the categories with the day's charge (or the day's special fee), a ticket sold with a
+    ' The categories with the day's charge (or the day's special fee), a ticket sold with a
     ' category given back ("(x)"), the user's next ticket number and the zip flag.
     <Fact>
     Public Sub SellsShopperTickets()
@@ -342,7 +342,7 @@ Public Class DailyRentalAndSalesTests
         End Try
     End Sub
 
-    ' J32: with no active category the charges answer "False".
+    ' With no active category the charges answer "False".
     <Fact>
     Public Sub NoShopperCategories()
         Dim active = Db.Rows("SELECT shc_seq_CategoryId FROM ShopperCategories WHERE shc_bln_Deactive = 0").Rows.Cast(Of DataRow)().Select(Function(r) CInt(r(0))).ToArray()

@@ -1,6 +1,6 @@
 Imports System.Globalization
 
-' J22-J24: weekly, combined-weekly, monthly and combined-monthly rentals: the periods offered, the
+' Weekly, combined-weekly, monthly and combined-monthly rentals: the periods offered, the
 ' booths free for a period, and the bookings, read back by check-in, booth status and balance due.
 ' Booths W<n><m> of part WPart (type WType, category 1, no taxes); each test lists and books its own
 ' booths through the BoothNumber filter "W<n>".
@@ -75,7 +75,7 @@ Public Class PeriodRentalTests
         End Try
     End Sub
 
-    ' J22: a booth listed for this week's market day, booked weekly, then taken, checked in and due.
+    ' A booth listed for this week's market day, booked weekly, then taken, checked in and due.
     <Fact>
     Public Sub BooksABoothWeekly()
         Dim day = Date.Today.DayOfWeek.ToString().ToUpper()
@@ -100,7 +100,7 @@ Public Class PeriodRentalTests
         Assert.StartsWith("W Vendor 6011:W11:", Post("GetVendorDue", "Vendor_ID", "6011"))
     End Sub
 
-    ' J22: a booth booked combined-weekly for this week and next, one row a week at the weekly rate.
+    ' A booth booked combined-weekly for this week and next, one row a week at the weekly rate.
     <Fact>
     Public Sub BooksABoothCombinedWeekly()
         Dim day = Date.Today.DayOfWeek.ToString().ToUpper()
@@ -122,7 +122,7 @@ Public Class PeriodRentalTests
         Assert.Contains("5 : W21 : W Vendor 6021 : $30.00 : WType;", BoothStatus(Date.Today.AddDays(7)))
     End Sub
 
-    ' J23: a booth booked monthly on one weekday of the first month offered.
+    ' A booth booked monthly on one weekday of the first month offered.
     <Fact>
     Public Sub BooksABoothMonthly()
         Dim month = FirstMonth()
@@ -139,7 +139,7 @@ Public Class PeriodRentalTests
         Assert.Contains("2 : W31 : W Vendor 6031 :", BoothStatus(MarketDays(month).First()))
     End Sub
 
-    ' J24: a booth booked combined-monthly, one row for the month at the monthly rate; the first-Monday
+    ' A booth booked combined-monthly, one row for the month at the monthly rate; the first-Monday
     ' market (MarketID 50) lists the month from its first Monday and leaves the booth out too.
     <Fact>
     Public Sub BooksABoothCombinedMonthly()

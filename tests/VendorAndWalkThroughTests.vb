@@ -1,12 +1,12 @@
 Imports System.Globalization
 
-' J27 vendor notes and licence photo, J29 shopper vendor directory, J33 create or edit a vendor,
-' J30 market walk-through, J31 violation fines. Vendors 7001-7499, booths, products and names N...
+' Vendor notes and licence photo, shopper vendor directory, create or edit a vendor,
+' market walk-through, violation fines. Vendors 7001-7499, booths, products and names N...
 Public Class VendorAndWalkThroughTests
     Private Shared ReadOnly Client As New HttpClient()
     Private Shared ReadOnly Today As String = Date.Today.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture)
 
-    ' J27: a note saved is listed newest first, a deleted one is gone; unknown vendors and empty notes.
+    ' A note saved is listed newest first, a deleted one is gone; unknown vendors and empty notes.
     <Fact>
     Public Sub KeepsVendorNotes()
         AddVendor(7001, "Nnote Ann")
@@ -28,7 +28,7 @@ Public Class VendorAndWalkThroughTests
         Assert.Equal(1, CInt(Db.Value("SELECT COUNT(*) FROM VendorNotes WHERE vno_num_VendorId IN (7001, 7499)")))
     End Sub
 
-    ' J27: market 7 keeps the licence photo sent with a note, other markets don't; with no market id
+    ' Market 7 keeps the licence photo sent with a note, other markets don't; with no market id
     ' at all (no SysParms row) the note is still saved.
     <Fact>
     Public Sub KeepsTheLicencePhotoForMarket7()
@@ -53,7 +53,7 @@ Public Class VendorAndWalkThroughTests
         Assert.Equal("There are no Photos of Busniess License Number", Post("LoadBusLicensePhoto", "VerNo", "7499"))
     End Sub
 
-    ' J29: the vendors, products and companies at the market today (not absent ones), searched by
+    ' The vendors, products and companies at the market today (not absent ones), searched by
     ' name, product and company; a booth's coordinates.
     <Fact>
     Public Sub ShowsShoppersTodaysVendors()
@@ -80,7 +80,7 @@ Public Class VendorAndWalkThroughTests
         Assert.Equal("0", Post("VendorDirectory_GetLatAndLong", "BoothNumber", "N199"))
     End Sub
 
-    ' J29: the market's open days; "0" when none is open.
+    ' The market's open days; "0" when none is open.
     <Fact>
     Public Sub ListsTheMarketDays()
         Assert.Equal("Sunday, Monday, Tuesday, Wednesday, Thursday, Friday, Saturday", Post("MarketDays"))
@@ -95,7 +95,7 @@ Public Class VendorAndWalkThroughTests
         End Try
     End Sub
 
-    ' J33: a vendor created with its address and products reads back; an edit saves over it.
+    ' A vendor created with its address and products reads back; an edit saves over it.
     <Fact>
     Public Sub CreatesAndEditsAVendor()
         AddProduct("Nvhoney", "Nvfood")
@@ -126,7 +126,7 @@ Public Class VendorAndWalkThroughTests
         Assert.Equal("ERROR", Post("GetVendorDetails", "strVendorID", "abc"))
     End Sub
 
-    ' J33: a vendor created without an id takes the next one, 1 on an empty Vendors table.
+    ' A vendor created without an id takes the next one, 1 on an empty Vendors table.
     <Fact>
     Public Sub GivesTheFirstVendorAnId()
         Dim putBack = SetAside("Vendors")
@@ -141,7 +141,7 @@ Public Class VendorAndWalkThroughTests
         End Try
     End Sub
 
-    ' J30: a walk-through started, observations with a violation and a photo saved, listed, counted
+    ' A walk-through started, observations with a violation and a photo saved, listed, counted
     ' per vendor and booth, the photo read back, then the walk completed.
     <Fact>
     Public Sub WalksTheMarket()
@@ -200,7 +200,7 @@ Public Class VendorAndWalkThroughTests
         End Try
     End Sub
 
-    ' J30: with monthly reservations kept for a month, a booth reserved last month for today's
+    ' With monthly reservations kept for a month, a booth reserved last month for today's
     ' weekday is on the walk list without a booking today.
     <Fact>
     Public Sub ListsBoothsReservedFromLastMonth()
@@ -220,7 +220,7 @@ Public Class VendorAndWalkThroughTests
         End Try
     End Sub
 
-    ' J31: a fine for a violation writes the receipt, the other-rental and payment rows and raises
+    ' A fine for a violation writes the receipt, the other-rental and payment rows and raises
     ' the vendor's balance; the item's details and cut-off, and the answers for unknown items.
     <Fact>
     Public Sub FinesAVendorForAViolation()
@@ -251,7 +251,7 @@ Public Class VendorAndWalkThroughTests
         End Try
     End Sub
 
-    ' J31: a fine paid by card (online card payments off, EdgeExpress gateway) is tied to the card
+    ' A fine paid by card (online card payments off, EdgeExpress gateway) is tied to the card
     ' transaction's VerifoneUnsaved record.
     <Fact>
     Public Sub TiesACardFineToItsCardRecord()
