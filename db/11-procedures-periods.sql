@@ -1,7 +1,7 @@
 -- Booths free for a whole rental period (weekly, combined weekly, monthly, combined monthly).
 --
--- The web service calls these by bare name with positional arguments (clsQuickBoothRental.2.vb,
--- .3.vb, .4.vb, .5.vb, .6.vb). The four period procedures share one argument list of 25 values
+-- The web service calls these by bare name with positional arguments (the period lists of
+-- clsQuickBoothRental and its market days and outside booths). The four period procedures share one argument list of 25 values
 -- and one result layout:
 --
 --   Arguments (text arguments that the caller quotes twice arrive with their quotes, e.g. '12/19/2026'):
