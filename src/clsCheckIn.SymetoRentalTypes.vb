@@ -253,7 +253,6 @@ EndFunction:
         Dim intCtr As Integer
         Dim intRentalType As Integer = 0
         Dim intUpperBound As Integer
-        Dim intAccountRcptID As Integer
         Dim aryBoothNumber(1) As String
         Dim aryRentalType(1) As String
         Dim aryBoothType(1) As String
@@ -288,7 +287,6 @@ EndFunction:
         dblExcess = 0.0
         dblCreditAmount = Convert.ToDouble(PaymentAmount)
         dblAmountPaid = Convert.ToDouble(PaidAmount)
-        intAccountRcptID = 0
         dblChargesOnVendor = 0.0
         dblNewReceiptAmount = Convert.ToDouble(PaidAmount)
         dblTotalAmountPaid = 0.0
@@ -488,7 +486,6 @@ EndFunction:
         Dim intCtr As Integer
         Dim intRentalType As Integer = 0
         Dim intUpperBound As Integer
-        Dim intAccountRcptID As Integer
         Dim aryBoothNumber(1) As String
         Dim aryRentalType(1) As String
         Dim aryBoothType(1) As String
@@ -523,7 +520,6 @@ EndFunction:
         dblExcess = 0.0
         dblCreditAmount = Convert.ToDouble(PaymentAmount)
         dblAmountPaid = Convert.ToDouble(PaidAmount)
-        intAccountRcptID = 0
         dblChargesOnVendor = 0.0
         dblNewReceiptAmount = Convert.ToDouble(PaidAmount)
         dblTotalAmountPaid = 0.0
@@ -737,7 +733,6 @@ EndFunction:
         Dim dblPaymentAmt As Double = 0.0
         Dim intAccountRcptDetailId As Integer = 0
         Dim dblAmountReceived As Double = 0.0
-        Dim intAccountRcptID As Integer = 0
         Dim aryCreditdtKey(1) As Integer
         Dim aryCreditAmt(1) As Double
         Dim intCreditRcptDetailId As Integer = 0
@@ -752,7 +747,6 @@ EndFunction:
         dblCreditAmount = Convert.ToDouble(PaymentAmount)
         dblAmountPaid = Convert.ToDouble(PaidAmount)
         dblNewReceiptAmount = dblCreditAmount
-        intAccountRcptID = 0
         dblCreditAmttoRev = 0.0
 
         'Creating DataSet to get renters information
