@@ -115,7 +115,7 @@ Partial Public Class clsQuickBoothRental
                     ' parentheses and thousands are grouped.
                     trace = Space(10 - Len(FindBoothsRS.Tables(0).Rows(i).Item(8).ToString)) + FormatCurrency(FindBoothsRS.Tables(0).Rows(i).Item(8).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
 
-                    If Not String.IsNullOrEmpty(FindBoothsRS.Tables(0).Rows(i).Item(4)) Then
+                    If Not String.IsNullOrEmpty(FindBoothsRS.Tables(0).Rows(i).Item(4).ToString) Then
                         strIsExclude = IIf(FindBoothsRS.Tables(0).Rows(i).Item(4).ToString.ToUpper.Equals("TRUE"), "1", "0")
                     Else
                         strIsExclude = "0"

@@ -438,7 +438,7 @@ Partial Public Class clsQuickBoothRental
                         strorderby = FormatCurrency(objDSMkts.Tables(0).Rows(i).Item(10).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
                         ' Column 11 becomes "1" only when it reads "True" in any case. Otherwise
                         ' it becomes "0".
-                        If Not String.IsNullOrEmpty(objDSMkts.Tables(0).Rows(i).Item(11)) Then
+                        If Not String.IsNullOrEmpty(objDSMkts.Tables(0).Rows(i).Item(11).ToString) Then
                             AutoCheckInVend = IIf(objDSMkts.Tables(0).Rows(i).Item(11).ToString.ToUpper.Equals("TRUE"), "1", "0")
                         Else
                             AutoCheckInVend = "0"

@@ -421,7 +421,7 @@ Partial Public Class clsQuickBoothRental
                         strMaxSpacesDefault = FormatCurrency(ds.Tables(0).Rows(strLoopVendor).Item(8).ToString, 2, , True, True)
                         StrAvailableSpacesLeft = FormatCurrency(ds.Tables(0).Rows(strLoopVendor).Item(9).ToString, 2, , True, True)
                         StrTotalDW = FormatCurrency(ds.Tables(0).Rows(strLoopVendor).Item(10).ToString, 2, , True, True)
-                        If Not String.IsNullOrEmpty(CStr(ds.Tables(0).Rows(strLoopVendor).Item(11))) Then
+                        If Not String.IsNullOrEmpty(ds.Tables(0).Rows(strLoopVendor).Item(11).ToString) Then
                             strChk = CStr(IIf(ds.Tables(0).Rows(strLoopVendor).Item(11).ToString.ToUpper.Equals("TRUE"), "1", "0"))
                         Else
                             strChk = "0"
