@@ -30,56 +30,56 @@ Partial Public Class clsCheckIn
     ''' <param name="p_blnMonthEndDate">MonthEndDate</param>
     ''' <returns>The applicable rental date according to the month end dates</returns>
     Private Shared Function ApplicableRentalMonth(ByVal p_dtRentalDate As Date, ByVal p_blnMonthEndDate As Boolean) As Date
-        Dim p_StrRentalMonth As New Date
-        Dim p_StFullyDay As New System.Text.StringBuilder
+        Dim p_RentalMonth As New Date
+        Dim p_MonthEndSql As New System.Text.StringBuilder
         Dim p_objClsFunctions As clsDBFunctions
         Dim p_Ds As DataSet
-        Dim p_SMass As SqlCommand
+        Dim p_MonthEndCommand As SqlCommand
 
         p_objClsFunctions = New clsDBFunctions
-        p_SMass = New SqlCommand
+        p_MonthEndCommand = New SqlCommand
         p_Ds = New DataSet
 
         ' When the flag is False, the rental date is returned unchanged.
         If p_blnMonthEndDate Then
-            p_StFullyDay.Clear()
+            p_MonthEndSql.Clear()
             ' The key is the previous month as yyyyMM, so a March date looks up February's month
             ' end row.
-            p_StFullyDay.Append("SELECT med_dtm_MonthEndDate FROM MonthEndingDates " & _
+            p_MonthEndSql.Append("SELECT med_dtm_MonthEndDate FROM MonthEndingDates " & _
                               "WHERE med_txt_YearMonth = " & "'" & Format(DateAdd("m", -1, p_dtRentalDate), "yyyyMM") & "'")
 
-            p_objClsFunctions.SQLQuery = p_StFullyDay.ToString
-            p_SMass.CommandText = p_StFullyDay.ToString
-            p_objClsFunctions.GetDataSet(p_Ds, p_SMass)
+            p_objClsFunctions.SQLQuery = p_MonthEndSql.ToString
+            p_MonthEndCommand.CommandText = p_MonthEndSql.ToString
+            p_objClsFunctions.GetDataSet(p_Ds, p_MonthEndCommand)
 
             ' With no month end row, the result stays the default Date value.
             If p_Ds.Tables(0).Rows.Count > 0 Then
-                p_StrRentalMonth = p_Ds.Tables(0).Rows(0)("med_dtm_MonthEndDate")
+                p_RentalMonth = p_Ds.Tables(0).Rows(0)("med_dtm_MonthEndDate")
 
                 If p_Ds.Tables(0).Rows(0)("med_dtm_MonthEndDate") >= p_dtRentalDate Then
-                    p_StrRentalMonth = p_Ds.Tables(0).Rows(0)("med_dtm_MonthEndDate")
+                    p_RentalMonth = p_Ds.Tables(0).Rows(0)("med_dtm_MonthEndDate")
 
                     If p_Ds.Tables(0).Rows(0)("med_dtm_MonthEndDate") >= p_dtRentalDate Then
-                        p_StrRentalMonth = Format(DateAdd("m", -1, p_dtRentalDate), "MM/dd/yyyy")
+                        p_RentalMonth = Format(DateAdd("m", -1, p_dtRentalDate), "MM/dd/yyyy")
                     End If
                 Else
                     p_Ds.Dispose()
-                    p_StFullyDay.Clear()
+                    p_MonthEndSql.Clear()
 
-                    p_StFullyDay.Append("SELECT med_dtm_MonthEndDate FROM MonthEndingDates WHERE med_txt_YearMonth = " & "'" & Format(p_dtRentalDate, "yyyyMM") & "'")
+                    p_MonthEndSql.Append("SELECT med_dtm_MonthEndDate FROM MonthEndingDates WHERE med_txt_YearMonth = " & "'" & Format(p_dtRentalDate, "yyyyMM") & "'")
 
-                    p_objClsFunctions.SQLQuery = p_StFullyDay.ToString
-                    p_SMass.CommandText = p_StFullyDay.ToString
+                    p_objClsFunctions.SQLQuery = p_MonthEndSql.ToString
+                    p_MonthEndCommand.CommandText = p_MonthEndSql.ToString
                     p_Ds = New DataSet
-                    p_objClsFunctions.GetDataSet(p_Ds, p_SMass)
+                    p_objClsFunctions.GetDataSet(p_Ds, p_MonthEndCommand)
 
                     If p_Ds.Tables(0).Rows.Count > 0 Then
                         ' A date on or before this month's end keeps its own month, and a later
                         ' date moves to the next month.
                         If p_Ds.Tables(0).Rows(0)("med_dtm_MonthEndDate") >= p_dtRentalDate Then
-                            p_StrRentalMonth = p_dtRentalDate
+                            p_RentalMonth = p_dtRentalDate
                         Else
-                            p_StrRentalMonth = DateAdd("m", 1, p_dtRentalDate)
+                            p_RentalMonth = DateAdd("m", 1, p_dtRentalDate)
                         End If
 
                     End If
@@ -88,9 +88,9 @@ Partial Public Class clsCheckIn
 
             p_Ds.Dispose()
         Else
-            p_StrRentalMonth = p_dtRentalDate
+            p_RentalMonth = p_dtRentalDate
         End If
-        ApplicableRentalMonth = p_StrRentalMonth
+        ApplicableRentalMonth = p_RentalMonth
     End Function
 #End Region
 
@@ -104,9 +104,8 @@ Partial Public Class clsCheckIn
     Public Shared Function GetVendorListForCheckIn_Weltarex(ByVal VendorName As String, ByVal OrderingStatus As String) As String
 
         Dim p_Ds As DataSet
-        Dim p_StAllDay As New System.Text.StringBuilder
         Dim p_objClsFunctions As clsDBFunctions
-        Dim p_SMals As SqlCommand
+        Dim p_Command As SqlCommand
         Dim p_VendorID As String = String.Empty
         Dim p_BoothNumber As String = String.Empty
         Dim p_VendorName As String = String.Empty
@@ -118,7 +117,7 @@ Partial Public Class clsCheckIn
         Dim p_AppSettings As NameValueCollection = ConfigurationManager.AppSettings
         p_objClsFunctions = New clsDBFunctions
         p_Ds = New DataSet
-        p_SMals = New SqlCommand
+        p_Command = New SqlCommand
 
         Dim p_MonthlyBooking As Integer
         Dim p_WeeklyBooking As Integer
@@ -135,9 +134,9 @@ Partial Public Class clsCheckIn
                        "spm_num_WeekEndDay FROM Sysparms"
 
         p_objClsFunctions.SQLQuery = SQLstr
-        p_SMals.CommandText = SQLstr
+        p_Command.CommandText = SQLstr
 
-        p_objClsFunctions.GetDataSet(p_SysParmsDs, p_SMals)
+        p_objClsFunctions.GetDataSet(p_SysParmsDs, p_Command)
 
         ' With no Sysparms row, every count stays 0 and p_WeekEndDay 0 gives a Sunday week start.
         If p_SysParmsDs.Tables(0).Rows.Count > 0 Then
@@ -278,9 +277,9 @@ Partial Public Class clsCheckIn
             End If
 
             p_objClsFunctions.SQLQuery = p_StrSql2.ToString
-            p_SMals.CommandText = p_StrSql2.ToString
+            p_Command.CommandText = p_StrSql2.ToString
 
-            p_objClsFunctions.GetDataSet(p_Ds, p_SMals)
+            p_objClsFunctions.GetDataSet(p_Ds, p_Command)
 
             ' Output is "booth: vendorId: name: status;" with every entry ending in ';'. An empty
             ' result and any exception both give "No Vendor", so a caller cannot tell them apart.

@@ -27,10 +27,10 @@ Partial Public Class clsQuickBoothRental
         Dim FriDayCount As String = "0"
         Dim SatDayCount As String = "0"
         Dim strlastmonth As String = ""
-        Dim CurrentMonth As String = ""
-        Dim cmbMonth As String = ""
+        Dim strSpace As String = ""
+        Dim strPrice As String = ""
         Dim strvacationdates As String = "0"
-        Dim TextBoxStartDate As String = ""
+        Dim strBoothNumber As String = ""
         Dim CmbMonth1 As String = ""
 
         Dim MarketMonths As String
@@ -424,11 +424,11 @@ Partial Public Class clsQuickBoothRental
                     For i As Integer = 0 To objDSMkts.Tables(0).Rows.Count - 1
                         ' Column 0 is padded to 7 characters and column 1 is cut to 15 characters,
                         ' for a fixed-width display.
-                        TextBoxStartDate = objDSMkts.Tables(0).Rows(i).Item(0).ToString() & Space(Math.Max(0, 7 - Len(objDSMkts.Tables(0).Rows(i).Item(0).ToString)))
-                        CurrentMonth = Left(objDSMkts.Tables(0).Rows(i).Item(1).ToString(), 15) & Space(Math.Max(0, 10 - Len(Left(objDSMkts.Tables(0).Rows(i).Item(1).ToString(), 15))))
+                        strBoothNumber = objDSMkts.Tables(0).Rows(i).Item(0).ToString() & Space(Math.Max(0, 7 - Len(objDSMkts.Tables(0).Rows(i).Item(0).ToString)))
+                        strSpace = Left(objDSMkts.Tables(0).Rows(i).Item(1).ToString(), 15) & Space(Math.Max(0, 10 - Len(Left(objDSMkts.Tables(0).Rows(i).Item(1).ToString(), 15))))
                         ' Charges use two decimals with the current culture's currency format.
                         ' Column 3 is not read.
-                        cmbMonth = Space(10 - Len(objDSMkts.Tables(0).Rows(i).Item(2).ToString)) & FormatCurrency(objDSMkts.Tables(0).Rows(i).Item(2).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
+                        strPrice = Space(10 - Len(objDSMkts.Tables(0).Rows(i).Item(2).ToString)) & FormatCurrency(objDSMkts.Tables(0).Rows(i).Item(2).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
                         CmbMonth1 = FormatCurrency(objDSMkts.Tables(0).Rows(i).Item(4).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
                         ComCharge = FormatCurrency(objDSMkts.Tables(0).Rows(i).Item(5).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
                         ComForAvailCharge = FormatCurrency(objDSMkts.Tables(0).Rows(i).Item(6).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
@@ -446,7 +446,7 @@ Partial Public Class clsQuickBoothRental
                         ' Field order in each row is: column 0, column 1, column 2 charge, 0.00,
                         ' 0.00, column 2 charge again, 0.00, then columns 4 to 10, then the
                         ' check-in flag. Callers split rows on ";" and fields on ":".
-                        availabelmonths = availabelmonths & TextBoxStartDate & ": " & CurrentMonth & ": " & cmbMonth & ": 0.00: 0.00:" & cmbMonth & ":0.00:" & CmbMonth1 & ":" & ComCharge & ":" & ComForAvailCharge & ":" & strComparative & ":" & AvailChargString & ":" & VacChargString & ":" & strorderby & ":" & AutoCheckInVend & ";"
+                        availabelmonths = availabelmonths & strBoothNumber & ": " & strSpace & ": " & strPrice & ": 0.00: 0.00:" & strPrice & ":0.00:" & CmbMonth1 & ":" & ComCharge & ":" & ComForAvailCharge & ":" & strComparative & ":" & AvailChargString & ":" & VacChargString & ":" & strorderby & ":" & AutoCheckInVend & ";"
                     Next i
                     ' Drops the trailing ";" left after the last row.
                     availabelmonths = Left(availabelmonths, Len(availabelmonths) - 1)
