@@ -1,8 +1,8 @@
 -- Booths free for a whole rental period (weekly, combined weekly, monthly, combined monthly).
 --
 -- The web service calls these by bare name with positional arguments (the period lists of
--- clsQuickBoothRental and its market days and outside booths). The four period procedures share one argument list of 25 values
--- and one result layout:
+-- clsQuickBoothRental and its market days and outside booths). The four period procedures
+-- share one argument list of 25 values and one result layout:
 --
 --   Arguments (text arguments that the caller quotes twice arrive with their quotes, e.g. '12/19/2026'):
 --    1 first market date  2 last market date  3 period start  4 period end  5 start yyyyMM  6 end yyyyMM

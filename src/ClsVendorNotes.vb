@@ -270,7 +270,6 @@ Public Class ClsVendorNotes
             End If
 
         Catch ex As Exception
-            strListOfVendorNotes = 0
             Return "0"
 
         End Try

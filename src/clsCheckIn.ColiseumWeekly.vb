@@ -321,9 +321,9 @@ Partial Public Class clsCheckIn
             Try
                 'selecting serial id of recently inserted row
                 SelectQuery.Clear()
-                ' The new receipt is found again by vendor, date and the SystemTime string, which has
-                ' one-second resolution. SystemTime must stay the same value that was inserted,
-                ' and the first matching row is taken.
+                ' The new receipt is found again by vendor, date and the SystemTime string, which
+                ' has one-second resolution. SystemTime must stay the same value that was
+                ' inserted, and the first matching row is taken.
                 SelectQuery.Append(" SELECT arc_seq_AccountReceiptId ")
                 SelectQuery.Append(" FROM AccountReceipts ")
                 SelectQuery.Append(" WHERE CONVERT(VARCHAR(12), arc_dtm_SystemDate, 101) = CONVERT(VARCHAR(12), @SystemDate, 101) ")

@@ -425,10 +425,10 @@ Partial Public Class clsCheckIn
                     stringWriter.Append(" SELECT arc_seq_AccountReceiptId ")
                     stringWriter.Append(" FROM AccountReceipts ")
                     stringWriter.Append(" WHERE CONVERT(VARCHAR(12), arc_dtm_SystemDate, 101) = CONVERT(VARCHAR(12), @SystemDate, 101) ")
-                    ' The new receipt is found again by its vendor, device, date and time to the second.
-                    ' The systemTime string written by the insert must be passed here unchanged.
-                    ' Receipts sharing all of these are not told apart, and the first row
-                    ' returned is taken.
+                    ' The new receipt is found again by its vendor, device, date and time to the
+                    ' second. The systemTime string written by the insert must be passed here
+                    ' unchanged. Receipts sharing all of these are not told apart, and the first
+                    ' row returned is taken.
                     stringWriter.Append(" AND arc_dtm_SystemTime = @SystemTime ")
                     stringWriter.Append(" AND arc_num_VendorId = @VendorId AND arc_txt_PCName = @PCName ")
 

@@ -202,8 +202,8 @@ Partial Public Class clsCheckIn
                     strSQL.Append(" SELECT arc_seq_AccountReceiptId ")
                     strSQL.Append(" FROM AccountReceipts ")
                     ' The new receipt is found again by its vendor, device, date and the same
-                    ' TimeOfDay string written with it. When several receipts share that second, only the first
-                    ' row's id is used.
+                    ' TimeOfDay string written with it. When several receipts share these, only
+                    ' the first row's id is used.
                     strSQL.Append(" WHERE CONVERT(VARCHAR(12), arc_dtm_SystemDate, 101) = CONVERT(VARCHAR(12), @SystemDate, 101) ")
                     strSQL.Append(" And arc_dtm_SystemTime = @SystemTime ")
                     strSQL.Append(" And arc_num_VendorId = @VendorId And arc_txt_PCName = @PCName ")

@@ -714,8 +714,8 @@ Partial Public Class clsCheckIn
                         sb.Clear()
                         sb.Append(" UPDATE Vendors ")
                         ' The net change is the payment minus the booth charges. A payment of 60
-                        ' against 55 in charges adds 5. The payment amount goes into the command
-                        ' text as a parameter.
+                        ' against 55 in charges adds 5. The payment amount is passed as a
+                        ' parameter.
                         sb.Append(" SET ven_cur_OnAccount = ven_cur_OnAccount + @RentalChargeNegative + @PaymentAmount ")
                         sb.Append(" WHERE ven_seq_VendorID = @VendorId ")
 
