@@ -183,12 +183,12 @@ Public Class clsMarketWalkThrough
             If DtsSql.Tables(0).Rows(0).Item(11).ToString = "" Then
                 MaxBookingWeeks = 0
             Else
-                MaxBookingWeeks = DtsSql.Tables(0).Rows(0).Item(10)
+                MaxBookingWeeks = DtsSql.Tables(0).Rows(0).Item(11)
             End If
             If DtsSql.Tables(0).Rows(0).Item(12).ToString = "" Then
                 MaxWeekEndDay = 0
             Else
-                MaxWeekEndDay = DtsSql.Tables(0).Rows(0).Item(10)
+                MaxWeekEndDay = DtsSql.Tables(0).Rows(0).Item(12)
             End If
         Else
             ' No setting in sysparam table.
@@ -247,6 +247,8 @@ Public Class clsMarketWalkThrough
         exMr = False
 
         If MaxReservedMonths > 0 Or MaxReservedWeeks > 0 Then
+            ' The branches below append to SQLQuery, which still holds the month-end query.
+            SQLQuery = ""
 
             Days = Split(WeekDaysList & ",", ",")
             pday = Days(0)

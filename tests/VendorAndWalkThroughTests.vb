@@ -201,7 +201,7 @@ Public Class VendorAndWalkThroughTests
     End Sub
 
     ' With monthly reservations kept for a month, a booth reserved last month for today's
-    ' weekday is on the walk list without a booking today.
+    ' weekday is on the walk list without a booking today; so is a booth reserved weekly.
     <Fact>
     Public Sub ListsBoothsReservedFromLastMonth()
         AddVendor(7303, "Nwalk Cy")
@@ -214,8 +214,15 @@ Public Class VendorAndWalkThroughTests
             Assert.DoesNotContain("N303<> 7303<> Nwalk Cy<> 0<>  <> 0<> <> <>0", Post("LoadWalkThroughData").Split(";"c))
             Db.Rows("UPDATE SysParms SET spm_num_MaxReservedMonths = 1")
             Assert.Contains("N303<> 7303<> Nwalk Cy<> 0<>  <> 0<> <> <>0", Post("LoadWalkThroughData").Split(";"c))
+
+            ' A booth reserved weekly last week, with weekly reservations kept for two weeks
+            AddVendor(7304, "Nwalk Di")
+            Db.Rows("INSERT INTO WeeklyRentals (wrn_txt_BoothNumber, wrn_txt_BoothType, wrn_num_VendorId, wrn_dtm_RentalWeekday, wrn_bln_BoothReserved) " &
+                    "VALUES ('N304', 'NT', 7304, @d, 1)", "@d", Date.Today.AddDays(-7))
+            Db.Rows("UPDATE SysParms SET spm_num_MaxReservedMonths = 0, spm_num_MaxReservedWeeks = 2, spm_num_MaxBookingWeeks = 1")
+            Assert.Contains("N304<> 7304<> Nwalk Di<> 0<>  <> 0<> <> <>0", Post("LoadWalkThroughData").Split(";"c))
         Finally
-            Db.Rows("UPDATE SysParms SET spm_num_MaxReservedMonths = 0")
+            Db.Rows("UPDATE SysParms SET spm_num_MaxReservedMonths = 0, spm_num_MaxReservedWeeks = 0, spm_num_MaxBookingWeeks = 0")
             If added Then Db.Rows("DELETE FROM MonthEndingDates WHERE med_txt_YearMonth = @m", "@m", month)
         End Try
     End Sub
