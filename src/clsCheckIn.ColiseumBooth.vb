@@ -392,9 +392,8 @@ Partial Public Class clsCheckIn
         '********************** Checking if vendor has already checked in to this booth
         '********************************************************************************************************
         sVendor = CheckIfAlreadyCheckedIN(sVendorId)
-        ' InStr returns 0 when the booth number does not occur in the returned text. Any substring
-        ' occurrence counts as already checked in and skips all writes.
-        If Val(InStr(sVendor, BoothNumber)) = 0 Then
+        ' A booth already in the vendor's list of today's check-ins skips all writes.
+        If Not CompareboothswithCheckedinbooths(sVendor, BoothNumber) Then
 
             ' Daily vendors get no receipt, so nReceiptID stays 0 and only the check-in row is
             ' written for them.

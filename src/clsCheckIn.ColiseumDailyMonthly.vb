@@ -346,7 +346,7 @@ Partial Public Class clsCheckIn
                '*************************************************************************************************************
                ' If the booth number is not among the vendor's check-ins for today, the vendor is to be checked in.
                '**************************************************************************************************************
-               If Val(InStr(VendorInfo, BoothNumber(RowCounter))) = 0 Then
+               If Not CompareboothswithCheckedinbooths(VendorInfo, BoothNumber(RowCounter)) Then
                   AllowCheckIn = False
                End If
 

@@ -224,8 +224,8 @@ Partial Public Class clsCheckIn
                     End If
 
 
-                    ' InStr returns 0 when the booth number does not occur anywhere in the string.
-                    If Val(InStr(AlreadyCheckedIN, BoothRented(i))) = 0 Then
+                    ' A booth missing from today's check-in list means the vendor is to be checked in.
+                    If Not CompareboothswithCheckedinbooths(AlreadyCheckedIN, BoothRented(i)) Then
                         AllBoothsRented = False
                     End If
 
@@ -254,7 +254,7 @@ Partial Public Class clsCheckIn
         cmd.Connection = connection
         cmd.Transaction = _tran
 
-        ' A booth counts as checked in when its number appears in the AlreadyCheckedIN string.
+        ' A booth counts as checked in when its number is one of the items in AlreadyCheckedIN.
         ' Only when every booth is already in it is nothing written.
         If Not AllBoothsRented Then
             Try

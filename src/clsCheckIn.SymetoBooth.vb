@@ -343,10 +343,9 @@ Partial Public Class clsCheckIn
         ' -25.
         dPriorBalance = dPriorBalance * -1
 
-        ' InStr returns 0 only when the booth number text occurs nowhere in the returned string.
-        ' Any occurrence counts as already checked in, and the method then returns False without
-        ' writing anything.
-        If Val(InStr(sAlreadyChecked, BoothNumber)) = 0 Then
+        ' A booth that is one of the items in the returned list counts as already checked in, and
+        ' the method then returns False without writing anything.
+        If Not CompareboothswithCheckedinbooths(sAlreadyChecked, BoothNumber) Then
 
             'start insert account receipts row
             'For a day pass transaction, record insert into account receipts is not needed

@@ -137,11 +137,10 @@ Partial Public Class clsCheckIn
                     aryBoothType(intCtr) = dataSet.Tables(0).Rows(intCtr).Item(2).ToString
                     intRentalType = Convert.ToInt32(dataSet.Tables(0).Rows(intCtr).Item(1).ToString)
                     strAlreadyCheckIN = CheckIfAlreadyCheckedINSymeto(VendorId, BoothExcluded)
-                    ' InStr returns 0 when the booth number is not found, and Val(0) equals False,
-                    ' so this is true for a missing booth. The test is a substring match: booth
-                    ' "1" counts as present in a string that holds "12". One missing booth is
-                    ' enough to insert every booth in the arrays, not only the missing one.
-                    If Val(InStr(strAlreadyCheckIN, aryBoothNumber(intCtr))) = False Then
+                    ' This is true for a booth that is not one of the items in the list. One
+                    ' missing booth is enough to insert every booth in the arrays, not only the
+                    ' missing one.
+                    If Not CompareboothswithCheckedinbooths(strAlreadyCheckIN, aryBoothNumber(intCtr)) Then
                         blnIsVendorCheckedIn = False
                     End If
                     intCtr = intCtr + 1
@@ -352,7 +351,7 @@ EndFunction:
                     aryRentalType(intCtr) = ClsTransactions.GetRentalTypeInitials(dataSet.Tables(0).Rows(intCtr).Item(1).ToString)
                     aryBoothType(intCtr) = dataSet.Tables(0).Rows(intCtr).Item(2).ToString
                     strAlreadyCheckIN = CheckIfAlreadyCheckedINSymeto(VendorId, BoothExcluded)
-                    If Val(InStr(strAlreadyCheckIN, aryBoothNumber(intCtr))) = False Then
+                    If Not CompareboothswithCheckedinbooths(strAlreadyCheckIN, aryBoothNumber(intCtr)) Then
                         blnIsVendorCheckedIn = False
                     End If
                 Next
@@ -584,7 +583,7 @@ EndFunction:
                     aryRentalType(intCtr) = ClsTransactions.GetRentalTypeInitials(dataSet.Tables(0).Rows(intCtr).Item(1).ToString)
                     aryBoothType(intCtr) = dataSet.Tables(0).Rows(intCtr).Item(2).ToString
                     strAlreadyCheckIN = CheckIfAlreadyCheckedINSymeto(VendorId, BoothExcluded)
-                    If Val(InStr(strAlreadyCheckIN, aryBoothNumber(intCtr))) = False Then
+                    If Not CompareboothswithCheckedinbooths(strAlreadyCheckIN, aryBoothNumber(intCtr)) Then
                         blnIsVendorCheckedIn = False
                     End If
                 Next
@@ -824,9 +823,9 @@ EndFunction:
                     aryBoothType(intCtr) = dataSet2.Tables(0).Rows(intCtr).Item(2).ToString
 
 
-                    ' Same substring test as the other routines. One booth missing from the string
-                    ' is enough to insert every booth.
-                    If Val(InStr(strAlreadyCheckIN, aryBoothNumber(intCtr))) = False Then
+                    ' Same test as the other routines. One booth missing from the list is enough
+                    ' to insert every booth.
+                    If Not CompareboothswithCheckedinbooths(strAlreadyCheckIN, aryBoothNumber(intCtr)) Then
                         blnIsVendorCheckedIn = False
                     End If
                 Next

@@ -64,9 +64,9 @@ Partial Public Class clsQuickBoothRental
 
             'Check If Already Checked In
             BoothCheckInConfirmation = clsCheckIn.CheckIfAlreadyCheckedIN(CInt(VendorExistCheck))
-            ' Check-in proceeds only when BoothNumber does not appear anywhere in the string
-            ' returned for this vendor. The match is case-sensitive.
-            If Val(InStr(BoothCheckInConfirmation, BoothNumber, vbBinaryCompare)) = 0 Then
+            ' Check-in proceeds only when BoothNumber is not one of the booths returned for this
+            ' vendor. The match is case-sensitive.
+            If Not clsCheckIn.CompareboothswithCheckedinbooths(BoothCheckInConfirmation, BoothNumber) Then
 
                 FeeType = ClsTransactions.GetRentalTypeInitials(RentalType)
 

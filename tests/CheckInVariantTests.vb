@@ -211,8 +211,10 @@ Public Class CheckInVariantTests
                          Assert.Equal("H5W W", CheckIns(3202))
                          Assert.Equal(-5D, Balance(3202))
 
-                         ' Nothing paid: the charge is added to what the vendor already owes
+                         ' Nothing paid: the charge is added to what the vendor already owes. The
+                         ' vendor's other booth H5YY, checked in already, is not this booth.
                          Vendor(3206, "HCol F", -5D, "H5Y", 3)
+                         Db.Rows("INSERT INTO VendorCheckIn (vci_num_VendorId, vci_dtm_CheckInDate, vci_txt_BoothNumber) VALUES (3206, @d, 'H5YY')", "@d", Date.Now)
                          Db.Rows("INSERT INTO WeeklyRentals (wrn_txt_BoothNumber, wrn_txt_BoothType, wrn_num_VendorId, wrn_dtm_RentalWeekday, wrn_num_ProductId, wrn_bln_BoothReserved, " &
                                  "wrn_num_AccountReceiptId, wrn_num_BookingLog, wrn_cur_RentalCharges, wrn_num_Category, wrn_num_NoOfCardPass, wrn_bln_ReservedOnly) " &
                                  "VALUES ('H5Y', 'HV', 3206, @d, @p, 1, @r, 1, 12, 1, 1, 1)", "@d", Date.Today, "@p", productId, "@r", ReceiptOf(3206, "H5Y")("arc_seq_AccountReceiptId"))

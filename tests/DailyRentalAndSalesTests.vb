@@ -115,6 +115,22 @@ Public Class DailyRentalAndSalesTests
         Assert.Equal(0, CInt(Db.Value("SELECT COUNT(*) FROM AccountReceipts WHERE arc_txt_PCName = 'KPC202'")))
     End Sub
 
+    ' With the market checking renters in, the booth rented is checked in even when the vendor
+    ' is in already at a booth whose number holds this one's.
+    <Fact>
+    Public Sub ChecksTheRentedBoothIn()
+        AddBooths("KCheckInPart", "KIT", "K211")
+        AddVendor(5211)
+        Db.Rows("INSERT INTO VendorCheckIn (vci_num_VendorId, vci_dtm_CheckInDate, vci_txt_BoothNumber) VALUES (5211, @d, 'K2110')", "@d", Date.Now)
+        Try
+            Db.Rows("UPDATE SysParms SET spm_bln_CheckInVendor = 1")
+            Qbor("K211", "KPC211", "", "", "", "1", "")
+        Finally
+            Db.Rows("UPDATE SysParms SET spm_bln_CheckInVendor = 0")
+        End Try
+        Assert.Equal({"K211", "K2110"}, Texts("SELECT vci_txt_BoothNumber FROM VendorCheckIn WHERE vci_num_VendorId = 5211 ORDER BY 1"))
+    End Sub
+
     ' Booths for several days with an item given back ("(x)" is a negative charge) for the
     ' booth rented tomorrow; both booths are then taken on their days.
     <Fact>
