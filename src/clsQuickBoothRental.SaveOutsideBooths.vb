@@ -458,9 +458,9 @@ Partial Public Class clsQuickBoothRental
             sbData.Append(" arc_cur_Paid = '" & FormatCurrency(Val(dblTAmountPaid), 2, TriState.UseDefault, TriState.True, TriState.True) & "',")
 
             If Val(dblTotalSubtotal) > Val(dblTAmountPaid) Then
-                sbData.Append(" arc_bln_IsOpen = 0 ,")
-            Else
                 sbData.Append(" arc_bln_IsOpen = 1 ,")
+            Else
+                sbData.Append(" arc_bln_IsOpen = 0 ,")
             End If
             sbData.Append(" arc_mem_Notes = '" & VenNote & "'")
             sbData.Append(" WHERE arc_seq_AccountReceiptId = @AccountReceiptId")

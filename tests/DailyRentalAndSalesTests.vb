@@ -220,6 +220,7 @@ Public Class DailyRentalAndSalesTests
         Dim receipt = SaveDaily("Save_QBOR_Daily_OutSideBooths", 5501, "KPC501", "K501:KOT:" & NextDay & ":$20.00;", "", "", "",
                                 "OtherItemBooths", "", "CCTransactionType", "", "VenPaidAmt", "15")
         Assert.Equal({"5501|1|20.00|0.00|15.00"}, Totals(receipt))
+        Assert.Equal(True, Db.Value("SELECT arc_bln_IsOpen FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @r", "@r", receipt))
         Assert.Equal({"K501|" & NextDay & "|1|20.00|5501"}, Booked(receipt))
         Assert.Equal(-5D, CDec(Db.Value("SELECT ven_cur_OnAccount FROM Vendors WHERE ven_seq_VendorId = 5501")))
         Assert.Equal(True, Db.Value("SELECT ohs_bln_Rented FROM OnHoldSpaces WHERE ohs_txt_BoothNumber = 'K501'"))
