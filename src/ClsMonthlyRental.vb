@@ -713,8 +713,8 @@ Public Class ClsMonthlyRental
                                     sbSQL.Append(" 0")
                                     sbSQL.Append(" )")
 
-                                    DbObj.SQLQuery = sbSQL.ToString()
-                                    DbObj.ExecuteQuery(Nothing)
+                                    cmd2.CommandText = sbSQL.ToString()
+                                    cmd2.ExecuteNonQuery()
 
                                     For b As Integer = 0 To strLoc_RentalDates.Length - 1
                                         ' Insert Into BoothRentalDates for the current month
@@ -751,14 +751,14 @@ Public Class ClsMonthlyRental
                                         sbSQL.Append(" 0")
                                         sbSQL.Append(" )")
 
-                                        DbObj.SQLQuery = sbSQL.ToString()
-                                        DbObj.ExecuteQuery(Nothing)
+                                        cmd2.CommandText = sbSQL.ToString()
+                                        cmd2.ExecuteNonQuery()
 
                                         'for updating onHoldSpaces as rented
                                         sbSQL.Clear()
                                         sbSQL.Append(" UPDATE OnHoldSpaces SET ohs_bln_Rented = 1 Where ohs_txt_BoothNumber = '" & SqlString(bookedBoothNumber) & "' AND ohs_txt_BoothType = '" & boothtype & "' AND ohs_dtm_OnHoldDay = '" & strLoc_RentalDates(b).ToString() & "'")
-                                        DbObj.SQLQuery = sbSQL.ToString()
-                                        DbObj.ExecuteQuery(Nothing)
+                                        cmd2.CommandText = sbSQL.ToString()
+                                        cmd2.ExecuteNonQuery()
                                         ' entry into PaymentByServiceDate table
                                         sbSQL.Clear()
                                         sbSQL.Append(" INSERT INTO PaymentbyServiceDate ")
@@ -895,9 +895,8 @@ Public Class ClsMonthlyRental
                             sbSQL.Append(" '" & SqlString(Reference) & "', '" & Loc_RM_OtherChargeCategory & "', 'None') ")
                         End If
 
-                        DbObj.SQLQuery = sbSQL.ToString()
-                        Cmd.CommandText = sbSQL.ToString()
-                        DbObj.ExecuteQuery(Cmd)
+                        cmd2.CommandText = sbSQL.ToString()
+                        cmd2.ExecuteNonQuery()
 
                         ' entry into PaymentByServiceDate table
                         sbSQL.Clear()
@@ -985,9 +984,8 @@ Public Class ClsMonthlyRental
                     sbSQL.Append(" )")
                 End If
 
-                DbObj.SQLQuery = sbSQL.ToString()
-                Cmd.CommandText = sbSQL.ToString()
-                DbObj.ExecuteQuery(Cmd)
+                cmd2.CommandText = sbSQL.ToString()
+                cmd2.ExecuteNonQuery()
 
 
             Catch ex As Exception
@@ -1011,9 +1009,8 @@ Public Class ClsMonthlyRental
                 sbSQL.Append(" arc_bln_IsOpen = 0 ,")
                 sbSQL.Append(" arc_mem_Notes = '" & strMemo & "'")
                 sbSQL.Append(" WHERE arc_seq_AccountReceiptId = '" & Loc_RM_AccountReceiptID & "'")
-                DbObj.SQLQuery = sbSQL.ToString()
-                Cmd.CommandText = sbSQL.ToString()
-                DbObj.ExecuteQuery(Cmd)
+                cmd2.CommandText = sbSQL.ToString()
+                cmd2.ExecuteNonQuery()
 
             Catch ex As Exception
                 Loc_RM_AccountReceiptID = "Transaction Error"

@@ -137,6 +137,16 @@ Public Class PeriodRentalTests
         Assert.Equal({"2", "20.0000"}, Row("SELECT arc_num_RentalType, arc_cur_Paid FROM AccountReceipts WHERE arc_seq_AccountReceiptId = @r", receipt))
         Assert.Equal({"W32 $20.00"}, List("ListAvailabelBoothsMonthly", month, month, day, "W3"))
         Assert.Contains("2 : W31 : W Vendor 6031 :", BoothStatus(MarketDays(month).First()))
+
+        ' An other item that is no longer sold fails the save and takes the booking back with it
+        Db.Rows("INSERT INTO Vendors (ven_seq_VendorId, ven_txt_VendorName) VALUES (6032, 'W Vendor 6032')")
+        Dim fields = SaveFields(6032, "W32:" & Date.Today.ToString("ddd", En) & ":$20.00:" & MonthDates(month), day, "WDEV32")
+        fields(Array.IndexOf(fields, "RentalChargeId") + 1) = "999999"
+        fields(Array.IndexOf(fields, "Quantity") + 1) = "1"
+        fields(Array.IndexOf(fields, "ItemCharge") + 1) = "5"
+        Assert.Equal("Transaction Error", Post("Save_Monthly", fields))
+        Assert.Equal(0, CInt(Db.Value("SELECT COUNT(*) FROM MonthlyRentals WHERE mrn_num_VendorId = 6032")))
+        Assert.Equal({"W32 $20.00"}, List("ListAvailabelBoothsMonthly", month, month, day, "W3"))
     End Sub
 
     ' A booth booked combined-monthly, one row for the month at the monthly rate; the first-Monday
