@@ -108,6 +108,7 @@ Public Class clsGeneral
     Dim str As String
     Dim cmd As New SqlCommand
     Dim dst As New DataSet
+    Dim dstData As Object
     Dim ds As New clsDBFunctions
     Dim DailyRentals As String = String.Empty
     Dim key1 As Integer
@@ -208,6 +209,7 @@ Public Class clsGeneral
     Dim str As String
     Dim cmd As New SqlCommand
     Dim dst As New DataSet
+    Dim dstData As Object
     Dim ds As New clsDBFunctions
     Dim DailyRentals As String = String.Empty
     Dim key1 As Integer
@@ -323,6 +325,7 @@ Public Class clsGeneral
     Dim sql As String
     Dim cms As New SqlCommand
     Dim ds As New clsDBFunctions
+    Dim dstData As Object
 
     strDeviceName = String.Empty
     strModuleAccess = String.Empty

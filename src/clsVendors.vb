@@ -1973,6 +1973,7 @@ Public Class ClsVendors
 
         Dim strMktId As String = FetchMarketID()
 
+        Dim connection As New SqlConnection(_connStr)
         connection.Open()
 
         objSaveCommand.Connection = connection
