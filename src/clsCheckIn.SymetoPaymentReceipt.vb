@@ -471,10 +471,10 @@ Public Class clsmail
             End If
 
             With objMail
-                ' Default credentials are switched off so that the credentials given below are the
-                ' ones sent.
+                ' Default credentials are switched off so that the MailUser and MailPassword settings
+                ' are the ones sent.
                 .UseDefaultCredentials = False
-                .Credentials = New System.Net.NetworkCredential("noreply@mailhost.example", "YOUR_SMTP_PASSWORD")
+                .Credentials = New System.Net.NetworkCredential(System.Configuration.ConfigurationManager.AppSettings("MailUser"), System.Configuration.ConfigurationManager.AppSettings("MailPassword"))
             End With
 
             objMail.Send(Message)

@@ -474,6 +474,9 @@ Public Class clsGeneral
     'logs error
     Try
       Dim dtTimeStamp As DateTime = Date.Now
+      ' The file name carries the device name the client sends, so a path that leaves the
+      ' LogFile folder is not written.
+      If Not Path.GetFullPath(LogFilePathAndName).StartsWith(Path.GetFullPath(ConfigurationManager.AppSettings("LogFile") & ".")) Then Exit Sub
       Dim Log As New StreamWriter(LogFilePathAndName, True)
 
       Log.WriteLine("MobilRental " & dtTimeStamp & " : " & MessageToLog & Environment.NewLine)
