@@ -324,6 +324,7 @@ Partial Public Class clsQuickBoothRental
                             orcnumotheritemcategory = dsDataset.Tables(0).Rows(0).Item(0).ToString
                         Else
                             orcnumotheritemcategory = "No Category Available"
+                            strAccReceiptId = "SELECT: OTHER RENTAL CHARGES"
                             Return strAccReceiptId
                         End If
 

@@ -342,6 +342,7 @@ Partial Public Class clsQuickBoothRental
                         End If
 
                     Catch ex As Exception
+                        Verisign = "INSERT: PAYMENT BY SERVICE DATE"
                         Return Verisign
                     End Try
                 End If
@@ -389,6 +390,7 @@ Partial Public Class clsQuickBoothRental
                         ItemDescription = objDs.Tables(0).Rows(0).Item(1).ToString()
                     Else
                         ORCategory = "No Category Available"
+                        Verisign = "SELECT: OTHER RENTAL CHARGES"
                         Return Verisign
                     End If
 
@@ -475,6 +477,8 @@ Partial Public Class clsQuickBoothRental
                     End If
 
                 Catch ex As Exception
+                    Verisign = "INSERT: PAYMENT BY SERVICE DATE"
+                    Return Verisign
                 End Try
             Next
         End If

@@ -346,6 +346,7 @@ Partial Public Class clsQuickBoothRental
                         strCategoryOT = dtsVendor.Tables(0).Rows(0).Item(0).ToString
                     Else
                         strCategoryOT = "No Category Available"
+                        strAccountReceiptId = "SELECT: OTHER RENTAL CHARGES"
                         Return strAccountReceiptId
                     End If
                 Catch ex As Exception

@@ -198,6 +198,10 @@ Public Class DailyRentalAndSalesTests
         Assert.Equal("", Qbor("", "KPC481", "", "", "", "1", ""))
         Assert.Equal("Invalid Vendor ID", SaveDaily("Save_QBOR_Daily", 5999, "KPC481", "K482:KCT:" & Day & ":$25.00;", "", "", "", "OtherItemBooths", "", "CCTransactionType", ""))
         Assert.Equal(0, CInt(Db.Value("SELECT COUNT(*) FROM AccountReceipts WHERE arc_txt_PCName = 'KPC481'")))
+        ' An item no longer sold is an error, not a receipt
+        Assert.Equal("SELECT: OTHER RENTAL CHARGES", SaveDaily("Save_QBOR_Daily", 5481, "KPC483", "", "999999", "1", "1.00", "OtherItemBooths", "", "CCTransactionType", ""))
+        Assert.Equal("SELECT: OTHER RENTAL CHARGES", SaveDaily("Save_QBOR_Daily_With_Payments", 5481, "KPC483", "", "999999", "1", "1.00", "OtherItemBooths", "", "CCTransactionType", "", "PaidAmount", "1"))
+        Assert.Equal("SELECT: OTHER RENTAL CHARGES", SaveDaily("Save_QBOR_Daily_OutSideBooths", 5481, "KPC483", "", "999999", "1", "1.00", "OtherItemBooths", "", "CCTransactionType", "", "VenPaidAmt", "1"))
 
         Dim receipt = SaveDaily("Save_QBOR_Daily", 5481, "KPC482", "", item, "3", "1.00", "OtherItemBooths", "", "CCTransactionType", "")
         Assert.Equal({"5481|1|0.00|3.00|3.00"}, Totals(receipt))
