@@ -557,7 +557,7 @@ Public Class ClsMonthlyRental
                             Dim monthCharge As String = "0.00"
                             Dim strNoOfCardPass As String = "0"
                             checkin = bookedDates.Substring(0, bookedDates.IndexOf("-"))
-                            checkout = Replace(Right(bookedDates, bookedDates.IndexOf("-")), "-", "")
+                            checkout = Replace(Mid(bookedDates, bookedDates.IndexOf("-") + 1), "-", "")
                             Dim startDate() As String = checkin.ToString().Split("-")
                             Dim endDate() As String = checkout.ToString().Split("-")
 
@@ -1943,8 +1943,8 @@ RollbackTransaction:
             End While
             monthname = sdate.Month()
             MonthSqlQuery.Clear()
-            MonthSqlQuery.Append(" Select * From MonthlyRentalCharges INNER JOIN BoothTypes ON mrc_txt_BoothType = btp_txt_BoothType ")
-            MonthSqlQuery.Append(" ORDER BY mrc_txt_BoothType")
+            MonthSqlQuery.Append(" Select * From BoothTypes LEFT JOIN MonthlyRentalCharges ON mrc_txt_BoothType = btp_txt_BoothType ")
+            MonthSqlQuery.Append(" ORDER BY btp_txt_BoothType")
             DbObj.SQLQuery = MonthSqlQuery.ToString()
             cmdDayOfWeek.CommandText = MonthSqlQuery.ToString()
             DbObj.GetDataSet(dsTable, cmdDayOfWeek)
@@ -2201,8 +2201,8 @@ RollbackTransaction:
         dsTable = New DataSet
 
         MonthSqlQuery.Clear()
-        MonthSqlQuery.Append(" Select * From CombinedMonthlyCharges INNER JOIN BoothTypes ON cmc_txt_BoothType = btp_txt_BoothType ")
-        MonthSqlQuery.Append(" ORDER BY cmc_txt_BoothType")
+        MonthSqlQuery.Append(" Select * From BoothTypes LEFT JOIN CombinedMonthlyCharges ON cmc_txt_BoothType = btp_txt_BoothType ")
+        MonthSqlQuery.Append(" ORDER BY btp_txt_BoothType")
         DbObj1.SQLQuery = MonthSqlQuery.ToString()
         cmdComboMonthly.CommandText = MonthSqlQuery.ToString()
         DbObj1.GetDataSet(dsTable, cmdComboMonthly)

@@ -15,6 +15,8 @@ Public Class PeriodRentalTests
             Db.Rows("INSERT INTO PARTS (prt_txt_PartDescription) VALUES ('WPart')")
             partId = CInt(Db.Value("SELECT prt_seq_PartId FROM PARTS WHERE prt_txt_PartDescription = 'WPart'"))
             Db.Rows("INSERT INTO BoothTypes (btp_txt_BoothType, btp_txt_BoothDescription, btp_num_BoothTypeCategory) VALUES ('WType', 'W booth', 1)")
+            ' A booth type with no monthly or combined-monthly rates, listed before WType
+            Db.Rows("INSERT INTO BoothTypes (btp_txt_BoothType, btp_txt_BoothDescription, btp_num_BoothTypeCategory) VALUES ('VType', 'V booth', 1)")
             For Each booth In {"W11", "W12", "W21", "W22", "W31", "W32", "W41", "W42", "W51", "W52"}
                 Db.Rows("INSERT INTO Layouts (lay_txt_BoothNumber, lay_txt_BoothType, lay_num_PartId) VALUES (@b, 'WType', @p)", "@b", booth, "@p", partId)
             Next
@@ -221,9 +223,10 @@ Public Class PeriodRentalTests
             .Where(Function(d) d.DayOfWeek = Date.Today.DayOfWeek AndAlso d >= Date.Today).ToArray()
     End Function
 
+    ' The month's first and last day; the first written short, as the app may send it.
     Private Shared Function MonthDates(month As String) As String
         Dim first = FirstDay(month)
-        Return first.ToString("MM/dd/yyyy", En) & "-" & first.AddMonths(1).AddDays(-1).ToString("MM/dd/yyyy", En)
+        Return first.ToString("M/d/yyyy", En) & "-" & first.AddMonths(1).AddDays(-1).ToString("MM/dd/yyyy", En)
     End Function
 
     Private Shared Function Periods(rentalType As String, day As Date) As String
@@ -244,10 +247,6 @@ Public Class PeriodRentalTests
 
     ' Books through the web method as the app does and returns the receipt id it answers.
     Private Shared Function Save(method As String, vendorId As Integer, bookingList As String, days As String, device As String) As Integer
-        ' As the market's setup does, every booth type (other tests add theirs) has its monthly charge rows:
-        ' the monthly prices are matched to the booth types by position.
-        Db.Rows("INSERT INTO MonthlyRentalCharges (mrc_txt_BoothType) SELECT btp_txt_BoothType FROM BoothTypes WHERE btp_txt_BoothType NOT IN (SELECT mrc_txt_BoothType FROM MonthlyRentalCharges)")
-        Db.Rows("INSERT INTO CombinedMonthlyCharges (cmc_txt_BoothType) SELECT btp_txt_BoothType FROM BoothTypes WHERE btp_txt_BoothType NOT IN (SELECT cmc_txt_BoothType FROM CombinedMonthlyCharges)")
         Db.Rows("INSERT INTO Vendors (ven_seq_VendorId, ven_txt_VendorName) VALUES (@v, @n)", "@v", vendorId, "@n", "W Vendor " & vendorId)
         Dim answer = Post(method, SaveFields(vendorId, bookingList, days, device))
         Assert.Matches("^[0-9]+$", answer)
