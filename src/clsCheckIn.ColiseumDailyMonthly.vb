@@ -4,7 +4,8 @@ Partial Public Class clsCheckIn
 
 
     ''' <summary>
-    ''' Daily renters only: inserts one VendorCheckIN row per daily booth rented today. Returns True
+    ''' Daily renters only: inserts one VendorCheckIN row per daily booth rented today and not yet
+    ''' checked in. Returns True
     ''' only after commit, and False when there are no such booths or any step throws.
     ''' </summary>
     Public Shared Function Coliseum_CheckInVendor_Daily(ByVal VendorId As Integer,
@@ -108,7 +109,10 @@ Partial Public Class clsCheckIn
 
         Try
 
+            Dim VendorInfo As String = CheckIfAlreadyCheckedIN(VendorId)
             For RowProcess As Integer = 0 To RowCounter - 1
+                ' A booth checked in already today is not checked in again.
+                If CompareboothswithCheckedinbooths(VendorInfo, BoothNumber(RowProcess)) Then Continue For
 
                 sql.Clear()
 
@@ -335,9 +339,6 @@ Partial Public Class clsCheckIn
                ' started yet, so nothing has been written.
                If ds.Tables(0).Rows.Count > 0 Then
                   WeeklyCharge(RowCounter) = Convert.ToDouble(ds.Tables(0).Rows(0).Item(0).ToString)
-                  ' RentalAmt is the sum of the day's booth charges, e.g. booths at 15 and 20 give
-                  ' 35.
-                  RentalAmt = RentalAmt + WeeklyCharge(RowCounter)
                Else
                   InsertSucceed = False
                   Return InsertSucceed
@@ -348,6 +349,9 @@ Partial Public Class clsCheckIn
                '**************************************************************************************************************
                If Not CompareboothswithCheckedinbooths(VendorInfo, BoothNumber(RowCounter)) Then
                   AllowCheckIn = False
+                  ' RentalAmt is the sum of the charges of the booths not yet checked in today,
+                  ' e.g. booths at 15 and 20 give 35.
+                  RentalAmt = RentalAmt + WeeklyCharge(RowCounter)
                End If
 
             Next
@@ -368,7 +372,7 @@ Partial Public Class clsCheckIn
         ' AllowCheckIn is False when at least one of today's monthly booths is missing from
         ' VendorInfo, and only then are the receipt and detail rows written. When every booth is
         ' already listed, nothing is written and the function returns False. Once writing starts,
-        ' every booth gets rows, including those already listed.
+        ' only the booths not yet listed get rows.
         If AllowCheckIn = False Then
 
             '--------------------------------------------------------------------------------------
@@ -496,6 +500,7 @@ Partial Public Class clsCheckIn
             Try
 
                 For RowProcess As Integer = 0 To MaxRow - 1
+                    If CompareboothswithCheckedinbooths(VendorInfo, BoothNumber(RowProcess)) Then Continue For
 
                     sql.Clear()
 
