@@ -168,7 +168,7 @@ Partial Public Class clsCheckIn
             oSB.Append(" INNER JOIN RentalType ON ren_num_RentalTypeId = brd_num_RentalType ")
             ' Single quotes are doubled so the name stays inside the literal. The trailing %
             ' matches names that start with the given text, and an empty name matches every
-            ' vendor. This is the only branch that filters on the vendor name.
+            ' vendor. The whole list is filtered on the name again below.
             oSB.Append(" WHERE ven_txt_VendorName LIKE '" + Replace(VendorName, "'", "''") & "%' ")
             oSB.Append(" AND brd_num_DeletionLog = 0 ")
             oSB.Append(" AND brd_bln_Absentee = 0 ")
@@ -299,7 +299,8 @@ Partial Public Class clsCheckIn
 
             sb.Append("Select * from (")
             sb.Append(oSB)
-            sb.Append(") As x ")
+            sb.Append(") As x WHERE ven_txt_VendorName LIKE @VendorName ")
+            oCmd.Parameters.AddWithValue("@VendorName", VendorName & "%")
             sb.Append(sbRez2)
 
             db.SQLQuery = sb.ToString()

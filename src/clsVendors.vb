@@ -1148,13 +1148,13 @@ Public Class ClsVendors
                             sbMonth.Append(" AND cmr_txt_RentalYearMonth <='" & strCurDayComb & "' AND cmr_bln_Deleted='False')")
                             sbMonth.Append("AND ResM.mrn_txt_BoothNumber NOT IN ")
                             sbMonth.Append("(SELECT wrn_txt_BoothNumber FROM WeeklyRentals WHERE wrn_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND wrn_num_DeletionLog = 0")
-                            sbMonth.Append("AND dbo.GetDatetoYM('wrn_dtm_RentalWeekday', 'm', 0)  >= replace(convert(varchar(7),dateadd(m," & intMaxReservedMons & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','')")
-                            sbMonth.Append("AND dbo.GetDatetoYM('wrn_dtm_RentalWeekday', 'm', 0)  <='" & strCurMonth & "'")
+                            sbMonth.Append("AND dbo.GetDatetoYM(wrn_dtm_RentalWeekday, 'm', 0)  >= replace(convert(varchar(7),dateadd(m," & intMaxReservedMons & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','')")
+                            sbMonth.Append("AND dbo.GetDatetoYM(wrn_dtm_RentalWeekday, 'm', 0)  <='" & strCurMonth & "'")
                             sbMonth.Append("AND DatePart(dw,wrn_dtm_RentalWeekDay) = " & intCurrentWeekDay & " )")
                             sbMonth.Append(" AND ResM.mrn_txt_BoothNumber NOT IN ")
                             sbMonth.Append(" (SELECT cwr_txt_BoothNumber FROM CombinedWeeklyRentals WHERE cwr_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND cwr_bln_Deleted='False'")
-                            sbMonth.Append(" AND dbo.GetDatetoYM('cwr_dtm_RentalWeekDay', 'd', 0)  >= replace(convert(varchar(7),dateadd(m," & intMaxReservedMons & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
-                            sbMonth.Append(" AND dbo.GetDatetoYM('cwr_dtm_RentalWeekDay', 'd', 0)  <= '" & strCurMonth & "'")
+                            sbMonth.Append(" AND dbo.GetDatetoYM(cwr_dtm_RentalWeekDay, 'd', 0)  >= replace(convert(varchar(7),dateadd(m," & intMaxReservedMons & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
+                            sbMonth.Append(" AND dbo.GetDatetoYM(cwr_dtm_RentalWeekDay, 'd', 0)  <= '" & strCurMonth & "'")
                             sbMonth.Append(" AND cwr_bln_" & WeekdayName(intCurrentWeekDay, False, vbSunday) & " = 'True' )")
 
                             sbMonth.Append(" AND ResM.mrn_txt_BoothNumber NOT IN ")
@@ -1165,8 +1165,8 @@ Public Class ClsVendors
 
                             sbMonth.Append(" AND ResM.mrn_txt_BoothNumber NOT IN ")
                             sbMonth.Append(" (SELECT drn_txt_BoothNumber FROM DailyRentals WHERE drn_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND drn_num_DeletionLog = 0 AND DatePart(dw,drn_dtm_Rentalday)=" & intCurrentWeekDay & "")
-                            sbMonth.Append(" AND dbo.GetDatetoYM('drn_dtm_RentalDay', 'm', 0) >= replace(convert(varchar(7),dateadd(m," & intMaxReservedMons & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
-                            sbMonth.Append(" AND dbo.GetDatetoYM('drn_dtm_RentalDay', 'm', 0) <='" & strCurMonth & "' AND drn_num_DeletionLog = 0 )")
+                            sbMonth.Append(" AND dbo.GetDatetoYM(drn_dtm_RentalDay, 'm', 0) >= replace(convert(varchar(7),dateadd(m," & intMaxReservedMons & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
+                            sbMonth.Append(" AND dbo.GetDatetoYM(drn_dtm_RentalDay, 'm', 0) <='" & strCurMonth & "' AND drn_num_DeletionLog = 0 )")
                             sbMonth.Append(" GROUP BY mrn_txt_BoothNumber, mrn_num_VendorId, mrn_txt_BoothType, mrn_dtm_RentalStartDate,mrn_num_category,mrc_cur_" & strMonthName & strDayName & "Charge")
                         End If
                         sb.Append(sbMonth)
@@ -2001,7 +2001,7 @@ Public Class ClsVendors
             Vendor_DLExp = SqlEscape(Vendor_DLExp)
 
             mySalesTaxArray = SqlEscape(Vendor_State).Split(",")
-            myProductArray = SqlEscape(ProductString).Split("Ÿ")
+            myProductArray = SqlEscape(ProductString).Split(New Char() {"Ÿ"c}, StringSplitOptions.RemoveEmptyEntries)
 
             myPrimaryProductArray = SqlEscape(Primary).Split(":")
 
