@@ -85,6 +85,7 @@ Public Class CheckInVariantTests
         Assert.Equal("$15.00:HSym A---H2D: HV: Daily;", Post("GetCheckInDetails_Symeto", "SearchValue", "H2D", "OptionToken", "2"))
 
         Vendor(3102, "HSym B", 0D)
+        Assert.DoesNotContain("H2O", Post("GetVendorListForCheckIn_Symeto", "VendorName", "HSym B", "OrderingStatus", "0"))
         Assert.Equal("Please enter a valid numeric Vendor ID", Post("GetCheckInDetails_Symeto", "SearchValue", "abc", "OptionToken", "1"))
         Assert.Equal("Invaild Vendor Id", Post("GetCheckInDetails_Symeto", "SearchValue", "3999", "OptionToken", "1"))
         Assert.Equal("No Booths Booked", Post("GetCheckInDetails_Symeto", "SearchValue", "3102", "OptionToken", "1"))
@@ -129,6 +130,9 @@ Public Class CheckInVariantTests
             Dim list = Post("GetVendorListForCheckIn_Symeto", "VendorName", "HSym D", "OrderingStatus", "0")
             Assert.Contains("H3R: 3104: HSym D;", list)
             Assert.DoesNotContain("H3Q", list)
+            Dim details = Post("GetCheckInDetails_Symeto", "SearchValue", "3104", "OptionToken", "1")
+            Assert.Contains("H3R: HV: Monthly;", details)
+            Assert.DoesNotContain("H3Q", details)
             Db.Rows("INSERT INTO PaymentbyServiceDate (psd_num_VendorID, psd_txt_BoothType, psd_txt_RentalType, psd_txt_Type, psd_num_ModeofPayment, psd_cur_AmountPaid, " &
                     "psd_dtm_MarketDate, psd_num_NoOfSpaces, psd_cur_DailyRent, psd_num_Category) VALUES (3104, 'HV', 'D', 'B', 1, 5, @d, 1, 20, 1)", "@d", Date.Today.AddDays(-7))
             NewSecond()
@@ -192,6 +196,7 @@ Public Class CheckInVariantTests
                          Assert.Equal("H5D D,H5M M", CheckIns(3201))
                          EntryFeePaid(3201, "HDEV5", "H5M")
                          Assert.Equal("false", Col("3201", "HDEV5", "7"))
+                         Assert.Equal("H5D D,H5M M", CheckIns(3201))
 
                          Vendor(3202, "HCol B", -5D, "H5W", 3)
                          Db.Rows("INSERT INTO WeeklyRentals (wrn_txt_BoothNumber, wrn_txt_BoothType, wrn_num_VendorId, wrn_dtm_RentalWeekday, wrn_num_ProductId, wrn_bln_BoothReserved, " &
@@ -227,13 +232,18 @@ Public Class CheckInVariantTests
     <Fact>
     Public Sub ColiseumChecksInABoothAndChecksItsInput()
         WithEntryFee(Sub()
-                         Vendor(3203, "HCol C", 0D, "H6M", 2)
+                         Vendor(3203, "HCol C", 0D, "H6M", 2, "H6Q", 2)
                          Vendor(3204, "HCol D", 0D, "H6N", 2)
                          Vendor(3205, "HCol E", 0D)
                          NewSecond()
                          Assert.Equal("true", Post("Coliseum_CheckInBooth", "BoothNumber", "H6M", "DeviceId", "HDEV7", "PaymentAmount", "7", "UserId", "1"))
                          EntryFeePaid(3203, "HDEV7", "H6M")
                          Assert.Equal("false", Post("Coliseum_CheckInBooth", "BoothNumber", "H6M", "DeviceId", "HDEV7", "PaymentAmount", "7", "UserId", "1"))
+                         ' The vendor's check-in takes in and charges the other booth alone
+                         NewSecond()
+                         Assert.Equal("true", Col("3203", "HDEV9", "7"))
+                         EntryFeePaid(3203, "HDEV9", "H6Q")
+                         Assert.Equal("H6M M,H6Q M", CheckIns(3203))
                          Assert.Equal("false", Post("Coliseum_CheckInBooth", "BoothNumber", "H6Z", "DeviceId", "HDEV7", "PaymentAmount", "7", "UserId", "1"))
                          ClosedToday(Sub()
                                          Assert.Equal("false", Post("Coliseum_CheckInBooth", "BoothNumber", "H6N", "DeviceId", "HDEV7", "PaymentAmount", "7", "UserId", "1"))

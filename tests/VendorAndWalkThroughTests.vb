@@ -115,6 +115,7 @@ Public Class VendorAndWalkThroughTests
         Assert.Equal("Nvendor Ann BÀ2 Side StÀN9002ÀNtownÀNV,NevadaÀ555-1000À555-2000ÀNDL1À12/31/2030À" &
                      " Nvhoney             : NvcraftÀNvhoney", Post("GetVendorDetails", "strVendorID", "7201"))
         Assert.Equal(1, CInt(Db.Value("SELECT COUNT(*) FROM Vendors WHERE ven_seq_VendorId = 7201")))
+        Assert.Equal("Saved:7201", SaveVendor("7201", "Nvendor Ann B", "2 Side St", "Ntown", "NV,Nevada", "N9002", "", ""))
 
         Try
             Db.Rows("UPDATE SysParms SET spm_bln_SpecifyVendorId = 1")
