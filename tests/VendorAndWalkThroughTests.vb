@@ -215,6 +215,9 @@ Public Class VendorAndWalkThroughTests
             Assert.DoesNotContain("N303<> 7303<> Nwalk Cy<> 0<>  <> 0<> <> <>0", Post("LoadWalkThroughData").Split(";"c))
             Db.Rows("UPDATE SysParms SET spm_num_MaxReservedMonths = 1")
             Assert.Contains("N303<> 7303<> Nwalk Cy<> 0<>  <> 0<> <> <>0", Post("LoadWalkThroughData").Split(";"c))
+            ' Booked by the week for today since, the booth is no longer held for the vendor
+            Db.Rows("INSERT INTO WeeklyRentals (wrn_txt_BoothNumber, wrn_txt_BoothType, wrn_num_VendorId, wrn_dtm_RentalWeekday) VALUES ('N303', 'NT', 7399, @d)", "@d", Date.Today)
+            Assert.DoesNotContain("N303<> 7303<> Nwalk Cy<> 0<>  <> 0<> <> <>0", Post("LoadWalkThroughData").Split(";"c))
 
             ' A booth reserved weekly last week, with weekly reservations kept for two weeks
             AddVendor(7304, "Nwalk Di")
