@@ -156,7 +156,7 @@ Partial Public Class clsCheckIn
                 oSB.Append(" , ISNULL(WeeklyRentalCharges.awrc_cur_" & strMonth & strWeekDays & "Charge, '0.00') as charge1 ")
                 oSB.Append(" , ISNULL(WeeklyRentalCharges.wrc_cur_" & strMonth & strWeekDays & "Charge, '0.00') charge2 ")
             Else
-                oSB.Append(" , 0.00, 0.00 ")
+                oSB.Append(" , 0.00 as charge1, 0.00 as charge2 ")
             End If
             oSB.Append(" , RentalType.ren_txt_Description ")
             oSB.Append(" FROM Vendors ")
